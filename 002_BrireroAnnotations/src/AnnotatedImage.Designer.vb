@@ -1,0 +1,27 @@
+Partial Class AnnotatedImage
+    Inherits System.Windows.Forms.Control
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    Private components As System.ComponentModel.IContainer
+
+    ' Initial tooltip hint for zooming
+    Friend WithEvents ttHint As System.Windows.Forms.ToolTip
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        components = New System.ComponentModel.Container
+        ttHint = New System.Windows.Forms.ToolTip(components)
+        SuspendLayout()
+        ResumeLayout(False)
+
+    End Sub
+
+End Class

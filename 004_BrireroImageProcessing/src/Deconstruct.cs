@@ -1,0 +1,74 @@
+using System.Drawing;
+using System.Drawing.Imaging;
+
+using Brirero.Common;
+
+namespace Brirero.ImageProcessing
+{
+	public partial class Morphology
+	{
+		public class Deconstruct
+		{
+			Rectangle	rectangle;
+
+			public Deconstruct()
+			{}
+
+			public Rectangle Rectangle
+			{
+				set { rectangle = value; }
+				get { return rectangle; }
+			}
+			
+			// source1Data will get the result.
+			public void ApplyInPlace(Bitmap source1, Bitmap source2)
+			{
+			}
+
+            /// <summary>
+            /// Shrinks set pixels of source1 by connectivity, clearing only pixels that are clear
+            /// in source2, until a full round changes nothing. Both images must share stride and
+            /// size.
+            /// </summary>
+            public unsafe void ApplyInPlace(BitmapData source1Data, BitmapData source2Data)
+			{
+				byte *source1Base = (byte*)source1Data.Scan0.ToPointer();
+				byte *source2Base = (byte*)source2Data.Scan0.ToPointer();
+				int x, y, changed, stride = source1Data.Stride;
+				Rectangle rect = Util.LoopRectangle(rectangle, source1Data);
+				Point[] forwardMask = Morphology.CreateStructuringElement(3, Morphology.StructuringElementType.FlatForwards);
+				Point[] backwardMask = Morphology.CreateStructuringElement(3, Morphology.StructuringElementType.FlatBackwards);
+
+				// Alternating forward and backward raster scans lets a clearing spread the full
+				// length of a region in one round; each scan's mask holds only neighbours it has
+				// already visited.
+				do
+				{
+					changed = 0;
+					// Only 1-bit images are handled; any other format leaves source1 unchanged and
+					// the loop ends after one round.
+					switch (source1Data.PixelFormat)
+					{
+                        case PixelFormat.Format1bppIndexed:
+                            for (y = rect.Top; y < rect.Bottom; y++)
+                                for (x = rect.Left; x < rect.Right; x++)
+                                    if (!Image1.GetPixel(source2Base, stride, x, y) && Image1.GetPixel(source1Base, stride, x, y) && Image1.NeighbourhoodMinimum(source1Base, stride, x, y, forwardMask, source1Data.Width, source1Data.Height))
+                                    {
+                                        Image1.SetPixel(source1Base, stride, x, y, false);
+                                        changed++;
+                                    }
+
+                            for (y = rect.Bottom - 1; y >= rect.Top; y--)
+                                for (x = rect.Right - 1; x >= rect.Left; x--)
+                                    if (!Image1.GetPixel(source2Base, stride, x, y) && Image1.GetPixel(source1Base, stride, x, y) && Image1.NeighbourhoodMinimum(source1Base, stride, x, y, backwardMask, source1Data.Width, source1Data.Height))
+                                    {
+                                        Image1.SetPixel(source1Base, stride, x, y, false);
+                                        changed++;
+                                    }
+                            break;
+					}
+				} while (changed > 0);
+			}
+		}
+	}
+}
