@@ -92,6 +92,30 @@ Public Class AnnotatedImage
 
 #End Region
 
+#Region "Constructor"
+
+    ''' <summary>
+    ''' The manager reads both collections when it builds its tree, so they are created first.
+    ''' The context menus are built once here; ResetContextMenuItems rebuilds them.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+        _masks = New MaskCollection
+        _annotationContainers = New AnnotationContainerCollection(Me)
+        annotationsManager = New AnnotationsManager(Me)
+        ctrlMagnifier = New Magnifier
+        cursorCross = New Cursor(New MemoryStream(My.Resources.Cross))
+        cursorDraw = New Cursor(New MemoryStream(My.Resources.Draw))
+        cursorMove = New Cursor(New MemoryStream(My.Resources.Move))
+        cursorSelectAnnotation = New Cursor(New MemoryStream(My.Resources.SelectAnnotation))
+        cursorSelectAnnotationContainer = New Cursor(New MemoryStream(My.Resources.SelectAnnotationContainer))
+        cursorSelectAnnotationPoint = New Cursor(New MemoryStream(My.Resources.SelectPoint))
+        CreateContextMenus()
+    End Sub
+
+#End Region
+
 #Region "Other Properties"
 
     Public WriteOnly Property TooltipText() As String
@@ -1003,7 +1027,7 @@ Public Class AnnotatedImage
         If Updating Then Exit Sub
         ' Removals and clears may take the selected item with them, so the selection is checked
         ' before listeners are told.
-        If e.Type = CollectionChangedEventArgs.EventType.Removal Or e.Type = CollectionChangedEventArgs.EventType.Clear Then CheckSelectedItem()
+        If e.Type = CollectionChangedEventArgs.EventType.ItemDeleted Or e.Type = CollectionChangedEventArgs.EventType.ItemsDeleted Then CheckSelectedItem()
         RaiseEvent MaskCollectionChanged(sender, e)
         Draw()
     End Sub
@@ -1021,7 +1045,7 @@ Public Class AnnotatedImage
     Private Sub AnnotationCollection_ChangedEvent(ByVal sender As Object, ByVal e As CollectionChangedEventArgs) Handles _annotationContainers.AnnotationCollectionChanged
         Me._annotationsSaved = False
         If Updating Then Exit Sub
-        If e.Type = CollectionChangedEventArgs.EventType.Removal Or e.Type = CollectionChangedEventArgs.EventType.Clear Then CheckSelectedItem()
+        If e.Type = CollectionChangedEventArgs.EventType.ItemDeleted Or e.Type = CollectionChangedEventArgs.EventType.ItemsDeleted Then CheckSelectedItem()
         RaiseEvent AnnotationCollectionChanged(sender, e)
         Draw()
         Me._annotationsSaved = False
@@ -1030,7 +1054,7 @@ Public Class AnnotatedImage
     Private Sub AnnotationContainerCollection_ChangedEvent(ByVal sender As Object, ByVal e As CollectionChangedEventArgs) Handles _annotationContainers.Changed
         Me._annotationsSaved = False
         If Updating Then Exit Sub
-        If e.Type = CollectionChangedEventArgs.EventType.Removal Or e.Type = CollectionChangedEventArgs.EventType.Clear Then CheckSelectedItem()
+        If e.Type = CollectionChangedEventArgs.EventType.ItemDeleted Or e.Type = CollectionChangedEventArgs.EventType.ItemsDeleted Then CheckSelectedItem()
         RaiseEvent AnnotationContainerCollectionChanged(sender, e)
         Draw()
     End Sub

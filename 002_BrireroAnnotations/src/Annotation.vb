@@ -85,16 +85,17 @@ Public Class Annotation
         Dim c As CollectionChangedEventArgs = New CollectionChangedEventArgs()
         c.Type = e.Type
         c.Item = e.Item
+        c.Index = e.Index
 
         Select Case e.Type
 
-            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.AddedItem
+            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemAdded
                 ' new point(s) was added, so path and region must be redrawn
                 ' region update will be done at next access
-            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ClearedList, Brirero.Polygons.CollectionChangedEventArgs.EventType.RemovedItem
-                If e.Type = Brirero.Polygons.CollectionChangedEventArgs.EventType.SetItem And _selectedPointIndex >= _points.Count Then _selectedPointIndex = _points.Count - 1
-            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.InsertedItem
-            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.RemovedRange
+            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemsDeleted, Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemDeleted
+                If _selectedPointIndex >= _points.Count Then _selectedPointIndex = _points.Count - 1
+            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemsAdded
+            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemsDeleted
                 ' After a range is removed, a selected index past the end is clamped to the
                 ' last point. When the list becomes empty this gives -1, which equals
                 ' NO_POINT.
@@ -724,7 +725,12 @@ Public Class Annotation
 
         ' Empty and single-point annotations have no region.
         If Me.Points.Count > 1 Then
-            Return (New Drawing.Region(Me.Path))
+            ' A region fills the figure as if it were closed. Closing a copy of the path gives
+            ' the same region, and keeps libgdiplus from treating the open figure as empty when
+            ' regions are combined.
+            Dim closedPath As GraphicsPath = CType(Me.Path.Clone(), GraphicsPath)
+            closedPath.CloseAllFigures()
+            Return (New Drawing.Region(closedPath))
         Else
             Return Nothing
         End If
@@ -776,7 +782,7 @@ Public Class Annotation
                 End If
             End If
         Else
-            Return GetBoundingBox()
+            Return MyBase.GetBoundingBox()
         End If
 
     End Function

@@ -75,7 +75,7 @@ Public Class AnnotationCollection
         End If
 
         '*** raise event
-        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.Added, value, MyBase.Count - 1))
+        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemAdded, value, MyBase.Count - 1))
     End Sub
 
     Public Sub Remove(ByVal ann As Annotation)
@@ -90,17 +90,17 @@ Public Class AnnotationCollection
     ''' </summary>
     Public Sub Remove(ByVal key As String)
         BaseRemove(key)
-        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.Removed))
+        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted))
     End Sub
 
     Public Sub Remove(ByVal index As Integer)
         BaseRemoveAt(index)
-        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.Removed, index))
+        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted, index))
     End Sub
 
     Public Sub Clear()
         BaseClear()
-        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.Cleared))
+        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemsDeleted))
     End Sub
 
     ''' <summary>

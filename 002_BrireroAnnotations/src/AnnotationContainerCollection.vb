@@ -61,7 +61,7 @@ Public Class MaskCollection
     ''' </summary>
     Public Overloads Sub Add(ByVal value As Mask, ByVal key As String)
         BaseAdd(key, value)
-        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.AnnotationAdded, value, Me.Count - 1))
+        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemAdded, value, Me.Count - 1))
     End Sub
 
     Public Overloads Sub Add(ByVal annContainer As AnnotationContainer, ByVal width As Integer, ByVal heigth As Integer, ByVal key As String)
@@ -79,7 +79,7 @@ Public Class MaskCollection
         Dim iIndex As Integer = ItemExists(mask)
         If iIndex > -1 Then
             BaseRemoveAt(iIndex)
-            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.AnnotationRemoved))
+            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted))
         End If
     End Sub
 
@@ -88,17 +88,17 @@ Public Class MaskCollection
     ''' </summary>
     Public Shadows Sub Remove(ByVal key As String)
         BaseRemove(key)
-        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.AnnotationRemoved))
+        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted))
     End Sub
 
     Public Shadows Sub Remove(ByVal index As Integer)
         BaseRemoveAt(index)
-        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.AnnotationRemoved, index))
+        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted, index))
     End Sub
 
     Public Shadows Sub Clear()
         MyBase.BaseClear()
-        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.CollectionCleared))
+        RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemsDeleted))
     End Sub
 
     ''' <summary>
@@ -187,7 +187,7 @@ Public Class AnnotationContainerCollection
         BaseAdd(value.Key, value)
         If Not _updating Then
             ' BaseAdd appends, so the new item sits at Count - 1.
-            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.AnnotationAdded, value, Count - 1))
+            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemAdded, value, Count - 1))
         End If
     End Sub
 
@@ -236,21 +236,21 @@ Public Class AnnotationContainerCollection
     Public Overloads Sub Remove(ByVal key As String)
         BaseRemove(key)
         If Not _updating Then
-            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.AnnotationRemoved))
+            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted))
         End If
     End Sub
 
     Public Overloads Sub Remove(ByVal index As Integer)
         BaseRemoveAt(index)
         If Not _updating Then
-            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.AnnotationRemoved, index))
+            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted, index))
         End If
     End Sub
 
     Public Overloads Sub Clear()
         MyBase.BaseClear()
         If Not _updating Then
-            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.CollectionCleared))
+            RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemsDeleted))
         End If
     End Sub
 

@@ -232,8 +232,8 @@ namespace Brirero.ImageProcessing {
 			Rectangle aBounds = Regions.GetBounds(oBitmap, oRgn);
 			BitmapData aInputImageData = oBitmap.LockBits(aBounds, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
 			BitmapData aOutputImageData = oMask.LockBits(aBounds, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed);
-			int anInputImageData = aInputImageData.Scan0.ToInt32();
-			int anOutputImageData = aOutputImageData.Scan0.ToInt32();
+			long anInputImageData = aInputImageData.Scan0.ToInt64();
+			long anOutputImageData = aOutputImageData.Scan0.ToInt64();
 			ColorPalette aPalette = oMask.Palette;
 			byte aNearestMean=0;
 			int aClusters = sColorLab.GetLength(0);
@@ -698,10 +698,10 @@ namespace Brirero.ImageProcessing {
 		public static unsafe Bitmap ColorTo8BitPixelClusterMap (short[,,] iClusterMap, Bitmap oBitmap, double fVoxelSize){
 			Rectangle aBounds = new Rectangle(0, 0, oBitmap.Width, oBitmap.Height);
 			BitmapData aInputImageData = oBitmap.LockBits(aBounds, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
-			int anInputImageData = aInputImageData.Scan0.ToInt32();
+			long anInputImageData = aInputImageData.Scan0.ToInt64();
 			Bitmap oColorLabels = new Bitmap (oBitmap.Width, oBitmap.Height, PixelFormat.Format8bppIndexed);
 			BitmapData aOutputImageData = oColorLabels.LockBits(aBounds, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed);
-			int anOutputImageData = aOutputImageData.Scan0.ToInt32();
+			long anOutputImageData = aOutputImageData.Scan0.ToInt64();
 			ColorPalette aPalette = oColorLabels.Palette;
 			aPalette.Entries[0]=Color.Transparent;
 			int[] aColorsInCluster = new int[3];
@@ -759,10 +759,10 @@ namespace Brirero.ImageProcessing {
 		public static unsafe Bitmap ColorToPixelClusterMap(short[,,] iClusterMap, Bitmap oBitmap, double fVoxelSize){
 			Rectangle aBounds = new Rectangle(0, 0, oBitmap.Width, oBitmap.Height);
 			BitmapData aInputImageData = oBitmap.LockBits(aBounds, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
-			int anInputImageData = aInputImageData.Scan0.ToInt32();
+			long anInputImageData = aInputImageData.Scan0.ToInt64();
 			Bitmap oColorLabels = new Bitmap (oBitmap.Width, oBitmap.Height, PixelFormat.Format16bppRgb565);
 			BitmapData aOutputImageData = oColorLabels.LockBits(aBounds, ImageLockMode.ReadWrite, PixelFormat.Format16bppRgb565);
-			int anOutputImageData = aOutputImageData.Scan0.ToInt32();
+			long anOutputImageData = aOutputImageData.Scan0.ToInt64();
 			int[] aColorsInCluster = new int[3];
 			double[] aCenterColor = new double[3];
 			double[] aColor = new double[3];
@@ -815,7 +815,7 @@ namespace Brirero.ImageProcessing {
 		public static unsafe short[,,] CIELabDensityMap(Bitmap oBitmap, double fVoxelSize, int iSmooth){
 			Rectangle aBounds = new Rectangle(0, 0, oBitmap.Width, oBitmap.Height);
 			BitmapData aInputImageData = oBitmap.LockBits(aBounds, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
-			int anInputImageData = aInputImageData.Scan0.ToInt32();
+			long anInputImageData = aInputImageData.Scan0.ToInt64();
 			byte* aInput;
 			int i,j;
 			int x,y,z;
@@ -850,7 +850,7 @@ namespace Brirero.ImageProcessing {
 		public static unsafe short[,] CIEabDensityMap(Bitmap oBitmap, double fVoxelSize, int iSmooth){
 			Rectangle aBounds = new Rectangle(0, 0, oBitmap.Width, oBitmap.Height);
 			BitmapData aInputImageData = oBitmap.LockBits(aBounds, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
-			int anInputImageData = aInputImageData.Scan0.ToInt32();
+			long anInputImageData = aInputImageData.Scan0.ToInt64();
 			byte* aInput;
 			int i,j;
 			int[] aInPixel = new int[3];

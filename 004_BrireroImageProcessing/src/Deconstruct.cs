@@ -1,7 +1,6 @@
 using System.Drawing;
 using System.Drawing.Imaging;
 
-using Brirero.Common;
 
 namespace Brirero.ImageProcessing
 {

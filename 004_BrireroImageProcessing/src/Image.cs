@@ -2,7 +2,6 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 using Brirero.ImageProcessing;
-using Brirero.ImageProcessing.Geometry;
 
 namespace Brirero.ImageProcessing
 {

@@ -785,7 +785,7 @@ namespace Brirero.ImageProcessing
 
 			// The address is held in an int, so this works only where the scan pointer fits in 32
 			// bits.
-			int	ptrFirstPixel = maskData.Scan0.ToInt32();
+			long	ptrFirstPixel = maskData.Scan0.ToInt64();
 			byte *pRow;
 			byte fill;
 
@@ -904,7 +904,7 @@ namespace Brirero.ImageProcessing
 			Region rgn = new Region();
 			rgn.MakeEmpty();
 
-			int	ptrFirstPixel;
+			long	ptrFirstPixel;
 			byte *pRow;
 			int x, y, remainder;
 			Rectangle oRect = new Rectangle(0, 0, 1, 1);
@@ -913,7 +913,7 @@ namespace Brirero.ImageProcessing
 				new Rectangle(0, 0, objBitmap.Width, objBitmap.Height), 
 				ImageLockMode.ReadOnly, PixelFormat.Format1bppIndexed);
 
-			ptrFirstPixel = objBitmapData.Scan0.ToInt32();
+			ptrFirstPixel = objBitmapData.Scan0.ToInt64();
 			for (y = 0; y < objBitmapData.Height; y++)
 			{
 				pRow = (byte *)((byte *)ptrFirstPixel + y * objBitmapData.Stride);
@@ -968,7 +968,7 @@ namespace Brirero.ImageProcessing
 				new Rectangle(0, 0, image.Width, image.Height), 
 				ImageLockMode.WriteOnly, PixelFormat.Format1bppIndexed);
 
-			int startAddress = bitmapData.Scan0.ToInt32();
+			long startAddress = bitmapData.Scan0.ToInt64();
 			byte *pRow;
 			int x, y, remainder;
 
@@ -1010,7 +1010,7 @@ namespace Brirero.ImageProcessing
 			BitmapData maskData = oBitmap.LockBits(oRect, ImageLockMode.ReadOnly, 
 				oBitmap.PixelFormat);
 
-			int	ptrFirstPixel = maskData.Scan0.ToInt32();
+			long	ptrFirstPixel = maskData.Scan0.ToInt64();
 			byte *pRow;
 
 			int x, y, remainder;

@@ -302,6 +302,31 @@ namespace Brirero.ImageProcessing
                 source3.UnlockBits(sd3);
                 destination.UnlockBits(destinationData);
             }
+
+            /// <summary>
+            /// Merges three 8-bit planes into the red, green and blue channels of a 24-bit image.
+            /// Without GammaCorrection the plane values are linear and are gamma encoded, the
+            /// reverse of Extract.
+            /// </summary>
+            public unsafe void Apply(BitmapData source1Data, BitmapData source2Data, BitmapData source3Data, BitmapData destinationData)
+            {
+                BitmapData[] sources = { source1Data, source2Data, source3Data };
+                for (int y = 0; y < destinationData.Height; y++)
+                {
+                    byte* destination = (byte*)destinationData.Scan0.ToPointer() + y * destinationData.Stride;
+                    for (int x = 0; x < destinationData.Width; x++)
+                    {
+                        for (int c = 0; c < 3; c++)
+                        {
+                            byte value = *((byte*)sources[c].Scan0.ToPointer() + y * sources[c].Stride + x);
+                            // In memory a 24bpp pixel is stored blue, green, red.
+                            destination[2 - c] = gammaCorrection ? value
+                                : (byte)Image.ToByte(255.0 * ColorUtil.GammaCorrection(value / 255.0));
+                        }
+                        destination += 3;
+                    }
+                }
+            }
         }
 
         /// <summary>

@@ -185,7 +185,7 @@ namespace Brirero.ImageProcessing
 			Rectangle rectangle = new Rectangle(0, 0, oBitmap.Width, oBitmap.Height);
 			BitmapData bitmapData = oBitmap.LockBits(rectangle, ImageLockMode.WriteOnly, oBitmap.PixelFormat); 
 
-			int pixel0 = bitmapData.Scan0.ToInt32();
+			long pixel0 = bitmapData.Scan0.ToInt64();
 			byte* pixel;
 
 			// The loop rebuilds the row pointer from the stride on every line, so the padding
@@ -314,11 +314,11 @@ namespace Brirero.ImageProcessing
 
 				BitmapData maskData = oMask.LockBits(rectangle,
 					ImageLockMode.ReadWrite, PixelFormat.Format1bppIndexed); 
-				int pMask = maskData.Scan0.ToInt32();
+				long pMask = maskData.Scan0.ToInt64();
 
 				BitmapData bitmapData = oBitmap.LockBits(rectangle,
 					ImageLockMode.ReadOnly, oBitmap.PixelFormat); 
-				int pSource = bitmapData.Scan0.ToInt32();
+				long pSource = bitmapData.Scan0.ToInt64();
 
 
 				byte* pCurrentMask  = (byte*)pMask;
@@ -477,7 +477,7 @@ namespace Brirero.ImageProcessing
 			BitmapData bitmapData = oBitmap.LockBits(rectangle,
 				ImageLockMode.ReadOnly, oBitmap.PixelFormat); 
 
-			int pixel0 = bitmapData.Scan0.ToInt32();
+			long pixel0 = bitmapData.Scan0.ToInt64();
 			byte* pixel;
 
 			int n = 0;
@@ -522,7 +522,7 @@ namespace Brirero.ImageProcessing
 						new Rectangle(0, 0, oMask.Width, oMask.Height),
 						ImageLockMode.ReadOnly, PixelFormat.Format8bppIndexed);
 
-					int pSource = bitmapData.Scan0.ToInt32();
+					long pSource = bitmapData.Scan0.ToInt64();
 
 					byte* pCurrentLine;
 
@@ -560,7 +560,7 @@ namespace Brirero.ImageProcessing
 						new Rectangle(0, 0, oMask.Width, oMask.Height),
 						ImageLockMode.ReadOnly, PixelFormat.Format16bppGrayScale);
 
-					pSource = bitmapData.Scan0.ToInt32();
+					pSource = bitmapData.Scan0.ToInt64();
 
 					short* pCurrentLineS;
 

@@ -3,7 +3,6 @@ using System.Drawing;
 using System.Drawing.Imaging;
 using System.Collections;
 
-using Brirero.Common;
 
 namespace Brirero.ImageProcessing
 {

@@ -116,8 +116,8 @@ namespace Brirero.ImageProcessing
             {
                 // Scan0 is taken as a 32-bit integer, so the pointer arithmetic below assumes
                 // addresses fit in an int.
-                int pSource = sourceData.Scan0.ToInt32();
-                int pDestination = destinationData.Scan0.ToInt32();
+                long pSource = sourceData.Scan0.ToInt64();
+                long pDestination = destinationData.Scan0.ToInt64();
 
                 // Offset of the window centre, e.g. (1,1) for 3x3 and (2,1) for 5x3.
                 Point point0 = new Point((windowSize.Width-1)/2, ((windowSize.Height-1)/2));

@@ -287,6 +287,54 @@ namespace Brirero.ImageProcessing
             return m;
         }
         /// <summary>
+        /// For each channel, the minimum and maximum pixel values of the (restricted part of the)
+        /// image: [0] holds the minima and [1] the maxima, in R, G, B order for 24-bit images.
+        /// </summary>
+        /// <returns>Null when no pixel is treated or the pixel format is not handled.</returns>
+        public unsafe byte[][] Extrema()
+        {
+            if (region != null && rectangle.IsEmpty)
+            {
+                rectangle = Regions.GetBounds(image, region);
+            }
+            Rectangle rect = Util.LoopRectangle(rectangle, image);
+            int channels = image.PixelFormat == PixelFormat.Format24bppRgb ? 3
+                : (image.PixelFormat == PixelFormat.Format8bppIndexed ? 1 : 0);
+            if (channels == 0 || rect.Width <= 0 || rect.Height <= 0)
+            {
+                return null;
+            }
+            byte[][] extrema = new byte[][] { new byte[channels], new byte[channels] };
+            for (int c = 0; c < channels; c++)
+            {
+                extrema[0][c] = 255;
+            }
+            bool found = false;
+            BitmapData sourceData = image.LockBits(new Rectangle(0, 0, image.Width, image.Height), ImageLockMode.ReadOnly, image.PixelFormat);
+            byte* imagepter = (byte*)sourceData.Scan0.ToPointer();
+            for (int y = rect.Top; y < rect.Bottom; y++)
+            {
+                byte* x = imagepter + y * sourceData.Stride + rect.Left * channels;
+                for (int x2 = rect.Left; x2 < rect.Right; x2++, x += channels)
+                {
+                    if (region != null && !region.IsVisible(x2, y))
+                    {
+                        continue;
+                    }
+                    found = true;
+                    for (int c = 0; c < channels; c++)
+                    {
+                        // A 24bpp pixel is stored blue, green, red.
+                        byte v = x[channels - 1 - c];
+                        if (v < extrema[0][c]) extrema[0][c] = v;
+                        if (v > extrema[1][c]) extrema[1][c] = v;
+                    }
+                }
+            }
+            image.UnlockBits(sourceData);
+            return found ? extrema : null;
+        }
+        /// <summary>
         /// Calculates the variance.
         /// </summary>
         /// <param name="mean">The mean.</param>
