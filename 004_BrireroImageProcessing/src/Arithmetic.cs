@@ -672,7 +672,7 @@ namespace Brirero.ImageProcessing
                                         // A zero divisor byte writes 1 into that channel instead
                                         // of dividing.
                                         if (image2[j] > 0)
-                                            image1[j] = (int)Math.Round((double)s[0] * image1[j] / image2[j]);
+                                            image1[j] = Image.ToByte((double)image1[j] * 255.0 * s[j] / image2[j]);
                                         else
                                             image1[j] = 1;
                                     }
@@ -867,9 +867,9 @@ namespace Brirero.ImageProcessing
                                     Image24.GetPixel(q1, image1);
                                     Image24.GetPixel(q2, image2);
 
-                                    image1[0] = (int)Math.Round(s[0] * image2[0]);
-                                    image1[1] = (int)Math.Round(s[1] * image2[1]);
-                                    image1[2] = (int)Math.Round(s[2] * image2[2]);
+                                    image1[0] = Image.ToByte(s[0] * image1[0] * image2[0] / 255.0);
+                                    image1[1] = Image.ToByte(s[1] * image1[1] * image2[1] / 255.0);
+                                    image1[2] = Image.ToByte(s[2] * image1[2] * image2[2] / 255.0);
 
                                     Image24.SetPixel(q1, image1);
                                     q1+=3;
@@ -886,7 +886,7 @@ namespace Brirero.ImageProcessing
                             byte *q2 = p2 + offset;
                             for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                             {
-                                *q1 = Image.ToByte(Math.Round(*q1 * scaleFactor[0] * 255.0 * *q2));
+                                *q1 = Image.ToByte(Math.Round(*q1 * scaleFactor[0] * *q2 / 255.0));
                                 q1++;
                                 q2++;
                             }
@@ -968,14 +968,14 @@ namespace Brirero.ImageProcessing
 
                 for (int i=0; i < offset.GetLength(0); i++)
                 {
-                    // The offset is the channel minimum in linear light.
-                    offset[i] = ColorUtil.InverseGammaCorrection(
+                    // The offset is minus the channel minimum in linear light, since Apply adds it.
+                    offset[i] = -ColorUtil.InverseGammaCorrection(
                         (double)extrema[0][i] / 255.0);
                     // The scale is 1 / (max - min) in linear light. For example, min 0.2 and max
                     // 0.7 give 2. If max equals min, the double division gives infinity and does
                     // not throw.
                     scaleFactor[i] = 1.0 / (ColorUtil.InverseGammaCorrection(
-                        (double)extrema[1][i] / 255.0) - offset[i]);
+                        (double)extrema[1][i] / 255.0) + offset[i]);
                 }
                 // Both arrays are replaced together, so Offset and ScaleFactor always describe the
                 // same channel count.
@@ -1018,14 +1018,14 @@ namespace Brirero.ImageProcessing
 
                 for (int i=0; i<offset.GetLength(0); i++)
                 {
-                    // The offset is the bin where the cumulative count reaches lowSum, divided by
-                    // 255 and linearised.
-                    offset[i] = ColorUtil.InverseGammaCorrection(
+                    // The offset is minus the bin where the cumulative count reaches lowSum,
+                    // divided by 255 and linearised, since Apply adds it.
+                    offset[i] = -ColorUtil.InverseGammaCorrection(
                         (double)Histogram.FindCumulativeSumIndex(histogram[i], lowSum) / 255.0);
                     // The scale spreads the span from the lowSum bin to the hiSum bin over 0..1.
                     // Equal bins give infinity.
                     scaleFactor[i] = 1.0 / (ColorUtil.InverseGammaCorrection(
-                        (double)Histogram.FindCumulativeSumIndex(histogram[i], hiSum) / 255.0) - offset[i]);
+                        (double)Histogram.FindCumulativeSumIndex(histogram[i], hiSum) / 255.0) + offset[i]);
 
                 }
 
@@ -1146,16 +1146,16 @@ namespace Brirero.ImageProcessing
                         }
                         break;
                     case PixelFormat.Format8bppIndexed:
-                        // The scale is multiplied by 255 once, outside the loop, and only the
-                        // first channel's values are used for 8-bit images.
-                        double scaleFactor = this.scaleFactor[0] * 255.0;
+                        // As off the gamma path of 24-bit images, the offset is multiplied by 255,
+                        // and only the first channel's values are used for 8-bit images.
+                        double scaleFactor = this.scaleFactor[0];
                         for (int y = actualRectangle.Top; y < actualRectangle.Bottom; y++)
                         {
                             int offset = y * stride + actualRectangle.Left;
                             byte *q = p + offset;
                             for (int x = actualRectangle.Left; x < actualRectangle.Right; x++)
                             {
-                                *q = Image.ToByte(Math.Round(*q * scaleFactor + this.offset[0]));
+                                *q = Image.ToByte(Math.Round(scaleFactor * (*q + this.offset[0] * 255.0)));
                                 q++;
                             }
                         }

@@ -70,6 +70,11 @@ namespace Brirero.ImageProcessing {
 			double[] anInvertedGammaCorrection = ColorUtil.GetInverseGammaLUT();
 			double[] a_Flutable = ColorUtil.GetCIEfLUT();
 
+			// Pixels outside the bounding mask are never visited, so the temp buffers start as
+			// copies and keep their labels and strengths when they are copied back.
+			Image.CopyData(aMaskImage, aTempImage);
+			Image.CopyData(aStrengthImage, aStrengthTempImage);
+
 			do {
 				aPixelsChanged = 0;
 				aPixelsUpdated=0;
@@ -868,8 +873,8 @@ namespace Brirero.ImageProcessing {
 					aInPixel[0] = *(aInput++);
 					ColorUtil.GammaRGBToRGB(aInPixel, aColor);
 					ColorUtil.sRGBToCIELab(aColor, aLabColor);
-					aLabColor[1] = (double) Math.Floor((aLabColor[1]+80)/fVoxelSize);
-					aLabColor[2] = (double) Math.Floor((aLabColor[2]+80)/fVoxelSize);
+					aLabColor[1] = Math.Min(m - 1, Math.Max(0, Math.Floor((aLabColor[1]+80)/fVoxelSize)));
+					aLabColor[2] = Math.Min(m - 1, Math.Max(0, Math.Floor((aLabColor[2]+80)/fVoxelSize)));
 					aHistogramMap[(int)aLabColor[1],(int)aLabColor[2]]++;
 				}
 			}

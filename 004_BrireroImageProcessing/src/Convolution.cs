@@ -492,13 +492,13 @@ namespace Brirero.ImageProcessing
                                             // right edges inside the bitmap.
                                             int jj = x + j;
                                             if (jj < r) jj = r;
-                                            if (jj > sourceData.Width - r) jj = sourceData.Width - r;
+                                            if (jj > sourceData.Width - 1 + r) jj = sourceData.Width - 1 + r;
                                             // Same clamping for the neighbour row, so rows above
                                             // the top and below the bottom are replaced by edge
                                             // rows.
                                             int ii = y + i;
                                             if (ii < r) ii =r;
-                                            if(ii> sourceData.Height-r)ii=sourceData.Height-r;
+                                            if(ii> sourceData.Height-1+r)ii=sourceData.Height-1+r;
 
                                             pixel = scanline + (ii-r) * sourceData.Stride + (jj-r) * 3;
                                             // Image24.GetPixel reads the pixel into rgb, which is
@@ -575,10 +575,10 @@ namespace Brirero.ImageProcessing
                                         {
                                             int jj = x + j;
                                             if (jj < r) jj = r;
-                                            if (jj > sourceData.Width - r) jj = sourceData.Width - r;
+                                            if (jj > sourceData.Width - 1 + r) jj = sourceData.Width - 1 + r;
                                             int ii = y + i;
                                             if (ii < r) ii = r;
-                                            if (ii > sourceData.Height - r) ii = sourceData.Height - r;
+                                            if (ii > sourceData.Height - 1 + r) ii = sourceData.Height - 1 + r;
 
                                             // One byte per pixel, so the column offset is not
                                             // multiplied.
@@ -591,12 +591,12 @@ namespace Brirero.ImageProcessing
                                 // with no gamma step.
                                 if (kernel.TakeAbsoluteValue)
                                 {
-                                    *newpixel = (byte)Math.Round(Math.Abs(gsum + kernel.Offset * 255.0));
+                                    *newpixel = Image.ToByte(Math.Abs(gsum + kernel.Offset * 255.0));
                                     newpixel += 1;
                                 }
                                 else
                                 {
-                                    *newpixel = (byte)Math.Round(gsum + kernel.Offset * 255.0);
+                                    *newpixel = Image.ToByte(gsum + kernel.Offset * 255.0);
                                     newpixel += 1;
                                 }
 

@@ -22,6 +22,12 @@ namespace Brirero.ImageProcessing
 			// source1Data will get the result.
 			public void ApplyInPlace(Bitmap source1, Bitmap source2)
 			{
+				Rectangle bounds = new Rectangle(0, 0, source1.Width, source1.Height);
+				BitmapData source1Data = source1.LockBits(bounds, ImageLockMode.ReadWrite, source1.PixelFormat);
+				BitmapData source2Data = source2.LockBits(bounds, ImageLockMode.ReadOnly, source2.PixelFormat);
+				ApplyInPlace(source1Data, source2Data);
+				source1.UnlockBits(source1Data);
+				source2.UnlockBits(source2Data);
 			}
 
             /// <summary>

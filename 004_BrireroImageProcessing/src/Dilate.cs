@@ -109,14 +109,19 @@ namespace Brirero.ImageProcessing
                         case PixelFormat.Format8bppIndexed:
 							for (y=rect.Top; y<rect.Bottom; y++)
 								for (x=rect.Left; x<rect.Right; x++)
-									Image8.SetPixel(destinationBase, stride, x, y, Image8.NeighbourhoodMaximum(sourceBase, stride, x, y, se, sourceData.Width, sourceData.Height));
+									Image8.SetPixel(destinationBase, stride, x, y, System.Math.Max(Image8.GetPixel(sourceBase, stride, x, y), Image8.NeighbourhoodMaximum(sourceBase, stride, x, y, se, sourceData.Width, sourceData.Height)));
 						break;
                         case PixelFormat.Format24bppRgb:
 							int[] p = new int[3];
+							int[] centre = new int[3];
 							for (y=rect.Top; y<rect.Bottom; y++)
 								for (x=rect.Left; x<rect.Right; x++)
 								{
 									Image24.NeighbourhoodMaximum(sourceBase, stride, x, y, se, sourceData.Width, sourceData.Height, p);
+									// The structuring element leaves out the centre, which belongs to the neighbourhood.
+									Image24.GetPixel(sourceBase, stride, x, y, centre);
+									for (int k = 0; k < 3; k++)
+										p[k] = System.Math.Max(p[k], centre[k]);
 									Image24.SetPixel(destinationBase, stride, x, y, p);
 								}
 						break;

@@ -25,7 +25,9 @@ namespace Brirero.ImageProcessing
 			// Only 1bpp and 8bpp indexed formats get the palette; other formats keep the default
 			// map of the new bitmap.
 			CopyColorMap(src, dst);
-			dst.SetResolution(src.HorizontalResolution, src.VerticalResolution);
+			// Under Mono a new bitmap has 0 dpi, which SetResolution refuses.
+			if (src.HorizontalResolution > 0 && src.VerticalResolution > 0)
+				dst.SetResolution(src.HorizontalResolution, src.VerticalResolution);
 
 			return dst;
 		}

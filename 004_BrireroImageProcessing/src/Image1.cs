@@ -263,9 +263,8 @@ namespace Brirero.ImageProcessing
 				}
 			}
 
-			// The edge passes only run when oRect starts at the top; the bottom row and the left
-			// and right columns are therefore never scanned for a rectangle that starts below row
-			// 0.
+			// Each image edge that oRect reaches is scanned: the top row here, then the bottom row
+			// and the left and right columns.
 			if (oRect.Top == 0)
 			{
 				for (x = xMin; x < xMax; x++)
@@ -309,6 +308,8 @@ namespace Brirero.ImageProcessing
 						}
 					}
 				}
+
+			}
 
 				if (oRect.Bottom == maskData.Height)
 				{
@@ -386,7 +387,6 @@ namespace Brirero.ImageProcessing
 						}
 					}
 				}
-			}
 
 			return (Point[])borderPts.ToArray(typeof(Point));
 		}
@@ -480,6 +480,8 @@ namespace Brirero.ImageProcessing
 					borderPts.Add(oPt);
 				}
 
+			}
+
 				if (oRect.Bottom == maskData.Height)
 				{
 					for (x = xMin; x < xMax; x++)
@@ -528,7 +530,6 @@ namespace Brirero.ImageProcessing
 						}
 					}
 				}
-			}
 			return (Point[])borderPts.ToArray(typeof(Point));
 		}
 

@@ -87,7 +87,10 @@ namespace Brirero.ImageProcessing
                 lineCount = 0;
                 nrPixel = 0;
                 nrIterations++;
-                changedPts = null;
+                // The pixels to test are the mask's border points inside the area that changed
+                // in the previous pass (the whole image in the first).
+                changedPts = new ArrayList();
+                changedPts.Add(Image1.GetBorderPoints(maskData, loopBounds));
 
                 // Reset the rectangles before each loop
                 loopBounds.Height = 0;

@@ -158,10 +158,10 @@ namespace Brirero.ImageProcessing
                                         fj = y + yn;
 
                                         if(i < point0.X) i = point0.X;
-                                        if(i > sourceData.Width - point0.X) i = sourceData.Width - point0.X;
+                                        if(i > sourceData.Width - 1 + point0.X) i = sourceData.Width - 1 + point0.X;
 
                                         if(fj < point0.Y) fj = point0.Y ;
-                                        if(fj > sourceData.Height - point0.Y) fj = sourceData.Height - point0.Y ;
+                                        if(fj > sourceData.Height - 1 + point0.Y) fj = sourceData.Height - 1 + point0.Y ;
 
 
                                         pCurrentSource = (byte*)(pSource +
@@ -210,10 +210,10 @@ namespace Brirero.ImageProcessing
                                         fj = y + yn;
 
                                         if(i < point0.X) i = point0.X;
-                                        if(i > sourceData.Width - point0.X) i = sourceData.Width - point0.X;
+                                        if(i > sourceData.Width - 1 + point0.X) i = sourceData.Width - 1 + point0.X;
 
                                         if(fj < point0.Y) fj = point0.Y ;
-                                        if(fj > sourceData.Height - point0.Y) fj = sourceData.Height - point0.Y ;
+                                        if(fj > sourceData.Height - 1 + point0.Y) fj = sourceData.Height - 1 + point0.Y ;
 
 
                                         pCurrentSource = (byte*)(pSource +

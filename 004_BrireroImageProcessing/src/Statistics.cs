@@ -522,11 +522,16 @@ namespace Brirero.ImageProcessing
                 chord[i] = this.Profile(Point.Round(pts[i]), Point.Round(pts[i + 1]));
                 count += chord[i][0].Length;
             }
-            int[][] prof = new int[3][] { new int[count], new int[count], new int[count] };
+            // One array per channel: three for 24-bit images, one for 8-bit images.
+            int[][] prof = new int[image.PixelFormat == PixelFormat.Format8bppIndexed ? 1 : 3][];
+            for (int j = 0; j < prof.Length; j++)
+            {
+                prof[j] = new int[count];
+            }
             int i0 = 0;
             for (int i = 0; i < pts.Length - 1; i++)
             {
-                for (int j = 0; j < 3; j++)
+                for (int j = 0; j < prof.Length; j++)
                 {
                     Array.Copy(chord[i][j], 0, prof[j], i0, chord[i][j].Length);
                 }

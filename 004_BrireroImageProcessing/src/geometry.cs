@@ -236,8 +236,10 @@ namespace Brirero.ImageProcessing
             {
                 Bitmap dest = new Bitmap(size.Width, size.Height, source.PixelFormat);
                 // Resolution is scaled by the size ratio so the physical print size stays the
-                // same. For example, 96 dpi at 200 px resized to 100 px becomes 48 dpi.
-                dest.SetResolution((source.HorizontalResolution * size.Width) / source.Width, (source.VerticalResolution * size.Height) / source.Height);
+                // same. For example, 96 dpi at 200 px resized to 100 px becomes 48 dpi. Under Mono
+                // a new bitmap has 0 dpi, which SetResolution refuses, so it is left as it is.
+                if (source.HorizontalResolution > 0 && source.VerticalResolution > 0)
+                    dest.SetResolution((source.HorizontalResolution * size.Width) / source.Width, (source.VerticalResolution * size.Height) / source.Height);
                 Image.CopyColorMap(source, dest);
                 Apply(source, dest);
                 return dest;

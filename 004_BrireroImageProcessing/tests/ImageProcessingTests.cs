@@ -1,0 +1,470 @@
+using System;
+using System.Drawing;
+using System.Drawing.Drawing2D;
+using System.Drawing.Imaging;
+using Brirero.ImageProcessing;
+using Xunit;
+using Img = Brirero.ImageProcessing.Image;
+
+/// <summary>Small bitmaps for the tests; Mono gives a new bitmap 0 dpi, which the library copies.</summary>
+static class Bitmaps
+{
+    public static Bitmap New(int w, int h, PixelFormat format)
+    {
+        Bitmap b = new Bitmap(w, h, format);
+        b.SetResolution(96, 96);
+        if (format == PixelFormat.Format8bppIndexed)
+            Image8.SetColorMap(b, Image8.ColorMapType.GrayLinear);
+        return b;
+    }
+
+    public static Bitmap Rgb(int w, int h, int r, int g, int b)
+    {
+        Bitmap bmp = New(w, h, PixelFormat.Format24bppRgb);
+        Image24.Fill(bmp, new int[] { r, g, b });
+        return bmp;
+    }
+
+    public static Bitmap Gray(int w, int h, byte v)
+    {
+        Bitmap bmp = New(w, h, PixelFormat.Format8bppIndexed);
+        Image8.Fill(bmp, v);
+        return bmp;
+    }
+
+    public static Bitmap Mask(int w, int h, Rectangle on)
+    {
+        Bitmap bmp = New(w, h, PixelFormat.Format1bppIndexed);
+        Image1.Fill(bmp, false);
+        Image1.Fill(bmp, new Region(on));
+        return bmp;
+    }
+
+    public static int[] Rgb(Bitmap b, int x, int y)
+    {
+        int[] p = new int[3];
+        Image24.GetPixel(b, x, y, p);
+        return p;
+    }
+
+    public static bool Bit(Bitmap b, int x, int y)
+    {
+        BitmapData d = b.LockBits(new Rectangle(0, 0, b.Width, b.Height), ImageLockMode.ReadOnly, PixelFormat.Format1bppIndexed);
+        bool v = Image1.GetPixel(d, x, y);
+        b.UnlockBits(d);
+        return v;
+    }
+
+    public static void SetBit(Bitmap b, int x, int y, bool on)
+    {
+        BitmapData d = b.LockBits(new Rectangle(0, 0, b.Width, b.Height), ImageLockMode.ReadWrite, PixelFormat.Format1bppIndexed);
+        Image1.SetPixel(d, x, y, on);
+        b.UnlockBits(d);
+    }
+}
+
+public class PixelTests
+{
+    [Fact] // I1
+    public void FillCountCopyCropAndResize()
+    {
+        Bitmap gray = Bitmaps.Gray(10, 8, 7);
+        Image8.SetPixel(gray, 9, 7, 200);
+        Assert.Equal(79, Image8.CountPixels(gray, 7));
+        Bitmap copy = Img.Copy(gray);
+        Assert.Equal(200, Image8.GetPixel(copy, 9, 7));
+        Bitmap crop = Img.Crop(copy, new Rectangle(5, 4, 5, 4));
+        Assert.Equal(new Size(5, 4), crop.Size);
+        Assert.Equal(200, Image8.GetPixel(crop, 4, 3));
+        Assert.Equal(new Size(20, 16), Img.Resize(Bitmaps.Rgb(10, 8, 1, 2, 3), new Size(20, 16)).Size);
+
+        Bitmap mask = Bitmaps.Mask(40, 30, new Rectangle(2, 3, 10, 5));
+        Assert.Equal(50, Image1.CountPixels(mask));
+        Assert.Equal(new Rectangle(2, 3, 10, 5), Image1.GetBounds(mask));
+    }
+
+    [Fact] // I1
+    public void LinearPlanesRoundTrip()
+    {
+        Bitmap rgb = Bitmaps.Rgb(4, 4, 200, 100, 50);
+        double[][,] planes = Img.ToArray(rgb, 1);
+        Assert.Equal(3, planes.Length);
+        Assert.Equal(ColorUtil.InverseGammaCorrection(200 / 255.0), planes[0][1, 1], 6);
+        Assert.Equal(new[] { 200, 100, 50 }, Bitmaps.Rgb(Img.FromArray(planes), 2, 2));
+    }
+
+    [Fact] // I1: palettes
+    public void GammaCorrectedPaletteEncodesLinearSteps()
+    {
+        Bitmap gray = Bitmaps.Gray(2, 2, 0);
+        Image8.SetColorMap(gray, Image8.ColorMapType.GrayGammaCorrected);
+        Assert.Equal((int)Math.Round(255 * ColorUtil.GammaCorrection(128 / 256.0)), gray.Palette.Entries[128].R);
+    }
+}
+
+public class ChannelTests
+{
+    [Fact] // I2
+    public void ExtractAndMergeRoundTrip()
+    {
+        Bitmap rgb = Bitmaps.Rgb(5, 5, 200, 100, 50);
+        Image24.Extract extract = new Image24.Extract();
+        extract.GammaCorrection = false;
+        Bitmap[] planes = new Bitmap[3];
+        for (int c = 0; c < 3; c++)
+        {
+            extract.Color = c;
+            planes[c] = extract.Apply(rgb);
+        }
+        Assert.Equal(ColorUtil.InverseGammaCorrection(200 / 255.0) * 255, Image8.GetPixel(planes[0], 1, 1), 0);
+        Bitmap merged = new Image24.Merge().Apply(planes[0], planes[1], planes[2]);
+        int[] p = Bitmaps.Rgb(merged, 3, 3);
+        Assert.InRange(p[0], 199, 201);
+        Assert.InRange(p[1], 98, 102);
+        Assert.InRange(p[2], 47, 53);
+    }
+
+    [Fact] // I2
+    public void LightnessOfWhiteIsFull()
+    {
+        Bitmap white = Bitmaps.Rgb(3, 3, 255, 255, 255);
+        Assert.Equal(255, Image8.GetPixel(new Image24.Lightness().Apply(white), 1, 1));
+    }
+}
+
+public class MorphologyTests
+{
+    [Fact] // I3
+    public void BinaryErodeShrinksASquare()
+    {
+        Bitmap mask = Bitmaps.Mask(12, 12, new Rectangle(2, 2, 6, 6));
+        Bitmap eroded = new Morphology.Filter(Morphology.ElementaryType.Erode, 3, Morphology.StructuringElementType.Flat, 1).Apply(mask);
+        Assert.Equal(16, Image1.CountPixels(eroded));
+    }
+
+    [Fact] // slip: the centre pixel belongs to the neighbourhood in 8 and 24 bits
+    public void GrayAndColourErodeAndDilateIncludeTheCentre()
+    {
+        Bitmap gray = Bitmaps.Gray(7, 7, 200);
+        Image8.SetPixel(gray, 3, 3, 10);
+        Bitmap eroded = new Morphology.Filter(Morphology.ElementaryType.Erode, 3, Morphology.StructuringElementType.Flat, 1).Apply(gray);
+        Assert.Equal(10, Image8.GetPixel(eroded, 3, 3));
+        Image8.Fill(gray, 10);
+        Image8.SetPixel(gray, 3, 3, 200);
+        Bitmap dilated = new Morphology.Filter(Morphology.ElementaryType.Dilate, 3, Morphology.StructuringElementType.Flat, 1).Apply(gray);
+        Assert.Equal(200, Image8.GetPixel(dilated, 3, 3));
+
+        Bitmap rgb = Bitmaps.Rgb(7, 7, 200, 200, 200);
+        Image24.Fill(rgb, new int[] { 200, 200, 200 });
+        rgb.SetPixel(3, 3, Color.FromArgb(10, 20, 30));
+        Bitmap erodedRgb = new Morphology.Filter(Morphology.ElementaryType.Erode, 3, Morphology.StructuringElementType.Flat, 1).Apply(rgb);
+        Assert.Equal(new[] { 10, 20, 30 }, Bitmaps.Rgb(erodedRgb, 3, 3));
+    }
+
+    [Fact] // slip: the Bitmap overloads did nothing
+    public void ReconstructAndDeconstructInPlace()
+    {
+        Bitmap region = Bitmaps.Mask(20, 10, new Rectangle(2, 2, 10, 5));
+        Bitmap marker = Bitmaps.Mask(20, 10, new Rectangle(4, 3, 1, 1));
+        new Morphology.Reconstruct().ApplyInPlace(marker, region);
+        Assert.Equal(50, Image1.CountPixels(marker));
+
+        Bitmap full = Bitmaps.Mask(20, 10, new Rectangle(2, 2, 10, 5));
+        Bitmap keep = Bitmaps.Mask(20, 10, new Rectangle(0, 0, 0, 0));
+        Bitmaps.SetBit(keep, 15, 5, true);
+        new Morphology.Deconstruct().ApplyInPlace(full, keep);
+        Assert.True(Image1.CountPixels(full) < 50);
+    }
+}
+
+public class ArithmeticTests
+{
+    [Fact] // I4
+    public void AddAndSubtractInLinearLight()
+    {
+        Bitmap a = Bitmaps.Rgb(3, 3, 128, 128, 128);
+        // The default scale 0.5 averages the two images in linear light.
+        Bitmap sum = new Arithmetic.Add().Apply(a, Bitmaps.Rgb(3, 3, 0, 0, 0));
+        int expected = (int)Math.Round(255 * ColorUtil.GammaCorrection(0.5 * ColorUtil.InverseGammaCorrection(128 / 255.0)));
+        Assert.InRange(Bitmaps.Rgb(sum, 1, 1)[0], expected - 1, expected + 1);
+        Arithmetic.Subtract subtract = new Arithmetic.Subtract();
+        subtract.Offset = new double[] { 0 };
+        Bitmap diff = subtract.Apply(a, a);
+        Assert.Equal(new[] { 0, 0, 0 }, Bitmaps.Rgb(diff, 1, 1));
+    }
+
+    [Fact] // slips: Multiply and Divide without gamma
+    public void MultiplyAndDivideBytes()
+    {
+        Arithmetic.Multiply multiply = new Arithmetic.Multiply();
+        multiply.GammaCorrection = false;
+        Assert.Equal(new[] { 5, 20, 30 }, Bitmaps.Rgb(multiply.Apply(Bitmaps.Rgb(2, 2, 10, 20, 30), Bitmaps.Rgb(2, 2, 128, 255, 255)), 0, 0));
+        Assert.Equal(39, Image8.GetPixel(multiply.Apply(Bitmaps.Gray(2, 2, 100), Bitmaps.Gray(2, 2, 100)), 0, 0));
+
+        Arithmetic.Divide divide = new Arithmetic.Divide();
+        divide.GammaCorrection = false;
+        divide.ScaleFactor = new double[] { 1, 0.5, 1 };
+        Assert.Equal(new[] { 128, 64, 255 }, Bitmaps.Rgb(divide.Apply(Bitmaps.Rgb(2, 2, 100, 100, 100), Bitmaps.Rgb(2, 2, 200, 200, 50)), 0, 0));
+        Assert.Equal(128, Image8.GetPixel(divide.Apply(Bitmaps.Gray(2, 2, 100), Bitmaps.Gray(2, 2, 200)), 0, 0));
+    }
+
+    [Fact] // slips: Scale defaults and automatic offset
+    public void ScaleDefaultsAndAutoStretch()
+    {
+        Bitmap gray = Bitmaps.Gray(4, 1, 10);
+        Image8.SetPixel(gray, 3, 0, 40);
+        Bitmap same = new Arithmetic.Scale().Apply(gray);
+        Assert.Equal(10, Image8.GetPixel(same, 0, 0));
+        Assert.Equal(40, Image8.GetPixel(same, 3, 0));
+
+        Bitmap rgb = Bitmaps.Rgb(4, 1, 50, 50, 50);
+        rgb.SetPixel(3, 0, Color.FromArgb(150, 150, 150));
+        Arithmetic.Scale scale = new Arithmetic.Scale();
+        scale.DetermineAutoOffsetAndScale(rgb);
+        Bitmap stretched = scale.Apply(rgb);
+        Assert.Equal(new[] { 0, 0, 0 }, Bitmaps.Rgb(stretched, 0, 0));
+        Assert.Equal(new[] { 255, 255, 255 }, Bitmaps.Rgb(stretched, 3, 0));
+    }
+}
+
+public class SetTests
+{
+    [Fact] // I5
+    public void MaskSetOperations()
+    {
+        Bitmap a = Bitmaps.Mask(10, 10, new Rectangle(0, 0, 6, 10));
+        Bitmap b = Bitmaps.Mask(10, 10, new Rectangle(4, 0, 6, 10));
+        Assert.Equal(20, Image1.CountPixels(new Set.Intersect().Apply(a, b)));
+        Assert.Equal(100, Image1.CountPixels(new Set.Union().Apply(a, b)));
+        Assert.Equal(80, Image1.CountPixels(new Set.Xor().Apply(a, b)));
+        Assert.Equal(40, Image1.CountPixels(new Set.Exclude().Apply(a, b)));
+        Assert.Equal(40, Image1.CountPixels(new Set.Complement().Apply(a)));
+    }
+
+    [Fact] // I5: 24-bit complement in linear light
+    public void ColourComplement()
+    {
+        Assert.Equal(new[] { 0, 255, 255 }, Bitmaps.Rgb(new Set.Complement().Apply(Bitmaps.Rgb(2, 2, 255, 0, 0)), 0, 0));
+    }
+}
+
+public class FilterTests
+{
+    static Convolution.Kernel Identity()
+    {
+        Convolution.Kernel k = new Convolution.Kernel();
+        k.Matrix = new double[3, 3];
+        k.Matrix[1, 1] = 1;
+        return k;
+    }
+
+    [Fact] // I6 and slip: the clamp reaches the last column and row
+    public void ConvolutionKeepsTheLastColumn()
+    {
+        Bitmap gray = Bitmaps.Gray(5, 5, 10);
+        for (int y = 0; y < 5; y++)
+            Image8.SetPixel(gray, 4, y, 250);
+        Image8.SetPixel(gray, 0, 4, 90);
+        Bitmap same = new Convolution.Filter(Identity()).Apply(gray);
+        Assert.Equal(250, Image8.GetPixel(same, 4, 2));
+        Assert.Equal(90, Image8.GetPixel(same, 0, 4));
+
+        Bitmap rgb = Bitmaps.Rgb(5, 5, 10, 10, 10);
+        rgb.SetPixel(4, 4, Color.FromArgb(250, 0, 0));
+        Assert.Equal(new[] { 250, 0, 0 }, Bitmaps.Rgb(new Convolution.Filter(Identity()).Apply(rgb), 4, 4));
+    }
+
+    [Fact] // slip: 8-bit results are clamped, not wrapped
+    public void NegativeGrayConvolutionClampsToZero()
+    {
+        Convolution.Kernel k = Identity();
+        k.Matrix[1, 1] = -1;
+        Assert.Equal(0, Image8.GetPixel(new Convolution.Filter(k).Apply(Bitmaps.Gray(3, 3, 10)), 1, 1));
+    }
+
+    [Fact] // I6
+    public void BlurAveragesAndMedianKeepsEdges()
+    {
+        Bitmap gray = Bitmaps.Gray(5, 5, 0);
+        Image8.SetPixel(gray, 2, 2, 90);
+        Assert.Equal(10, Image8.GetPixel(new Convolution.Filter(3, Convolution.KernelType.Blur).Apply(gray), 2, 2));
+
+        Bitmap rgb = Bitmaps.Rgb(5, 5, 0, 0, 0);
+        for (int y = 0; y < 5; y++)
+            rgb.SetPixel(4, y, Color.FromArgb(255, 255, 255));
+        rgb.SetPixel(1, 1, Color.FromArgb(255, 255, 255));
+        Bitmap median = NonLinear.Median(rgb, new Size(3, 3));
+        Assert.Equal(new[] { 255, 255, 255 }, Bitmaps.Rgb(median, 4, 2));
+        Assert.Equal(new[] { 0, 0, 0 }, Bitmaps.Rgb(median, 1, 1));
+    }
+
+    [Fact] // I6: LUT and polynomial colour correction
+    public void PolynomialTransformWithIdentityKeepsColours()
+    {
+        double[,] lut = new double[3, 256];
+        for (int c = 0; c < 3; c++)
+            for (int i = 0; i < 256; i++)
+                lut[c, i] = ColorUtil.InverseGammaCorrection(i / 255.0);
+        double[,] transform = { { 1, 0, 0 }, { 0, 1, 0 }, { 0, 0, 0.5 } };
+        int[] p = Bitmaps.Rgb(new NonLinear.PolynomialTransform(lut, transform).Apply(Bitmaps.Rgb(2, 2, 200, 100, 255)), 0, 0);
+        Assert.InRange(p[0], 199, 201);
+        Assert.InRange(p[1], 99, 101);
+        Assert.InRange(p[2], 185, 188);
+    }
+}
+
+public class StatisticsTests
+{
+    [Fact] // I7
+    public void MeanExtremaAndHistogram()
+    {
+        Bitmap rgb = Bitmaps.Rgb(4, 4, 10, 20, 30);
+        rgb.SetPixel(3, 3, Color.FromArgb(250, 0, 90));
+        Assert.Equal(10, Statistics.Mean(rgb, new Rectangle(0, 0, 2, 2))[0]);
+        byte[][] extrema = Statistics.Extrema(rgb);
+        Assert.Equal(new byte[] { 10, 0, 30 }, extrema[0]);
+        Assert.Equal(new byte[] { 250, 20, 90 }, extrema[1]);
+        Statistics regionStats = new Statistics(rgb);
+        regionStats.Region = new Region(new Rectangle(0, 0, 2, 2));
+        Assert.Equal(new byte[] { 10, 20, 30 }, regionStats.Extrema()[1]);
+        int[][] histogram = Statistics.Histogram(rgb);
+        Assert.Equal(15, histogram[0][10]);
+        Assert.Equal(20, Histogram.FindCumulativeSumIndex(histogram[1], 2));
+
+        Bitmap gray = Bitmaps.Gray(3, 3, 5);
+        Assert.Equal(new byte[] { 5 }, Statistics.Extrema(gray)[0]);
+    }
+
+    [Fact] // slip: profiles of 8-bit images have one channel
+    public void ProfileAlongPointsOnGrayImage()
+    {
+        Bitmap gray = Bitmaps.Gray(6, 6, 5);
+        int[][] profile = Statistics.Profile(gray, new PointF[] { new PointF(0, 0), new PointF(5, 0), new PointF(5, 5) });
+        Assert.Single(profile);
+        Assert.All(profile[0], v => Assert.Equal(5, v));
+    }
+}
+
+public class SegmentationTests
+{
+    [Fact] // I8
+    public void ThresholdSelectsTheRange()
+    {
+        Bitmap gray = Bitmaps.Gray(4, 4, 50);
+        Image8.SetPixel(gray, 1, 1, 200);
+        Segment.Threshold threshold = new Segment.Threshold();
+        threshold.LowPixelValue = new int[] { 100 };
+        Bitmap mask = threshold.Apply(gray);
+        Assert.True(Bitmaps.Bit(mask, 1, 1));
+        Assert.Equal(1, Image1.CountPixels(mask));
+    }
+
+    [Fact] // I8 and slip: growing reaches the border rows and columns
+    public void GrowRegionFillsTheWholeUniformImage()
+    {
+        Bitmap rgb = Bitmaps.Rgb(10, 10, 120, 60, 30);
+        Segment.GrowRegion grow = new Segment.GrowRegion();
+        grow.GrowMode = Segment.GrowRegion.GrowModeType.Seeds;
+        grow.Seeds = new PointF[] { new PointF(5, 5) };
+        grow.Threshold = 5;
+        Bitmap mask = Bitmaps.New(10, 10, PixelFormat.Format1bppIndexed);
+        grow.Apply(rgb, mask);
+        Assert.Equal(100, Image1.CountPixels(mask));
+    }
+
+    [Fact] // I8 and slip: Shrink threw on its first pass
+    public void ShrinkRemovesTheSeedColourFromTheMask()
+    {
+        Bitmap rgb = Bitmaps.Rgb(12, 12, 0, 0, 255);
+        using (Graphics g = Graphics.FromImage(rgb))
+            g.FillRectangle(Brushes.Yellow, 4, 4, 4, 4);
+        Bitmap mask = Bitmaps.Mask(12, 12, new Rectangle(1, 1, 10, 10));
+        Assert.True(Masks.Shrink(rgb, mask, new PointF[] { new PointF(2, 2) }, 10, false, -1));
+        Assert.True(Bitmaps.Bit(mask, 5, 5));
+        Assert.False(Bitmaps.Bit(mask, 2, 2));
+        Assert.InRange(Image1.CountPixels(mask), 16, 20);
+    }
+}
+
+public class ClusteringTests
+{
+    [Fact] // I9 and slip: pixels outside the bounding mask keep their labels
+    public void GrowCutSpreadsLabelsInsideTheBoundingMask()
+    {
+        Bitmap rgb = Bitmaps.Rgb(10, 4, 200, 0, 0);
+        using (Graphics g = Graphics.FromImage(rgb))
+            g.FillRectangle(Brushes.Blue, 5, 0, 5, 4);
+        Bitmap labels = Bitmaps.Gray(10, 4, 0);
+        Bitmap strength = Bitmaps.Gray(10, 4, 0);
+        Image8.SetPixel(labels, 0, 1, 1);
+        Image8.SetPixel(strength, 0, 1, 255);
+        Image8.SetPixel(labels, 9, 1, 2);
+        Image8.SetPixel(strength, 9, 1, 255);
+        Image8.SetPixel(labels, 4, 3, 3);
+        Bitmap bounds = Bitmaps.Mask(10, 4, new Rectangle(0, 0, 10, 3));
+        Clustering.GrowCut(rgb, labels, strength, bounds, false, true, 100);
+        Assert.Equal(1, Image8.GetPixel(labels, 3, 2));
+        Assert.Equal(2, Image8.GetPixel(labels, 6, 0));
+        Assert.Equal(3, Image8.GetPixel(labels, 4, 3));
+    }
+
+    [Fact] // slip: saturated colours fall outside the a*b* table
+    public void DensityMapTakesSaturatedColours()
+    {
+        Bitmap rgb = Bitmaps.Rgb(2, 1, 0, 255, 0);
+        rgb.SetPixel(1, 0, Color.FromArgb(0, 0, 255));
+        short[,] map = Clustering.CIEabDensityMap(rgb, 10, 0);
+        int total = 0;
+        foreach (short v in map)
+            total += v;
+        Assert.Equal(2, total);
+    }
+}
+
+public class ShadingTests
+{
+    [Fact] // I10
+    public void MorphologyModelFlattensTheBackground()
+    {
+        Bitmap rgb = Bitmaps.New(64, 64, PixelFormat.Format24bppRgb);
+        using (Graphics g = Graphics.FromImage(rgb))
+        using (LinearGradientBrush brush = new LinearGradientBrush(new Point(0, 0), new Point(64, 0), Color.FromArgb(120, 120, 120), Color.FromArgb(240, 240, 240)))
+            g.FillRectangle(brush, 0, 0, 64, 64);
+        ShadingCorrection.MorphologyAndModel correction = new ShadingCorrection.MorphologyAndModel();
+        correction.ObjectSize = 8;
+        correction.Model = ShadingCorrection.Model.Polynomial;
+        Bitmap flat = correction.Apply(rgb);
+        int left = Bitmaps.Rgb(flat, 8, 32)[1], right = Bitmaps.Rgb(flat, 56, 32)[1];
+        Assert.InRange(Math.Abs(left - right), 0, 12);
+    }
+}
+
+public class RegionTests
+{
+    [Fact] // I11
+    public void MaskRegionRoundTripAndContours()
+    {
+        Bitmap mask = Bitmaps.Mask(20, 20, new Rectangle(3, 4, 5, 6));
+        Region region = Image1.ToRegion(mask);
+        Assert.Equal(30, Regions.GetArea(Bitmaps.Rgb(20, 20, 0, 0, 0), region));
+        Bitmap back = Image1.FromRegion(region, 20, 20, Color.Red);
+        Assert.Equal(30, Image1.CountPixels(back));
+        Point[][] contours = Image1.GetObjectBorderPoints(mask);
+        Assert.Single(contours);
+        Assert.Contains(new Point(3, 4), contours[0]);
+
+        Bitmap labels = Bitmaps.Gray(20, 20, 0);
+        Image8.Fill(labels, new Region(new Rectangle(1, 1, 4, 4)), 7);
+        Assert.Equal(16, Image1.CountPixels(Image8.Extract(labels, 7)));
+    }
+
+    [Fact] // slip: border points at every edge the rectangle reaches
+    public void ExteriorBorderPointsOnTheBottomEdge()
+    {
+        Bitmap mask = Bitmaps.Mask(10, 10, new Rectangle(3, 8, 2, 1));
+        BitmapData d = mask.LockBits(new Rectangle(0, 0, 10, 10), ImageLockMode.ReadOnly, PixelFormat.Format1bppIndexed);
+        Point[] points = Image1.GetExteriorBorderPoints(d, new Rectangle(0, 5, 10, 5));
+        mask.UnlockBits(d);
+        Assert.Contains(new Point(3, 9), points);
+    }
+}
