@@ -432,15 +432,6 @@ Public Class PolygonPoints
                     pt1.X = pt2.X
                     pt1.Y = pt2.Y
                 Next
-                ' Vertices of segment
-                pt1 = CType(arrCopy(arrCopy.Count - 2), PointF)
-                pt2 = CType(arrCopy(arrCopy.Count - 1), PointF)
-                ' Length of segment
-                d = Sqrt((pt2.X - pt1.X) ^ 2 + (pt2.Y - pt1.Y) ^ 2)
-                ' Add last point of closing segment?
-                If d > 0 Then
-                    MyBase.Add(pt2)
-                End If
             End If
         End If
         ' One event covers the whole operation, and it has type ItemsDeleted whether points were
