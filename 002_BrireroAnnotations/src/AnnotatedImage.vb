@@ -626,6 +626,8 @@ Public Class AnnotatedImage
                         Else
                             Me.ConfirmDeleteAnnotation(Nothing, a)
                         End If
+                    ElseIf TypeOf (Me.SelectedItem) Is Mask Then
+                        Me.ConfirmDeleteMask(Nothing, DirectCast(Me.SelectedItem, Mask))
                     Else
                         Me.ConfirmDeleteAnnotationContainer(Nothing, DirectCast(Me.SelectedItem, AnnotationContainer))
                     End If
@@ -885,7 +887,7 @@ Public Class AnnotatedImage
                     delta.X = (e.X - lastMousePos.X) / _displayZoom
                     delta.Y = (e.Y - lastMousePos.Y) / _displayZoom
                     If TypeOf Me.SelectedItem Is Annotation Then
-                        If Math.Abs(delta.X) > 0 And Math.Abs(delta.Y) > 0 Then
+                        If Math.Abs(delta.X) > 0 Or Math.Abs(delta.Y) > 0 Then
                             Dim oAnn As Annotation
                             oAnn = DirectCast(Me.SelectedItem, Annotation)
                             If oAnn.SelectedPointIndex <> -1 Then
@@ -897,7 +899,7 @@ Public Class AnnotatedImage
                             lastMousePos.Y = e.Y
                         End If
                     ElseIf TypeOf Me.SelectedItem Is AnnotationContainer Then
-                        If Math.Abs(delta.X) > 0 And Math.Abs(delta.Y) > 0 Then
+                        If Math.Abs(delta.X) > 0 Or Math.Abs(delta.Y) > 0 Then
                             Dim objAnnContainer As AnnotationContainer
                             objAnnContainer = DirectCast(Me.SelectedItem, AnnotationContainer)
                             objAnnContainer.Move(delta.X, delta.Y)
@@ -1216,13 +1218,10 @@ Public Class AnnotatedImage
 
     Private Sub MasksMenu_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim oItem As MenuItem = DirectCast(sender, MenuItem)
-        Dim a As Annotation = DirectCast(_selectedItem, Annotation)
 
         Select Case oItem.Index
-            Case 0 ' properties
-                Me.SetAnnotationProperties(a)
-            Case 1 ' Delete
-                Me.ConfirmDeleteAnnotation(Nothing, a)
+            Case 0 ' Delete all masks
+                Me.Masks.Clear()
         End Select
     End Sub
 
@@ -1419,7 +1418,7 @@ Public Class AnnotatedImage
             Dim objAnnContainer As AnnotationContainer
             While enu.MoveNext
                 objAnnContainer = CType(enu.Current, AnnotationContainer)
-                objAnnContainer.Draw(g, _displayZoom)
+                objAnnContainer.Draw(g, sZoom)
             End While
         End If
 
@@ -1737,7 +1736,7 @@ Public Class AnnotatedImage
     End Sub
 
     Public Sub SaveAnnotations(ByVal oUri As Uri)
-        If Me.AnnotationsURI Is Nothing Then Exit Sub
+        If oUri Is Nothing Then Exit Sub
         Me.AnnotationContainers.Save(oUri, Me.URISessionID)
         Me._annotationsSaved = True
     End Sub

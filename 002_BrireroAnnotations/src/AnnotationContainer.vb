@@ -124,9 +124,11 @@ Public Class AnnotationContainer
         RaiseEvent AnnotationPointCollectionChanged(sender, e)
     End Sub
     ''' <summary>
-    ''' Unlike the two handlers above, this does not mark the region for rebuild.
+    ''' Like the two handlers above, this marks the region for rebuild, since the add mode may
+    ''' have changed.
     ''' </summary>
     Private Sub Annotation_Changed(ByVal sender As Object) Handles _annotations.AnnotationChanged
+        _needCachedObjectsUpdate = True
         RaiseEvent AnnotationChanged(sender)
     End Sub
     Public ReadOnly Property Annotations() As AnnotationCollection

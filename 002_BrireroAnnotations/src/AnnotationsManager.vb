@@ -62,15 +62,15 @@ Partial Class AnnotationsManager
             Me.AnnotationsTree.BeginUpdate()
             Try
                 Dim cNode As TreeNode, container As AnnotationContainer, annotation As Annotation
-                For Each cNode In annotationsRootNode.Nodes
+                For Each cNode In New ArrayList(annotationsRootNode.Nodes)
                     container = CType(cNode.Tag, AnnotationContainer)
                     If Me.annotatedImage.AnnotationContainers.KeyExists(container.Key) Then
                         cNode.Tag = container
                         Dim node As TreeNode
-                        For Each node In cNode.Nodes
+                        For Each node In New ArrayList(cNode.Nodes)
                             annotation = CType(node.Tag, Annotation)
                             If Not container.Annotations.KeyExists(annotation.Key) Then
-                                annotationsRootNode.Nodes.Remove(node)
+                                cNode.Nodes.Remove(node)
                             End If
                         Next
                     Else
