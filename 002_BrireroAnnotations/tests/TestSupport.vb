@@ -83,8 +83,8 @@ Public Module TestSupport
     End Function
 
     ''' <summary>
-    ''' Runs body; each modal dialog of type T that it shows is handed to answer, which closes it.
-    ''' Returns how many were answered.
+    ''' Runs body; each form of type T that it shows is handed to answer, which closes a modal
+    ''' dialog; another window is closed after the answer. Returns how many were answered.
     ''' </summary>
     Public Function Answer(Of T As Form)(ByVal answerDialog As Action(Of T), ByVal body As Action) As Integer
         Dim answered As Integer = 0
@@ -93,7 +93,7 @@ Public Module TestSupport
         timer.Interval = 50
         AddHandler timer.Tick, Sub()
                                    For Each f As Form In Application.OpenForms
-                                       If TypeOf f Is T AndAlso f.Visible AndAlso f.Modal Then
+                                       If TypeOf f Is T AndAlso f.Visible Then
                                            answered += 1
                                            Try
                                                answerDialog(DirectCast(f, T))
@@ -102,6 +102,8 @@ Public Module TestSupport
                                                failure = ex
                                                f.Close()
                                            End Try
+                                           ' A window that Application.Run shows is closed here.
+                                           If Not f.Modal AndAlso f.Visible Then f.Close()
                                            Exit For
                                        End If
                                    Next

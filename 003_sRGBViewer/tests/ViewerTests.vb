@@ -1,86 +1,10 @@
 Imports System.IO
-Imports System.Drawing.Imaging
 Imports Brirero.Annotations
-
-' Windows Forms and libgdiplus under Mono take one test at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class ViewerTests
 
-    Private Const WebRoot As String = "/tmp/brirero-webserver/www"
-    Private Const WebUrl As String = "http://127.0.0.1:8089/"
-
-    Private Shared Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "srgbviewer-tests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Return folder
-    End Function
-
-    Private Shared Function WriteImage(ByVal imagePath As String) As String
-        Using b As New Bitmap(200, 100, PixelFormat.Format24bppRgb)
-            Using g As Graphics = Graphics.FromImage(b)
-                g.Clear(Color.Gray)
-            End Using
-            b.Save(imagePath, ImageFormat.Png)
-        End Using
-        Return imagePath
-    End Function
-
     Private Const Svg As String = "<?xml version=""1.0"" encoding=""utf-8""?><svg><g id=""Default"" fill=""#FF0000"" fill-opacity=""0.25""><title></title>" &
         "<g><title>a</title><polyline id=""Annotation 1"" stroke=""#0000FF"" stroke-width=""2"" points=""20,20,150,20,150,80,20,20""/></g></g></svg>"
-
-    ''' <summary>
-    ''' Runs body; each visible form of type T that appears meanwhile is handed to answer, which
-    ''' must close it. Returns how many were answered.
-    ''' </summary>
-    Private Shared Function Answer(Of T As Form)(ByVal answerForm As Action(Of T), ByVal body As Action) As Integer
-        Dim answered As Integer = 0
-        Dim failure As Exception = Nothing
-        Dim timer As New Timer
-        timer.Interval = 100
-        AddHandler timer.Tick, Sub()
-                                   For Each f As Form In Application.OpenForms
-                                       If TypeOf f Is T AndAlso f.Visible Then
-                                           answered += 1
-                                           Try
-                                               answerForm(DirectCast(f, T))
-                                           Catch ex As Exception
-                                               failure = ex
-                                           End Try
-                                           If f.Visible Then f.Close()
-                                           Exit For
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
-        Try
-            body()
-        Finally
-            timer.Stop()
-            timer.Dispose()
-        End Try
-        If failure IsNot Nothing Then Throw failure
-        Return answered
-    End Function
-
-    Private Shared Sub Click(ByVal dialog As Form, ByVal text As String)
-        For Each b As Button In FindAll(Of Button)(dialog)
-            If b.Text = text Then
-                b.PerformClick()
-                Return
-            End If
-        Next
-        Throw New InvalidOperationException("No button " & text)
-    End Sub
-
-    Private Shared Function FindAll(Of T As Control)(ByVal parent As Control) As List(Of T)
-        Dim found As New List(Of T)
-        For Each c As Control In parent.Controls
-            If TypeOf c Is T Then found.Add(DirectCast(c, T))
-            found.AddRange(FindAll(Of T)(c))
-        Next
-        Return found
-    End Function
 
     ''' <summary>The viewer as Main creates it for one image path.</summary>
     Private Shared Function NewViewer(ByVal imagePath As String) As sRGBViewer
@@ -91,6 +15,7 @@ Public Class ViewerTests
     Public Sub WithoutArgumentsCancelInTheFileDialogEndsTheProgram()
         Dim dialogs As Integer = Answer(Of Form)(Sub(f)
                                                      Assert.Equal("Load an image", f.Text)
+                                                     f.Close()
                                                  End Sub, Sub() Main.Main(New String() {}))
         Assert.Equal(1, dialogs)
         For Each f As Form In Application.OpenForms
@@ -100,7 +25,7 @@ Public Class ViewerTests
 
     <Fact> ' V2
     Public Sub OneImagePathOpensTheWindowWithEmptyAnnotations()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"))
+        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
         Dim seen As AnnotatedImage = Nothing
         Dim caption As String = Nothing
         Answer(Of sRGBViewer)(Sub(f)
@@ -117,7 +42,7 @@ Public Class ViewerTests
     Public Sub HttpUrisAndSessionIdLoadAndSave()
         Dim folder As String = Guid.NewGuid().ToString("N")
         Directory.CreateDirectory(Path.Combine(WebRoot, folder))
-        WriteImage(Path.Combine(WebRoot, folder, "photo.png"))
+        WriteImage(Path.Combine(WebRoot, folder, "photo.png"), 200, 100)
         File.WriteAllText(Path.Combine(WebRoot, folder, "photo.svg"), Svg)
         Dim session As String = "s-" & folder
         Dim annotations As Integer = 0
@@ -136,7 +61,7 @@ Public Class ViewerTests
 
     <Fact> ' V4
     Public Sub ToolbarZoomsInOutAndToOne()
-        Dim viewer As sRGBViewer = NewViewer(WriteImage(Path.Combine(NewFolder(), "photo.png")))
+        Dim viewer As sRGBViewer = NewViewer(WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100))
         viewer.btnZoomPlus.PerformClick()
         Assert.Equal(1.25F, viewer.AnnotatedImage1.DisplayZoom, 4)
         Assert.Equal(250, viewer.AnnotatedImage1.Width)
@@ -149,7 +74,7 @@ Public Class ViewerTests
 
     <Fact> ' V5
     Public Sub DrawButtonsStartCreationWithTheirPresets()
-        Dim viewer As sRGBViewer = NewViewer(WriteImage(Path.Combine(NewFolder(), "photo.png")))
+        Dim viewer As sRGBViewer = NewViewer(WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100))
         Dim image As AnnotatedImage = viewer.AnnotatedImage1
         viewer.btnDrawClosedAnnotation.PerformClick()
         Assert.True(image.CreatingAnnotation)
@@ -179,7 +104,7 @@ Public Class ViewerTests
 
     <Fact> ' V6
     Public Sub ColourAndSizesGoToNewAndSelectedAnnotations()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"))
+        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
         File.WriteAllText(Path.ChangeExtension(imagePath, ".svg"), Svg)
         Dim viewer As sRGBViewer = NewViewer(imagePath)
         Dim image As AnnotatedImage = viewer.AnnotatedImage1
@@ -205,7 +130,7 @@ Public Class ViewerTests
 
     <Fact> ' V7
     Public Sub RegionTransparencySetsTheContainersAlpha()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"))
+        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
         File.WriteAllText(Path.ChangeExtension(imagePath, ".svg"), Svg)
         Dim viewer As sRGBViewer = NewViewer(imagePath)
         Dim container As AnnotationContainer = viewer.AnnotatedImage1.AnnotationContainers.Item("Default")
@@ -220,7 +145,7 @@ Public Class ViewerTests
 
     <Fact> ' V8
     Public Sub TrashDeletesTheSelectionAfterConfirmation()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"))
+        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
         File.WriteAllText(Path.ChangeExtension(imagePath, ".svg"), Svg)
         Dim viewer As sRGBViewer = NewViewer(imagePath)
         Dim image As AnnotatedImage = viewer.AnnotatedImage1
@@ -232,7 +157,7 @@ Public Class ViewerTests
 
     <Fact> ' V9 to a file
     Public Sub SaveWritesTheAnnotationsBesideTheImage()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"))
+        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
         Dim viewer As sRGBViewer = NewViewer(imagePath)
         viewer.btnDrawLineAnnotation.PerformClick()
         viewer.AnnotatedImage1.AnnotationBeingCreated.Points.AddRange(New PointF() {New PointF(10, 10), New PointF(90, 40)})
