@@ -92,7 +92,7 @@ Public Class Annotation
             Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemAdded
                 ' new point(s) was added, so path and region must be redrawn
                 ' region update will be done at next access
-            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemsDeleted, Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemDeleted
+            Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemDeleted
                 If _selectedPointIndex >= _points.Count Then _selectedPointIndex = _points.Count - 1
             Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemsAdded
             Case Brirero.Polygons.CollectionChangedEventArgs.EventType.ItemsDeleted
