@@ -5,7 +5,7 @@
 Public Class SkippableMessage
     Inherits Form
 
-    Private Shared skippedKeys As New List(Of String)
+    Private Shared skippedKeys As New ArrayList
 
     Friend WithEvents lblText As New Label
     Friend WithEvents chkSkip As New CheckBox
@@ -30,9 +30,14 @@ Public Class SkippableMessage
         btnCancel.DialogResult = DialogResult.Cancel
         btnCancel.Visible = okCancel
         btnCancel.SetBounds(273, 96, 75, 23)
-        btnOK.SetBounds(If(okCancel, 192, 273), 96, 75, 23)
         Me.AcceptButton = btnOK
-        Me.CancelButton = If(okCancel, btnCancel, btnOK)
+        If okCancel Then
+            btnOK.SetBounds(192, 96, 75, 23)
+            Me.CancelButton = btnCancel
+        Else
+            btnOK.SetBounds(273, 96, 75, 23)
+            Me.CancelButton = btnOK
+        End If
         Me.Controls.AddRange(New Control() {lblText, chkSkip, btnOK, btnCancel})
     End Sub
 
@@ -46,11 +51,11 @@ Public Class SkippableMessage
     ''' <returns>OK for a skipped message, else the button pressed</returns>
     Public Shared Shadows Function Show(ByVal owner As IWin32Window, ByVal key As String, ByVal caption As String, ByVal text As String, ByVal okCancel As Boolean, ByVal skippable As Boolean) As DialogResult
         If skippedKeys.Contains(key) Then Return DialogResult.OK
-        Using dialog As New SkippableMessage(caption, text, okCancel, skippable)
-            Dim result As DialogResult = dialog.ShowDialog(owner)
-            If result = DialogResult.OK And dialog.chkSkip.Checked Then skippedKeys.Add(key)
-            Return result
-        End Using
+        Dim dialog As New SkippableMessage(caption, text, okCancel, skippable)
+        Dim result As DialogResult = dialog.ShowDialog(owner)
+        If result = DialogResult.OK And dialog.chkSkip.Checked Then skippedKeys.Add(key)
+        dialog.Dispose()
+        Return result
     End Function
 
 End Class

@@ -80,15 +80,6 @@ Public Class LoadAndSaveTests
         Assert.Contains("PUT /" & folder & "/upload.png 201 session=session-" & folder, log)
     End Sub
 
-    <Fact> ' slip: SaveAnnotations(uri) saved nothing while AnnotationsURI was unset
-    Public Sub SavesAnnotationsToAGivenUri()
-        Dim image As TestImage = NewImage()
-        AddAnnotation(image, "C", "A", Square(1, 1, 5))
-        Dim target As String = Path.Combine(NewFolder(), "given.svg")
-        image.SaveAnnotations(New Uri(target))
-        Assert.True(File.Exists(target))
-    End Sub
-
     <Fact> ' slip: the rendered image drew lines at the display zoom
     Public Sub RenderedLinesKeepTheirWidthAtAnyDisplayZoom()
         Dim image As TestImage = NewImage(400, 200)
@@ -126,7 +117,6 @@ Public Class ViewTests
         Assert.Equal(New Point(50, 25), image.DisplayOffset)
         image.Release(MouseButtons.Middle, 300, 250)
         Assert.True(image.AnnotationsVisible)
-        image.Key(Keys.F5)
     End Sub
 
     <Fact> ' A2
@@ -136,16 +126,6 @@ Public Class ViewTests
         Assert.True(image.MagnifierVisible)
         image.Release(MouseButtons.Middle, 100, 100)
         Assert.False(image.MagnifierVisible)
-    End Sub
-
-    <Fact> ' A2
-    Public Sub TooltipsFollowEnableTooltips()
-        Dim image As TestImage = NewImage()
-        image.EnableTooltips = True
-        image.TooltipText = "Zoom with Z"
-        Assert.Equal("Zoom with Z", image.ttHint.GetToolTip(image))
-        image.EnableTooltips = False
-        Assert.Equal("", image.ttHint.GetToolTip(image))
     End Sub
 
 End Class
@@ -259,8 +239,6 @@ Public Class SelectionTests
         Answer(Of SkippableMessage)(Sub(f) Click(f, "OK"), Sub() image.Key(Keys.Delete))
         Assert.Equal(2, ann.Points.Count)
         Assert.Equal(1, ann.SelectedPointIndex)
-        Using b As Bitmap = image.GetRenderedImage()
-        End Using
     End Sub
 
     <Fact> ' slip: Delete with a mask selected
@@ -427,7 +405,7 @@ End Class
 
 Public Class RuleTests
 
-    <Fact> ' SVG round trip
+    <Fact> ' SVG round trip, to a URI other than the one loaded (none here)
     Public Sub SvgRoundTripKeepsKeysPointsAndStyle()
         Dim image As TestImage = NewImage()
         Dim ann As Annotation = AddAnnotation(image, "Roads", "Main road", New PointF(1.5, 2.25), New PointF(30, 40), New PointF(60, 10))

@@ -118,6 +118,7 @@ Partial Class sRGBViewer
         Me.btnDrawClosedAnnotation.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
         Me.btnDrawClosedAnnotation.Image = Global.sRGBViewer.My.Resources.Resources.DrawClosedAnnotation
         Me.btnDrawClosedAnnotation.Name = "btnDrawClosedAnnotation"
+        Me.btnDrawClosedAnnotation.Tag = AnnotationKind.Closed
         Me.btnDrawClosedAnnotation.Text = "Draw a closed annotation"
         '
         'btnDrawOpenAnnotation
@@ -125,6 +126,7 @@ Partial Class sRGBViewer
         Me.btnDrawOpenAnnotation.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
         Me.btnDrawOpenAnnotation.Image = Global.sRGBViewer.My.Resources.Resources.DrawOpenAnnotation
         Me.btnDrawOpenAnnotation.Name = "btnDrawOpenAnnotation"
+        Me.btnDrawOpenAnnotation.Tag = AnnotationKind.Open
         Me.btnDrawOpenAnnotation.Text = "Draw an open annotation"
         '
         'btnDrawLineAnnotation
@@ -132,6 +134,7 @@ Partial Class sRGBViewer
         Me.btnDrawLineAnnotation.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
         Me.btnDrawLineAnnotation.Image = Global.sRGBViewer.My.Resources.Resources.DrawLineAnnotation
         Me.btnDrawLineAnnotation.Name = "btnDrawLineAnnotation"
+        Me.btnDrawLineAnnotation.Tag = AnnotationKind.Line
         Me.btnDrawLineAnnotation.Text = "Draw a line"
         '
         'btnDrawTextAnnotation
@@ -139,6 +142,7 @@ Partial Class sRGBViewer
         Me.btnDrawTextAnnotation.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
         Me.btnDrawTextAnnotation.Image = Global.sRGBViewer.My.Resources.Resources.DrawTextAnnotation
         Me.btnDrawTextAnnotation.Name = "btnDrawTextAnnotation"
+        Me.btnDrawTextAnnotation.Tag = AnnotationKind.Text
         Me.btnDrawTextAnnotation.Text = "Place a text"
         '
         'btnDrawColorBlack

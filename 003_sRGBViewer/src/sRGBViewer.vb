@@ -84,20 +84,8 @@ Public Class sRGBViewer
 
 #Region "Drawing annotations"
 
-    Private Sub btnDrawClosedAnnotation_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDrawClosedAnnotation.Click
-        DrawAnnotation(AnnotationKind.Closed)
-    End Sub
-
-    Private Sub btnDrawOpenAnnotation_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDrawOpenAnnotation.Click
-        DrawAnnotation(AnnotationKind.Open)
-    End Sub
-
-    Private Sub btnDrawLineAnnotation_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDrawLineAnnotation.Click
-        DrawAnnotation(AnnotationKind.Line)
-    End Sub
-
-    Private Sub btnDrawTextAnnotation_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDrawTextAnnotation.Click
-        DrawAnnotation(AnnotationKind.Text)
+    Private Sub DrawAnnotation_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDrawClosedAnnotation.Click, btnDrawOpenAnnotation.Click, btnDrawLineAnnotation.Click, btnDrawTextAnnotation.Click
+        DrawAnnotation(CType(CType(sender, ToolStripItem).Tag, AnnotationKind))
     End Sub
 
     ''' <summary>
@@ -129,8 +117,18 @@ Public Class sRGBViewer
         container.Annotations.Add(ann, "Annotation " & suffix)
         ' The presets of AnnotationProperties; a text has no line.
         ann.CloseOnCreation = (kind = AnnotationKind.Closed)
-        ann.MaximumNumberOfPointsOnCreation = If(kind = AnnotationKind.Line, 2, If(kind = AnnotationKind.Text, 1, -1))
-        ann.LineWidth = If(kind = AnnotationKind.Text, 0, lineWidth)
+        If kind = AnnotationKind.Line Then
+            ann.MaximumNumberOfPointsOnCreation = 2
+        ElseIf kind = AnnotationKind.Text Then
+            ann.MaximumNumberOfPointsOnCreation = 1
+        Else
+            ann.MaximumNumberOfPointsOnCreation = -1
+        End If
+        If kind = AnnotationKind.Text Then
+            ann.LineWidth = 0
+        Else
+            ann.LineWidth = lineWidth
+        End If
         ann.PointSize = pointSize
         ann.FontSize = fontSize
         ann.Color = drawColor
@@ -143,7 +141,10 @@ Public Class sRGBViewer
 #Region "Style"
 
     Private Function SelectedAnnotation() As Annotation
-        Return TryCast(AnnotatedImage1.SelectedItem, Annotation)
+        If TypeOf AnnotatedImage1.SelectedItem Is Annotation Then
+            Return CType(AnnotatedImage1.SelectedItem, Annotation)
+        End If
+        Return Nothing
     End Function
 
     Private Sub DrawColor_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnDrawColorBlack.Click, btnDrawColorBlue.Click, btnDrawColorCyan.Click, btnDrawColorGreen.Click, btnDrawColorMagenta.Click, btnDrawColorRed.Click, btnDrawColorWhite.Click, btnDrawColorYellow.Click

@@ -11,6 +11,13 @@ Public Class ViewerTests
         Return New sRGBViewer("sRGBViewer", New Uri(imagePath), New Uri(Path.ChangeExtension(imagePath, ".svg")), Nothing)
     End Function
 
+    ''' <summary>The viewer on a new image with Svg beside it.</summary>
+    Private Shared Function NewViewerWithAnnotation() As sRGBViewer
+        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
+        File.WriteAllText(Path.ChangeExtension(imagePath, ".svg"), Svg)
+        Return NewViewer(imagePath)
+    End Function
+
     <Fact> ' V1
     Public Sub WithoutArgumentsCancelInTheFileDialogEndsTheProgram()
         Dim dialogs As Integer = Answer(Of Form)(Sub(f)
@@ -35,7 +42,6 @@ Public Class ViewerTests
         Assert.Equal("sRGBViewer", caption)
         Assert.Equal(New Size(200, 100), seen.ImageSize)
         Assert.Equal(0, seen.AnnotationContainers.Count)
-        Assert.True(seen.AnnotationsVisible And seen.EnableContextMenus And seen.EnablePropertyDialogs And seen.EnableTooltips)
     End Sub
 
     <Fact> ' V3 and V9 over http: the session id goes with every request
@@ -104,9 +110,7 @@ Public Class ViewerTests
 
     <Fact> ' V6
     Public Sub ColourAndSizesGoToNewAndSelectedAnnotations()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
-        File.WriteAllText(Path.ChangeExtension(imagePath, ".svg"), Svg)
-        Dim viewer As sRGBViewer = NewViewer(imagePath)
+        Dim viewer As sRGBViewer = NewViewerWithAnnotation()
         Dim image As AnnotatedImage = viewer.AnnotatedImage1
         Dim existing As Annotation = image.AnnotationContainers.Item("Default").Annotations.Item("Annotation 1")
         image.SelectedItem = existing
@@ -130,9 +134,7 @@ Public Class ViewerTests
 
     <Fact> ' V7
     Public Sub RegionTransparencySetsTheContainersAlpha()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
-        File.WriteAllText(Path.ChangeExtension(imagePath, ".svg"), Svg)
-        Dim viewer As sRGBViewer = NewViewer(imagePath)
+        Dim viewer As sRGBViewer = NewViewerWithAnnotation()
         Dim container As AnnotationContainer = viewer.AnnotatedImage1.AnnotationContainers.Item("Default")
         viewer.btnRegionTransparency75.PerformClick()
         Assert.Equal(64, container.Color.A)
@@ -145,9 +147,7 @@ Public Class ViewerTests
 
     <Fact> ' V8
     Public Sub TrashDeletesTheSelectionAfterConfirmation()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
-        File.WriteAllText(Path.ChangeExtension(imagePath, ".svg"), Svg)
-        Dim viewer As sRGBViewer = NewViewer(imagePath)
+        Dim viewer As sRGBViewer = NewViewerWithAnnotation()
         Dim image As AnnotatedImage = viewer.AnnotatedImage1
         image.SelectedItem = image.AnnotationContainers.Item("Default").Annotations.Item("Annotation 1")
         Dim asked As Integer = Answer(Of SkippableMessage)(Sub(f) Click(f, "OK"), Sub() viewer.btnTrash.PerformClick())

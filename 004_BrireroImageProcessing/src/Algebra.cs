@@ -52,13 +52,12 @@ namespace Brirero.ImageProcessing
 
 		/// <summary>
 		/// Least squares solution x of A x = b (A has at least as many rows as columns), by
-		/// Householder QR. A and b are left unchanged.
+		/// Householder QR. A is left unchanged; b is overwritten.
 		/// </summary>
 		public static void Solve(double[,] A, double[] x, double[] b)
 		{
 			int m = A.GetLength(0), n = A.GetLength(1);
 			double[,] a = (double[,])A.Clone();
-			double[] y = (double[])b.Clone();
 
 			for (int k = 0; k < n; k++)
 			{
@@ -66,8 +65,6 @@ namespace Brirero.ImageProcessing
 				for (int i = k; i < m; i++)
 					norm += a[i, k] * a[i, k];
 				norm = Math.Sqrt(norm);
-				if (norm == 0)
-					continue;
 				double alpha = a[k, k] > 0 ? -norm : norm;
 				// v = column k below the diagonal minus alpha e_k; v'v = 2 norm (norm + |a_kk|).
 				a[k, k] -= alpha;
@@ -83,18 +80,18 @@ namespace Brirero.ImageProcessing
 				}
 				double t = 0;
 				for (int i = k; i < m; i++)
-					t += a[i, k] * y[i];
+					t += a[i, k] * b[i];
 				t = 2 * t / vv;
 				for (int i = k; i < m; i++)
-					y[i] -= t * a[i, k];
+					b[i] -= t * a[i, k];
 				a[k, k] = alpha;
 			}
 			for (int k = n - 1; k >= 0; k--)
 			{
-				double s = y[k];
+				double s = b[k];
 				for (int j = k + 1; j < n; j++)
 					s -= a[k, j] * x[j];
-				x[k] = a[k, k] == 0 ? 0 : s / a[k, k];
+				x[k] = s / a[k, k];
 			}
 		}
 

@@ -326,8 +326,14 @@ namespace Brirero.ImageProcessing
                     {
                         // A 24bpp pixel is stored blue, green, red.
                         byte v = x[channels - 1 - c];
-                        if (v < extrema[0][c]) extrema[0][c] = v;
-                        if (v > extrema[1][c]) extrema[1][c] = v;
+                        if (v < extrema[0][c])
+                        {
+                            extrema[0][c] = v;
+                        }
+                        if (v > extrema[1][c])
+                        {
+                            extrema[1][c] = v;
+                        }
                     }
                 }
             }

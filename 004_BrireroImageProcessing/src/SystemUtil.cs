@@ -20,16 +20,13 @@ namespace Brirero
 		/// </summary>
 		public static void Timing(bool start, string label)
 		{
-			lock (timers)
+			Stopwatch watch;
+			if (start)
+				timers[label] = Stopwatch.StartNew();
+			else if (timers.TryGetValue(label, out watch))
 			{
-				Stopwatch watch;
-				if (start)
-					timers[label] = Stopwatch.StartNew();
-				else if (timers.TryGetValue(label, out watch))
-				{
-					timers.Remove(label);
-					Debug.WriteLine(label + ": " + watch.ElapsedMilliseconds + " ms");
-				}
+				timers.Remove(label);
+				Debug.WriteLine(label + ": " + watch.ElapsedMilliseconds + " ms");
 			}
 		}
 
@@ -43,8 +40,6 @@ namespace Brirero
 					return ImageFormat.Jpeg;
 				case ".bmp":
 					return ImageFormat.Bmp;
-				case ".gif":
-					return ImageFormat.Gif;
 				case ".tif":
 				case ".tiff":
 					return ImageFormat.Tiff;

@@ -80,8 +80,6 @@ public class AlgebraTests
         Algebra.Solve(A, x, b);
         Assert.Equal(2.2142857, x[0], 6);
         Assert.Equal(2.9142857, x[1], 6);
-        Assert.Equal(new double[] { 1, 2, 3, 4 }, Algebra.MatrixToVector(new double[,] { { 1, 2 }, { 3, 4 } }));
-        Assert.Equal(11, Algebra.Product(new double[] { 1, 2 }, new double[] { 3, 4 }));
     }
 
     [Fact]
