@@ -161,6 +161,7 @@ Public Class Polygon : Implements IDisposable
     Dim iPt As Integer
     Dim res As PointF
     Dim f As Single
+    Dim sSigned As Single
 
     With _points
       ' Add the terms for each part of the polygon to
@@ -170,6 +171,7 @@ Public Class Polygon : Implements IDisposable
         f = .Item(iPt).X * _
          .Item(iPt + 1).Y - _
          .Item(iPt + 1).X * .Item(iPt).Y
+        sSigned += f
         res.X += (.Item(iPt).X + _
             .Item(iPt + 1).X) * f
         res.Y += (.Item(iPt).Y + _
@@ -179,9 +181,10 @@ Public Class Polygon : Implements IDisposable
 
     ' An area of zero or less returns (0,0) rather than dividing by zero.
     If sArea > 0 Then
-      ' Rounded to whole numbers, so the centroid has no fractional part.
-      res.X = CInt(Math.Round(Math.Abs(res.X / (6 * sArea))))
-      res.Y = CInt(Math.Round(Math.Abs(res.Y / (6 * sArea))))
+      ' Rounded to whole numbers, so the centroid has no fractional part. sSigned is twice the
+      ' signed area, so either point order and any position give the centroid.
+      res.X = CInt(Math.Round(res.X / (3 * sSigned)))
+      res.Y = CInt(Math.Round(res.Y / (3 * sSigned)))
     Else
       res.X = 0
       res.Y = 0

@@ -84,6 +84,11 @@ Public Class PolygonTests
         Assert.True(p.GetRegion().IsVisible(5, 3))
         Assert.False(p.GetRegion().IsVisible(1, 3))
         Assert.Equal("2,1;12,1;12,7;2,7;2,1", p.ToString(",", ";"))
+        ' Left of and across the origin the centroid keeps its sign.
+        p.Points.SetToRectangle(New PointF(-6, -4), New PointF(-2, -2))
+        Assert.Equal(New PointF(-4, -3), p.GetCentroid())
+        p.Points.SetToRectangle(New PointF(-3, -1), New PointF(1, 1))
+        Assert.Equal(New PointF(-1, 0), p.GetCentroid())
     End Sub
 
     <Fact> ' P3

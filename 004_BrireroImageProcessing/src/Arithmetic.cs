@@ -968,14 +968,19 @@ namespace Brirero.ImageProcessing
 
                 for (int i=0; i < offset.GetLength(0); i++)
                 {
-                    // The offset is minus the channel minimum in linear light, since Apply adds it.
-                    offset[i] = -ColorUtil.InverseGammaCorrection(
-                        (double)extrema[0][i] / 255.0);
-                    // The scale is 1 / (max - min) in linear light. For example, min 0.2 and max
-                    // 0.7 give 2. If max equals min, the double division gives infinity and does
-                    // not throw.
-                    scaleFactor[i] = 1.0 / (ColorUtil.InverseGammaCorrection(
-                        (double)extrema[1][i] / 255.0) + offset[i]);
+                    double min = (double)extrema[0][i] / 255.0, max = (double)extrema[1][i] / 255.0;
+                    // In the units Apply scales in: linear light on the 24-bit gamma path, else
+                    // gamma-encoded bytes as fractions of 255.
+                    if (gammaCorrection && offset.Length == 3)
+                    {
+                        min = ColorUtil.InverseGammaCorrection(min);
+                        max = ColorUtil.InverseGammaCorrection(max);
+                    }
+                    // The offset is minus the channel minimum, since Apply adds it.
+                    offset[i] = -min;
+                    // The scale is 1 / (max - min). For example, min 0.2 and max 0.7 give 2. If
+                    // max equals min, the double division gives infinity and does not throw.
+                    scaleFactor[i] = 1.0 / (max + offset[i]);
                 }
                 // Both arrays are replaced together, so Offset and ScaleFactor always describe the
                 // same channel count.
@@ -1018,14 +1023,20 @@ namespace Brirero.ImageProcessing
 
                 for (int i=0; i<offset.GetLength(0); i++)
                 {
-                    // The offset is minus the bin where the cumulative count reaches lowSum,
-                    // divided by 255 and linearised, since Apply adds it.
-                    offset[i] = -ColorUtil.InverseGammaCorrection(
-                        (double)Histogram.FindCumulativeSumIndex(histogram[i], lowSum) / 255.0);
+                    double low = (double)Histogram.FindCumulativeSumIndex(histogram[i], lowSum) / 255.0;
+                    double high = (double)Histogram.FindCumulativeSumIndex(histogram[i], hiSum) / 255.0;
+                    // Linearised only where Apply scales in linear light (the 24-bit gamma path).
+                    if (gammaCorrection && offset.Length == 3)
+                    {
+                        low = ColorUtil.InverseGammaCorrection(low);
+                        high = ColorUtil.InverseGammaCorrection(high);
+                    }
+                    // The offset is minus the bin where the cumulative count reaches lowSum, since
+                    // Apply adds it.
+                    offset[i] = -low;
                     // The scale spreads the span from the lowSum bin to the hiSum bin over 0..1.
                     // Equal bins give infinity.
-                    scaleFactor[i] = 1.0 / (ColorUtil.InverseGammaCorrection(
-                        (double)Histogram.FindCumulativeSumIndex(histogram[i], hiSum) / 255.0) + offset[i]);
+                    scaleFactor[i] = 1.0 / (high + offset[i]);
 
                 }
 
@@ -1113,8 +1124,7 @@ namespace Brirero.ImageProcessing
                                 {
                                     Image24.GetPixel(q, image);
                                     // The pixel is linearised so the scaling happens in linear
-                                    // light, matching the auto methods, which work out offset and
-                                    // scale in linear light.
+                                    // light, as the auto methods work out offset and scale here.
                                     ColorUtil.GammaRGBToRGB(image, DC, lut);
 
                                     DC[0] = s[0] * (DC[0] + o[0]);
@@ -1146,8 +1156,9 @@ namespace Brirero.ImageProcessing
                         }
                         break;
                     case PixelFormat.Format8bppIndexed:
-                        // As off the gamma path of 24-bit images, the offset is multiplied by 255,
-                        // and only the first channel's values are used for 8-bit images.
+                        // The bytes are scaled as they are, with the offset multiplied by 255 as
+                        // on the 24-bit path without gamma correction; only the first channel's
+                        // values are used for 8-bit images.
                         double scaleFactor = this.scaleFactor[0];
                         for (int y = actualRectangle.Top; y < actualRectangle.Bottom; y++)
                         {

@@ -235,10 +235,13 @@ namespace Brirero.ImageProcessing {
 										bool bUseLuminance,
 										double sUpdateFraction) {
 			Rectangle aBounds = Regions.GetBounds(oBitmap, oRgn);
-			BitmapData aInputImageData = oBitmap.LockBits(aBounds, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
-			BitmapData aOutputImageData = oMask.LockBits(aBounds, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed);
-			long anInputImageData = aInputImageData.Scan0.ToInt64();
-			long anOutputImageData = aOutputImageData.Scan0.ToInt64();
+			// The whole images are locked (libgdiplus writes an 8-bit sub-rectangle lock back at
+			// the wrong place), and the pointers start at the bounds.
+			Rectangle aWhole = new Rectangle(0, 0, oBitmap.Width, oBitmap.Height);
+			BitmapData aInputImageData = oBitmap.LockBits(aWhole, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
+			BitmapData aOutputImageData = oMask.LockBits(aWhole, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed);
+			long anInputImageData = aInputImageData.Scan0.ToInt64()+aBounds.Y*aInputImageData.Stride+aBounds.X*3;
+			long anOutputImageData = aOutputImageData.Scan0.ToInt64()+aBounds.Y*aOutputImageData.Stride+aBounds.X;
 			ColorPalette aPalette = oMask.Palette;
 			byte aNearestMean=0;
 			int aClusters = sColorLab.GetLength(0);

@@ -412,7 +412,7 @@ namespace Brirero.ImageProcessing
                 // large as the source.
                 Rectangle fullImageRectangle = new Rectangle(0, 0, source.Width, source.Height);
                 BitmapData sourceData = source.LockBits(fullImageRectangle, ImageLockMode.ReadOnly, source.PixelFormat);
-                BitmapData destinationData = destination.LockBits(fullImageRectangle, ImageLockMode.WriteOnly, destination.PixelFormat);
+                BitmapData destinationData = destination.LockBits(fullImageRectangle, ImageLockMode.ReadWrite, destination.PixelFormat);
                 // Both bitmaps stay locked while filtering, and both are unlocked afterwards in
                 // the order they were locked.
                 Apply(sourceData, destinationData);

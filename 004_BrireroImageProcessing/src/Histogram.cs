@@ -107,6 +107,7 @@ namespace Brirero.ImageProcessing
 			// and 0 or 1 leaves values unchanged.
 			int window2=windowSize/2;
 			int s;
+			int[] original=(int[])histo.Clone();
 			
 			for(int i=0;i<histo.Length;i++)
 			{
@@ -117,9 +118,7 @@ namespace Brirero.ImageProcessing
 				s=0;
 				for(int j=j1;j<=j2;j++)
 				{
-					// The sum reads bins already overwritten earlier in this pass, so the left
-					// half of the window holds smoothed values rather than the original ones.
-					s=s+histo[j];
+					s=s+original[j];
 				}
 				// Integer division truncates. With window 3 and bins {1,2,2}, the middle bin
 				// becomes 5/3 = 1.

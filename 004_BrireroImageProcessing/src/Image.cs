@@ -57,7 +57,8 @@ namespace Brirero.ImageProcessing
 			Bitmap dst = new Bitmap(src.Width, src.Height, src.PixelFormat);
 			Copy(src, dst);
 			// Set resolution to (perhaps) the same as in srcBitmap. 
-			dst.SetResolution(src.HorizontalResolution, src.VerticalResolution);
+			if (src.HorizontalResolution > 0 && src.VerticalResolution > 0)
+				dst.SetResolution(src.HorizontalResolution, src.VerticalResolution);
 			return dst;
 		}
 

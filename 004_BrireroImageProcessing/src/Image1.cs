@@ -24,7 +24,8 @@ namespace Brirero.ImageProcessing
 			// The new bitmap has no pixel data copied from the source; only its size and DPI are
 			// taken over.
 			bmp = new Bitmap(source.Width, source.Height, PixelFormat.Format1bppIndexed);
-			bmp.SetResolution(source.HorizontalResolution, source.VerticalResolution);
+			if (source.HorizontalResolution > 0 && source.VerticalResolution > 0)
+				bmp.SetResolution(source.HorizontalResolution, source.VerticalResolution);
 			return bmp;
 		}
 
@@ -784,8 +785,6 @@ namespace Brirero.ImageProcessing
 			BitmapData maskData = oBitmap.LockBits(oRect, ImageLockMode.WriteOnly, 
 				oBitmap.PixelFormat);
 
-			// The address is held in an int, so this works only where the scan pointer fits in 32
-			// bits.
 			long	ptrFirstPixel = maskData.Scan0.ToInt64();
 			byte *pRow;
 			byte fill;

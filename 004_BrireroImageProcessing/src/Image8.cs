@@ -17,7 +17,8 @@ namespace Brirero.ImageProcessing
 			// The new bitmap copies only size and resolution. Its pixels and palette keep the GDI+
 			// defaults, not the source contents.
 			Bitmap destination = new Bitmap(source.Width,source.Height, PixelFormat.Format8bppIndexed);
-			destination.SetResolution(source.HorizontalResolution, source.VerticalResolution);
+			if (source.HorizontalResolution > 0 && source.VerticalResolution > 0)
+				destination.SetResolution(source.HorizontalResolution, source.VerticalResolution);
 
 			return destination;
 		}

@@ -102,9 +102,7 @@ namespace Brirero.ImageProcessing
                 {
                     changedLine = (Point [])changedPts[i];
 
-                    // The last point of each line is not tested, but it still counts towards
-                    // lineCount.
-                    for (j = 0; j < changedLine.Length - 1; j++)
+                    for (j = 0; j < changedLine.Length; j++)
                     {
                         x = changedLine[j].X;
                         y = changedLine[j].Y;

@@ -114,8 +114,6 @@ namespace Brirero.ImageProcessing
             /// same height, width and pixelformat as the source.</param>
             public unsafe void Apply(BitmapData sourceData, BitmapData destinationData)
             {
-                // Scan0 is taken as a 32-bit integer, so the pointer arithmetic below assumes
-                // addresses fit in an int.
                 long pSource = sourceData.Scan0.ToInt64();
                 long pDestination = destinationData.Scan0.ToInt64();
 

@@ -45,7 +45,10 @@ namespace Brirero.ImageProcessing
 			}
 			else
 			{
-				Graphics g = Graphics.FromImage(bitmap);
+				// The bounds need a Graphics, which an indexed bitmap cannot give: a 1x1 bitmap
+				// gives one.
+				Bitmap measure = new Bitmap(1, 1);
+				Graphics g = Graphics.FromImage(measure);
 				int area = 0;
 
 				// Get the bounding rectangle: inside this rectangle, we will scan vertically
@@ -67,6 +70,7 @@ namespace Brirero.ImageProcessing
 				}
 				
 				g.Dispose();
+				measure.Dispose();
 				return area;
 			}
 		}

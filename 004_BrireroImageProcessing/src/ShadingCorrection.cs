@@ -189,9 +189,9 @@ namespace Brirero.ImageProcessing
 				{
 					double[] m=new double[1];
 					m=histo.Mean();
-					// The grey mean is normalised to 0..1 before gamma correction, matching the
-					// 0..1 range used for colour means.
-					m[0]=ColorUtil.GammaCorrection(m[0]/255d);
+					// The grey mean is normalised to 0..1, since the 8-bit division scales bytes
+					// as they are.
+					m[0]=m[0]/255d;
 					divideFilter.ScaleFactor=m;
 				}
 
@@ -370,7 +370,7 @@ namespace Brirero.ImageProcessing
 						Algebra.GetMatrixRow(solverPar1,solverError1,0);
 						Bitmap result=Image.Copy(plane);
 						ModelImage(result,solverError1,model);
-						return result;
+						return Image.Resize(result,image.Size);
 					}
 				}
 				else // also the model is two overlapping Gaussian functions
@@ -465,7 +465,7 @@ namespace Brirero.ImageProcessing
 						Algebra.GetMatrixRow(solverPar1,solverError1,0);
 						Bitmap result=Image.Copy(plane);
 						ModelImage(result,solverError1,model);
-						return result;
+						return Image.Resize(result,image.Size);
 					}
 				}
 			}

@@ -57,7 +57,7 @@ namespace Brirero.ImageProcessing
 			public void ApplyInPlace(Bitmap source)
 			{
 				Rectangle rect = new Rectangle(0, 0, source.Width, source.Height);
-				BitmapData sourceData = source.LockBits(rect, ImageLockMode.ReadOnly, source.PixelFormat);
+				BitmapData sourceData = source.LockBits(rect, ImageLockMode.ReadWrite, source.PixelFormat);
 				ApplyInPlace(sourceData);
 				source.UnlockBits(sourceData);
 			}

@@ -47,26 +47,16 @@ namespace Brirero.ImageProcessing
                 // PixelFormat 1bppIndexed: adjust start and size to always stay on byte boundaries
                 if (format == PixelFormat.Format1bppIndexed)
                 {
-                    // For 1 bit per pixel images, each value is rounded down to a multiple of 8 so
-                    // rows can be copied as whole bytes. For example, X = 13 becomes 8 and Width =
-                    // 21 becomes 16.
+                    // For 1 bit per pixel images, X and Width are rounded down to a multiple of 8
+                    // so rows can be copied as whole bytes. For example, X = 13 becomes 8 and
+                    // Width = 21 becomes 16. Rows are addressed by stride, so Y and Height stay.
                     if ((rectangle.X) % 8 > 0)
                     {
                         rectangle.X = (rectangle.X / 8) * 8;
                     }
-                    if ((rectangle.Y) % 8 > 0)
-                    {
-                        // Y and Height are rounded down as well, even though rows are addressed by
-                        // stride and not by byte.
-                        rectangle.Y = (rectangle.Y / 8) * 8;
-                    }
                     if ((rectangle.Width) % 8 > 0)
                     {
                         rectangle.Width = (rectangle.Width / 8) * 8;
-                    }
-                    if ((rectangle.Height) % 8 > 0)
-                    {
-                        rectangle.Height = (rectangle.Height / 8) * 8;
                     }
                 }
             }
@@ -78,7 +68,8 @@ namespace Brirero.ImageProcessing
                 // further effect.
                 AdjustRectangle(source.Size, source.PixelFormat);
                 Bitmap dest = new Bitmap(rectangle.Width, rectangle.Height, source.PixelFormat);
-                dest.SetResolution(source.HorizontalResolution, source.VerticalResolution);
+                if (source.HorizontalResolution > 0 && source.VerticalResolution > 0)
+                    dest.SetResolution(source.HorizontalResolution, source.VerticalResolution);
                 // Indexed formats need the source palette. Without it, the copied indices would
                 // map to the default palette of the new bitmap.
                 Image.CopyColorMap(source, dest);
@@ -363,17 +354,16 @@ namespace Brirero.ImageProcessing
                         {
                             for (int j = 0; j < destinationData.Height; j++)
                             {
-                                // The 0.5 shift aligns pixel centres. Casting to int truncates
-                                // toward zero, so for values from -0.5 to 0 iy is 0 and dy is
-                                // negative.
-                                double oldy = (j * ratioY) - 0.5;
-                                int iy = (int)oldy;
+                                // The 0.5 shifts align pixel centres. Floor keeps dy in 0..1,
+                                // also for values from -0.5 to 0.
+                                double oldy = ((j + 0.5) * ratioY) - 0.5;
+                                int iy = (int)Math.Floor(oldy);
                                 double dy = oldy - iy;
 
                                 for (int i = 0; i < destinationData.Width; ++i)
                                 {
-                                    double oldx = (i * ratioX) - 0.5f;
-                                    int ix = (int)oldx;
+                                    double oldx = ((i + 0.5) * ratioX) - 0.5;
+                                    int ix = (int)Math.Floor(oldx);
                                     double dx = oldx - ix;
                                     double t = 0;
 
@@ -431,15 +421,15 @@ namespace Brirero.ImageProcessing
                         {
                             for (int j = 0; j < destinationData.Height; j++)
                             {
-                                double oldy = (j * ratioY) - 0.5;
-                                int iy = (int)oldy;
+                                double oldy = ((j + 0.5) * ratioY) - 0.5;
+                                int iy = (int)Math.Floor(oldy);
                                 double dy = oldy - iy;
 
                                 for (int i = 0; i < destinationData.Width; ++i)
                                 {
 
-                                    double oldx = (i * ratioX) - 0.5f;
-                                    int ix = (int)oldx;
+                                    double oldx = ((i + 0.5) * ratioX) - 0.5;
+                                    int ix = (int)Math.Floor(oldx);
                                     double dx = oldx - ix;
                                     double t0 = 0.0F;
                                     double t1 = 0.0F;

@@ -6,13 +6,12 @@ using Brirero.ImageProcessing;
 using Xunit;
 using Img = Brirero.ImageProcessing.Image;
 
-/// <summary>Small bitmaps for the tests; Mono gives a new bitmap 0 dpi, which the library copies.</summary>
+/// <summary>Small bitmaps for the tests, made as a caller makes them (Mono gives them 0 dpi).</summary>
 static class Bitmaps
 {
     public static Bitmap New(int w, int h, PixelFormat format)
     {
         Bitmap b = new Bitmap(w, h, format);
-        b.SetResolution(96, 96);
         if (format == PixelFormat.Format8bppIndexed)
             Image8.SetColorMap(b, Image8.ColorMapType.GrayLinear);
         return b;
@@ -81,6 +80,25 @@ public class PixelTests
         Bitmap mask = Bitmaps.Mask(40, 30, new Rectangle(2, 3, 10, 5));
         Assert.Equal(50, Image1.CountPixels(mask));
         Assert.Equal(new Rectangle(2, 3, 10, 5), Image1.GetBounds(mask));
+        // 1-bit crops align X and Width to bytes, not Y and Height.
+        Bitmap maskCrop = Img.Crop(mask, new Rectangle(3, 3, 13, 5));
+        Assert.Equal(new Size(8, 5), maskCrop.Size);
+        Assert.Equal(30, Image1.CountPixels(maskCrop));
+    }
+
+    [Fact] // I1: bicubic resize keeps flat images flat and aligns pixel centres
+    public void BicubicResizeKeepsEdgesAndCentres()
+    {
+        Bitmap flat = Img.Resize(Bitmaps.Gray(10, 8, 100), new Size(20, 16));
+        Assert.Equal(100, Image8.GetPixel(flat, 0, 0));
+        Assert.Equal(new[] { 200, 100, 50 }, Bitmaps.Rgb(Img.Resize(Bitmaps.Rgb(10, 8, 200, 100, 50), new Size(20, 16)), 0, 0));
+
+        Bitmap ramp = Bitmaps.Gray(40, 2, 0);
+        for (int x = 0; x < 40; x++)
+            for (int y = 0; y < 2; y++)
+                Image8.SetPixel(ramp, x, y, (byte)(6 * x));
+        // Destination pixel 5 covers source pixels 20..23, whose centre is 21.5.
+        Assert.InRange(Image8.GetPixel(Img.Resize(ramp, new Size(10, 2)), 5, 0), 128, 130);
     }
 
     [Fact] // I1
@@ -161,6 +179,27 @@ public class MorphologyTests
         Assert.Equal(new[] { 10, 20, 30 }, Bitmaps.Rgb(erodedRgb, 3, 3));
     }
 
+    [Fact] // I3: the compound filters write their 24-bit results
+    public void ColourOpenCloseSmoothAndTophatsRemoveASpot()
+    {
+        Morphology.StructuringElementType flat = Morphology.StructuringElementType.Flat;
+        Bitmap bright = Bitmaps.Rgb(7, 7, 10, 10, 10);
+        bright.SetPixel(3, 3, Color.FromArgb(200, 200, 200));
+        Bitmap dark = Bitmaps.Rgb(7, 7, 200, 200, 200);
+        dark.SetPixel(3, 3, Color.FromArgb(10, 10, 10));
+        Assert.Equal(new[] { 10, 10, 10 }, Bitmaps.Rgb(new Morphology.Open(3, flat, 1).Apply(bright), 3, 3));
+        Assert.Equal(new[] { 10, 10, 10 }, Bitmaps.Rgb(new Morphology.ProperOpen(3, flat, 1).Apply(bright), 3, 3));
+        Assert.Equal(new[] { 200, 200, 200 }, Bitmaps.Rgb(new Morphology.Close(3, flat, 1).Apply(dark), 3, 3));
+        Assert.Equal(new[] { 200, 200, 200 }, Bitmaps.Rgb(new Morphology.Smooth(3, flat, 1).Apply(dark), 3, 3));
+        // A top-hat leaves the background at Subtract's offset, linear 0.5, and the spot above it.
+        Bitmap brightHat = new Morphology.TophatBright(3, flat, 1).Apply(bright);
+        Bitmap darkHat = new Morphology.TophatDark(3, flat, 1).Apply(dark);
+        Assert.Equal(new[] { 188, 188, 188 }, Bitmaps.Rgb(brightHat, 0, 0));
+        Assert.Equal(new[] { 188, 188, 188 }, Bitmaps.Rgb(darkHat, 0, 0));
+        Assert.True(Bitmaps.Rgb(brightHat, 3, 3)[0] > 188);
+        Assert.True(Bitmaps.Rgb(darkHat, 3, 3)[0] > 188);
+    }
+
     [Fact] // slip: the Bitmap overloads did nothing
     public void ReconstructAndDeconstructInPlace()
     {
@@ -224,6 +263,21 @@ public class ArithmeticTests
         Bitmap stretched = scale.Apply(rgb);
         Assert.Equal(new[] { 0, 0, 0 }, Bitmaps.Rgb(stretched, 0, 0));
         Assert.Equal(new[] { 255, 255, 255 }, Bitmaps.Rgb(stretched, 3, 0));
+
+        // Off the gamma path the stretch is worked out on the bytes.
+        scale.GammaCorrection = false;
+        scale.DetermineAutoOffsetAndScale(rgb);
+        Assert.Equal(new[] { 0, 0, 0 }, Bitmaps.Rgb(scale.Apply(rgb), 0, 0));
+        Assert.Equal(new[] { 255, 255, 255 }, Bitmaps.Rgb(scale.Apply(rgb), 3, 0));
+        Bitmap gray50To200 = Bitmaps.Gray(4, 1, 50);
+        Image8.SetPixel(gray50To200, 3, 0, 200);
+        Arithmetic.Scale grayScale = new Arithmetic.Scale();
+        grayScale.DetermineAutoOffsetAndScale(gray50To200);
+        Assert.Equal(0, Image8.GetPixel(grayScale.Apply(gray50To200), 0, 0));
+        Assert.Equal(255, Image8.GetPixel(grayScale.Apply(gray50To200), 3, 0));
+        grayScale.DetermineAutoOffsetAndScale(gray50To200, 25, 100);
+        Assert.Equal(0, Image8.GetPixel(grayScale.Apply(gray50To200), 0, 0));
+        Assert.Equal(255, Image8.GetPixel(grayScale.Apply(gray50To200), 3, 0));
     }
 }
 
@@ -272,6 +326,14 @@ public class FilterTests
         Bitmap rgb = Bitmaps.Rgb(5, 5, 10, 10, 10);
         rgb.SetPixel(4, 4, Color.FromArgb(250, 0, 0));
         Assert.Equal(new[] { 250, 0, 0 }, Bitmaps.Rgb(new Convolution.Filter(Identity()).Apply(rgb), 4, 4));
+
+        // With a rectangle, the destination keeps its pixels outside it.
+        Convolution.Filter inRectangle = new Convolution.Filter(Identity());
+        inRectangle.Rectangle = new Rectangle(1, 1, 2, 2);
+        Bitmap destination = Bitmaps.Rgb(5, 5, 1, 2, 3);
+        inRectangle.Apply(rgb, destination);
+        Assert.Equal(new[] { 10, 10, 10 }, Bitmaps.Rgb(destination, 1, 1));
+        Assert.Equal(new[] { 1, 2, 3 }, Bitmaps.Rgb(destination, 4, 4));
     }
 
     [Fact] // slip: 8-bit results are clamped, not wrapped
@@ -333,6 +395,10 @@ public class StatisticsTests
 
         Bitmap gray = Bitmaps.Gray(3, 3, 5);
         Assert.Equal(new byte[] { 5 }, Statistics.Extrema(gray)[0]);
+
+        int[] bins = { 0, 0, 9, 0, 0 };
+        Histogram.Smooth(bins, 3);
+        Assert.Equal(new[] { 0, 3, 3, 3, 0 }, bins);
     }
 
     [Fact] // slip: profiles of 8-bit images have one channel
@@ -383,6 +449,15 @@ public class SegmentationTests
         Assert.True(Bitmaps.Bit(mask, 5, 5));
         Assert.False(Bitmaps.Bit(mask, 2, 2));
         Assert.InRange(Image1.CountPixels(mask), 16, 20);
+
+        // The last border point of each pass is tested too.
+        Bitmap red = Bitmaps.Rgb(20, 15, 255, 0, 0);
+        foreach (bool chromaticOnly in new[] { false, true })
+        {
+            Bitmap square = Bitmaps.Mask(20, 15, new Rectangle(8, 5, 4, 4));
+            Assert.True(Masks.Shrink(red, square, new PointF[] { new PointF(9, 6) }, 10, chromaticOnly, -1));
+            Assert.Equal(0, Image1.CountPixels(square));
+        }
     }
 }
 
@@ -406,6 +481,19 @@ public class ClusteringTests
         Assert.Equal(1, Image8.GetPixel(labels, 3, 2));
         Assert.Equal(2, Image8.GetPixel(labels, 6, 0));
         Assert.Equal(3, Image8.GetPixel(labels, 4, 3));
+    }
+
+    [Fact] // I9: labels only inside a region away from the origin
+    public void LabelWritesOnlyInsideTheRegion()
+    {
+        Bitmap rgb = Bitmaps.Rgb(20, 15, 200, 0, 0);
+        double[] lab = new double[3];
+        ColorUtil.GammasRGBToCIELab(new[] { 200, 0, 0 }, lab);
+        Bitmap labels = Bitmaps.Gray(20, 15, 0);
+        Clustering.Label(new[] { lab }, null, new[] { 0 }, 255, rgb, labels, new Region(new Rectangle(8, 3, 6, 5)), 10, true, 0);
+        Assert.Equal(30, Image8.CountPixels(labels, 1));
+        Assert.Equal(1, Image8.GetPixel(labels, 8, 3));
+        Assert.Equal(0, Image8.GetPixel(labels, 1, 1));
     }
 
     [Fact] // slip: saturated colours fall outside the a*b* table
@@ -437,6 +525,20 @@ public class ShadingTests
         int left = Bitmaps.Rgb(flat, 8, 32)[1], right = Bitmaps.Rgb(flat, 56, 32)[1];
         Assert.InRange(Math.Abs(left - right), 0, 12);
     }
+
+    [Fact] // I10 on 8-bit images: no model, and Gaussian light fields at the image size
+    public void GrayCorrectionKeepsTheMeanLevel()
+    {
+        ShadingCorrection.MorphologyAndModel correction = new ShadingCorrection.MorphologyAndModel();
+        correction.Model = ShadingCorrection.Model.None;
+        Assert.Equal(100, Image8.GetPixel(correction.Apply(Bitmaps.Gray(16, 16, 100)), 5, 5));
+        foreach (ShadingCorrection.Model model in new[] { ShadingCorrection.Model.GaussianLightCenter, ShadingCorrection.Model.GaussiansLightCenter })
+        {
+            correction.Model = model;
+            Bitmap flat = correction.Apply(Bitmaps.Gray(16, 16, 100));
+            Assert.InRange(Image8.GetPixel(flat, 15, 15), 95, 105);
+        }
+    }
 }
 
 public class RegionTests
@@ -446,7 +548,7 @@ public class RegionTests
     {
         Bitmap mask = Bitmaps.Mask(20, 20, new Rectangle(3, 4, 5, 6));
         Region region = Image1.ToRegion(mask);
-        Assert.Equal(30, Regions.GetArea(Bitmaps.Rgb(20, 20, 0, 0, 0), region));
+        Assert.Equal(30, Regions.GetArea(Bitmaps.Gray(20, 20, 0), region));
         Bitmap back = Image1.FromRegion(region, 20, 20, Color.Red);
         Assert.Equal(30, Image1.CountPixels(back));
         Point[][] contours = Image1.GetObjectBorderPoints(mask);
