@@ -1397,7 +1397,13 @@ Public Class AnnotatedImage
                     ' 1000 px image uses 0.5.
                     Dim maskScale As Double = CDbl(currentMask.Bitmap.Width) / CDbl(_bitmap.Width)
                     Dim imageRect As New Rectangle(CInt(SourceRectF.X * maskScale), CInt(SourceRectF.Y * maskScale), CInt(SourceRectF.Width * maskScale), CInt(SourceRectF.Height * maskScale))
-                    g.DrawImage(currentMask.Bitmap, clipRect, imageRect, GraphicsUnit.Pixel)
+                    ' Drawn through a 32-bit ARGB view of the mask, since libgdiplus ignores the
+                    ' palette's alpha when it draws an indexed bitmap.
+                    Dim argbData As Imaging.BitmapData = currentMask.Bitmap.LockBits(New Rectangle(0, 0, currentMask.Bitmap.Width, currentMask.Bitmap.Height), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
+                    Dim argbMask As New Bitmap(argbData.Width, argbData.Height, argbData.Stride, Imaging.PixelFormat.Format32bppArgb, argbData.Scan0)
+                    g.DrawImage(argbMask, clipRect, imageRect, GraphicsUnit.Pixel)
+                    argbMask.Dispose()
+                    currentMask.Bitmap.UnlockBits(argbData)
                 End While
             End If
 
@@ -1645,7 +1651,7 @@ Public Class AnnotatedImage
             _bitmap.Save(mstream, Me.Bitmap.RawFormat)
             writer.Write(mstream.ToArray, 0, CInt(mstream.Length))
             writer.Close()
-            uploadRequest.GetResponse()
+            uploadRequest.GetResponse().Close()
         End If
     End Sub
 
@@ -1677,7 +1683,8 @@ Public Class AnnotatedImage
                 ' copied and the source is disposed, which releases the file.
                 Dim temp As System.Drawing.Bitmap = CType(System.Drawing.Image.FromFile(oURI.LocalPath), System.Drawing.Bitmap)
                 loadedBitmap = Brirero.ImageProcessing.Image.Copy(temp)
-                loadedBitmap.SetResolution(temp.HorizontalResolution, temp.VerticalResolution)
+                ' A BMP, or a JPEG without a resolution, has 0 dpi here, which SetResolution refuses.
+                If temp.HorizontalResolution > 0 And temp.VerticalResolution > 0 Then loadedBitmap.SetResolution(temp.HorizontalResolution, temp.VerticalResolution)
                 temp.Dispose()
             Else
                 Dim downloadStream As Stream = SystemUtil.GetHTTPDownloadStream(oURI, URISessionID)
@@ -1888,9 +1895,14 @@ Public Class AnnotatedImage
         iTop = CType(Math.Max(0, objImagePt.Y - 150), Integer)
         iTop = Math.Min(iTop, _bitmap.Height - 300)
 
-        g = Me.ctrlMagnifier.pnlImage.CreateGraphics()
-        g.DrawImage(_bitmap, New Rectangle(1, 1, 300, 300), iLeft, iTop, 300, 300, GraphicsUnit.Pixel)
+        ' The view is the panel's background image, so that the panel shows it whenever it
+        ' paints, from the magnifier's first showing on.
+        Dim view As New Bitmap(300, 300)
+        g = Graphics.FromImage(view)
+        g.DrawImage(_bitmap, New Rectangle(0, 0, 300, 300), iLeft, iTop, 300, 300, GraphicsUnit.Pixel)
         g.Dispose()
+        If Not Me.ctrlMagnifier.pnlImage.BackgroundImage Is Nothing Then Me.ctrlMagnifier.pnlImage.BackgroundImage.Dispose()
+        Me.ctrlMagnifier.pnlImage.BackgroundImage = view
 
         Cursor = cursorMove
         With Control.MousePosition

@@ -466,13 +466,14 @@ Public Class AnnotationContainerCollection
             oSVGXMLFile.Close()
             ' The upload is completed only once the writer is closed and the response is
             ' requested.
-            If Not oUri.IsFile Then oHTTPUploadRequest.GetResponse()
+            If Not oUri.IsFile Then oHTTPUploadRequest.GetResponse().Close()
         Else
             If oUri.IsFile Then
                 Dim strFileName As String = oUri.LocalPath
                 If File.Exists(strFileName) Then File.Delete(strFileName)
             Else
                 Dim objWebClient As New WebClient()
+                If Not String.IsNullOrEmpty(sessionID) Then objWebClient.Headers.Add(HttpRequestHeader.Cookie, "SessionID=" & sessionID)
                 Dim strBindMethod As String = "PUT"
                 ' A URI with a query string is sent by POST, otherwise by PUT.
                 If oUri.Query.Length > 0 Then strBindMethod = "POST"

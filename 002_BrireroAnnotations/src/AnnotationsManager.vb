@@ -184,8 +184,11 @@ Partial Class AnnotationsManager
         Dim node As TreeNode = Me.AnnotationsTree.GetNodeAt(e.X, e.Y)
         Me.AnnotationsTree.SelectedNode = node
         Me.bUISelectEvent = False
+    End Sub
+    Private Sub AnnotationsTree_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles AnnotationsTree.MouseUp
+        ' The menu shows once the click is over, so that the tree does not keep its pressed state.
         If e.Button = Windows.Forms.MouseButtons.Right Then
-            Me.ShowNodeMenu(node, New Point(e.X, e.Y))
+            Me.ShowNodeMenu(Me.AnnotationsTree.GetNodeAt(e.X, e.Y), New Point(e.X, e.Y))
         End If
     End Sub
     ''' <summary>

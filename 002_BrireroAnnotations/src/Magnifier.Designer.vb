@@ -43,6 +43,7 @@ Partial Class Magnifier
         Me.MinimizeBox = False
         Me.Name = "Magnifier"
         Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.SizeGripStyle = System.Windows.Forms.SizeGripStyle.Hide
         Me.Text = "Magnifier"
         Me.TopMost = True

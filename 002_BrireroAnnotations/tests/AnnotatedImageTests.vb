@@ -75,9 +75,21 @@ Public Class LoadAndSaveTests
         Using uploaded As New Bitmap(Path.Combine(WebRoot, folder, "upload.png"))
             Assert.Equal(60, uploaded.Width)
         End Using
+        ' Past the two connections per host: every answer is closed.
+        image.SaveRenderedBitmap(New Uri(baseUrl & "rendered.png"))
+        image.Masks.Add(image.AnnotationContainers.Item("Walls").Annotations.Item("W1"), 60, 40, "m")
+        image.SaveMask(New Uri(baseUrl & "mask.png"), "m")
+        image.LoadMask(New Uri(baseUrl & "mask.png"), "loaded")
+        Assert.Equal(60, image.Masks.Item("loaded").Bitmap.Width)
+        Assert.False(image.AnnotationContainers.Load(New Uri(baseUrl & "missing.svg"), image.URISessionID))
+        image.AnnotationContainers.Clear()
+        image.SaveAnnotations(New Uri(baseUrl & "empty.svg"))
         Dim log As String() = File.ReadAllLines("/tmp/brirero-webserver/access.log")
         Assert.Contains("GET /" & folder & "/photo.png 200 session=session-" & folder, log)
         Assert.Contains("PUT /" & folder & "/upload.png 201 session=session-" & folder, log)
+        Assert.Contains("GET /" & folder & "/mask.png 200 session=session-" & folder, log)
+        Assert.Contains("GET /" & folder & "/missing.svg 404 session=session-" & folder, log)
+        Assert.Contains("PUT /" & folder & "/empty.svg 201 session=session-" & folder, log)
     End Sub
 
     <Fact> ' slip: the rendered image drew lines at the display zoom
@@ -119,11 +131,19 @@ Public Class ViewTests
         Assert.True(image.AnnotationsVisible)
     End Sub
 
-    <Fact> ' A2
+    <Fact> ' A2: from its first showing on, beside the pointer with the image in it
     Public Sub MiddleButtonShowsTheMagnifierWhenTheImageFits()
         Dim image As TestImage = NewImage(1000, 500)
+        Cursor.Position = New Point(400, 300)
         image.Press(MouseButtons.Middle, 100, 100)
         Assert.True(image.MagnifierVisible)
+        Dim magnifier As Magnifier = Nothing
+        For Each f As Form In Application.OpenForms
+            If TypeOf f Is Magnifier AndAlso f.Visible Then magnifier = DirectCast(f, Magnifier)
+        Next
+        Assert.Equal(New Point(405, 305), magnifier.Location)
+        Dim view As Bitmap = CType(magnifier.pnlImage.BackgroundImage, Bitmap)
+        Assert.Equal(Color.Gray.ToArgb(), view.GetPixel(150, 150).ToArgb())
         image.Release(MouseButtons.Middle, 100, 100)
         Assert.False(image.MagnifierVisible)
     End Sub
@@ -363,6 +383,31 @@ Public Class ManagerTests
         End Try
     End Sub
 
+    <Fact> ' A7: a node menu's action, then the mouse moves over the tree
+    Public Sub NodeMenuActionLeavesTheTreeWorking()
+        Dim image As TestImage = NewImage()
+        image.Masks.Add(AddAnnotation(image, "C", "A", Square(20, 20, 10)), 200, 100, "m")
+        image.ShowAnnotationsManager(True)
+        Try
+            Dim tree As TreeView = TreeOf(image)
+            tree.ExpandAll()
+            Assert.Null(UserDoes("sleep 0.3"))
+            Dim mask As Point = tree.PointToScreen(tree.Nodes(1).Nodes(0).Bounds.Location + New Size(5, 5))
+            ' A right click that is held a moment, as a hand does, then "Convert to annotation",
+            ' the menu's third line.
+            Dim moves As String = ""
+            For y As Integer = 0 To 100 Step 10
+                moves &= " mousemove " & mask.X & " " & (mask.Y - 50 + y) & " sleep 0.05"
+            Next
+            Assert.Null(UserDoes("mousemove " & mask.X & " " & mask.Y & " mousedown 3 sleep 0.3 mouseup 3 sleep 0.5 " &
+                                 "mousemove_relative 40 38 sleep 0.2 click 1 sleep 0.5" & moves))
+            Assert.True(image.AnnotationContainers.KeyExists("m"))
+            Assert.Equal(0, image.Masks.Count)
+        Finally
+            image.ShowAnnotationsManager(False)
+        End Try
+    End Sub
+
 End Class
 
 Public Class MaskTests
@@ -379,6 +424,20 @@ Public Class MaskTests
         Dim container As AnnotationContainer = image.AnnotationContainers.Item("fromMask")
         Assert.Equal(1, container.Annotations.Count)
         Assert.InRange(container.GetArea(), 1500, 1700)
+    End Sub
+
+    <Fact> ' A8: a mask is drawn at its palette's alpha and leaves the rest of the image alone
+    Public Sub MaskBlendsOverTheImage()
+        Dim image As TestImage = NewImage()
+        image.Masks.Add(AddAnnotation(image, "C", "A", Square(20, 20, 40)), 200, 100, "m")
+        image.AnnotationsVisible = False
+        Using b As Bitmap = image.GetRenderedImage()
+            Assert.Equal(Color.Gray.ToArgb(), b.GetPixel(100, 50).ToArgb())
+            ' Red at the default alpha of 64 over grey 128: 128 + (255 - 128) * 64 / 255, and 128 * 191 / 255.
+            Dim blended As Color = b.GetPixel(40, 40)
+            Assert.InRange(blended.R, 158, 162)
+            Assert.InRange(blended.G, 94, 98)
+        End Using
     End Sub
 
 End Class

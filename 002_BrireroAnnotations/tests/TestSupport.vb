@@ -43,13 +43,13 @@ Public Module TestSupport
         Return folder
     End Function
 
-    ''' <summary>A grey PNG of the given size, written to path.</summary>
+    ''' <summary>A grey image of the given size, written to path in the format of its extension.</summary>
     Public Function WriteImage(ByVal path As String, ByVal width As Integer, ByVal height As Integer) As String
         Using b As New Bitmap(width, height, PixelFormat.Format24bppRgb)
             Using g As Graphics = Graphics.FromImage(b)
                 g.Clear(Color.Gray)
             End Using
-            b.Save(path, ImageFormat.Png)
+            b.Save(path, Brirero.SystemUtil.GetImageFileType(path))
         End Using
         Return path
     End Function
@@ -117,6 +117,27 @@ Public Module TestSupport
         End Try
         If failure IsNot Nothing Then Throw failure
         Return answered
+    End Function
+
+    ''' <summary>
+    ''' The user's mouse, through xdotool and these commands, while the windows handle their
+    ''' events; returns an exception that the events raised, or Nothing.
+    ''' </summary>
+    Public Function UserDoes(ByVal commands As String) As Exception
+        Dim failure As Exception = Nothing
+        Dim handler As New Threading.ThreadExceptionEventHandler(Sub(s, e) failure = e.Exception)
+        AddHandler Application.ThreadException, handler
+        Dim start As New ProcessStartInfo("xdotool", commands)
+        start.UseShellExecute = False
+        Dim user As Process = Process.Start(start)
+        Dim settle As Date = Date.MaxValue
+        Do While Date.Now < settle
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+            If user.HasExited And settle = Date.MaxValue Then settle = Date.Now.AddMilliseconds(300)
+        Loop
+        RemoveHandler Application.ThreadException, handler
+        Return failure
     End Function
 
     ''' <summary>Clicks the button with this text on a dialog.</summary>

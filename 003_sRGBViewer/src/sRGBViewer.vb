@@ -41,6 +41,7 @@ Public Class sRGBViewer
             .EnableContextMenus = True
             .EnablePropertyDialogs = True
             .EnableTooltips = True
+            .TooltipText = "Zoom in with Shift-Z, zoom out with Z, or zoom with the mouse wheel"
             .LoadBitmap(imageUri)
             .LoadAnnotations(annotationsUri)
         End With

@@ -30,16 +30,19 @@ Public Class ViewerTests
         Next
     End Sub
 
-    <Fact> ' V2
+    <Fact> ' V2, on a BMP (0 dpi here)
     Public Sub OneImagePathOpensTheWindowWithEmptyAnnotations()
-        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
+        Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.bmp"), 200, 100)
         Dim seen As AnnotatedImage = Nothing
         Dim caption As String = Nothing
+        Dim hint As String = Nothing
         Answer(Of sRGBViewer)(Sub(f)
                                   seen = f.AnnotatedImage1
                                   caption = f.Text
+                                  hint = seen.ttHint.GetToolTip(seen)
                               End Sub, Sub() Main.Main(New String() {imagePath}))
         Assert.Equal("sRGBViewer", caption)
+        Assert.Contains("Shift-Z", hint)
         Assert.Equal(New Size(200, 100), seen.ImageSize)
         Assert.Equal(0, seen.AnnotationContainers.Count)
     End Sub

@@ -48,10 +48,17 @@ namespace Brirero
 			}
 		}
 
-		/// <summary>The body of a GET of uri, sent with the session id when one is given.</summary>
+		/// <summary>
+		/// The body of a GET of uri, sent with the session id when one is given. The body is
+		/// handed back in memory, so that the response is closed (a Bitmap keeps its stream).
+		/// </summary>
 		public static Stream GetHTTPDownloadStream(Uri uri, string sessionID)
 		{
-			return CreateRequest(uri, sessionID, "GET").GetResponse().GetResponseStream();
+			MemoryStream body = new MemoryStream();
+			using (WebResponse response = CreateRequest(uri, sessionID, "GET").GetResponse())
+				response.GetResponseStream().CopyTo(body);
+			body.Position = 0;
+			return body;
 		}
 
 		/// <summary>A PUT request for uri, ready for GetRequestStream and GetResponse.</summary>
