@@ -968,14 +968,8 @@ namespace Brirero.ImageProcessing
 
                 for (int i=0; i < offset.GetLength(0); i++)
                 {
-                    double min = (double)extrema[0][i] / 255.0, max = (double)extrema[1][i] / 255.0;
-                    // In the units Apply scales in: linear light on the 24-bit gamma path, else
-                    // gamma-encoded bytes as fractions of 255.
-                    if (gammaCorrection && offset.Length == 3)
-                    {
-                        min = ColorUtil.InverseGammaCorrection(min);
-                        max = ColorUtil.InverseGammaCorrection(max);
-                    }
+                    double min = InApplyUnits(extrema[0][i], offset.Length);
+                    double max = InApplyUnits(extrema[1][i], offset.Length);
                     // The offset is minus the channel minimum, since Apply adds it.
                     offset[i] = -min;
                     // The scale is 1 / (max - min). For example, min 0.2 and max 0.7 give 2. If
@@ -1023,14 +1017,8 @@ namespace Brirero.ImageProcessing
 
                 for (int i=0; i<offset.GetLength(0); i++)
                 {
-                    double low = (double)Histogram.FindCumulativeSumIndex(histogram[i], lowSum) / 255.0;
-                    double high = (double)Histogram.FindCumulativeSumIndex(histogram[i], hiSum) / 255.0;
-                    // Linearised only where Apply scales in linear light (the 24-bit gamma path).
-                    if (gammaCorrection && offset.Length == 3)
-                    {
-                        low = ColorUtil.InverseGammaCorrection(low);
-                        high = ColorUtil.InverseGammaCorrection(high);
-                    }
+                    double low = InApplyUnits(Histogram.FindCumulativeSumIndex(histogram[i], lowSum), offset.Length);
+                    double high = InApplyUnits(Histogram.FindCumulativeSumIndex(histogram[i], hiSum), offset.Length);
                     // The offset is minus the bin where the cumulative count reaches lowSum, since
                     // Apply adds it.
                     offset[i] = -low;
@@ -1042,6 +1030,19 @@ namespace Brirero.ImageProcessing
 
                 this.offset = offset;
                 this.scaleFactor = scaleFactor;
+            }
+
+            /// <summary>
+            /// A byte value in the units Apply scales in: linear light on the 24-bit gamma path,
+            /// else the byte as a fraction of 255.
+            /// </summary>
+            private double InApplyUnits(double value, int channels)
+            {
+                if (gammaCorrection && channels == 3)
+                {
+                    return ColorUtil.InverseGammaCorrection(value / 255.0);
+                }
+                return value / 255.0;
             }
 
 
