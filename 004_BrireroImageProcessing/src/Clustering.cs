@@ -627,9 +627,11 @@ namespace Brirero.ImageProcessing {
 							iHistogramTotals++;
 						}
 
+			// A last level of 0 lets the final pass label the voxels of the lowest density too.
+			alDensity.Add((short)0);
 			alDensity.Sort();
 			alDensity.Reverse();
-			for (aCounter=1; aCounter<alDensity.Count-1; aCounter++){
+			for (aCounter=1; aCounter<alDensity.Count; aCounter++){
 				aDensity = (short)alDensity[aCounter];
 				//Update existing colorclusters
 				for (i=0; i<=iUpperBoundX; i++)
@@ -878,7 +880,7 @@ namespace Brirero.ImageProcessing {
 					ColorUtil.sRGBToCIELab(aColor, aLabColor);
 					aLabColor[1] = Math.Min(m - 1, Math.Max(0, Math.Floor((aLabColor[1]+80)/fVoxelSize)));
 					aLabColor[2] = Math.Min(m - 1, Math.Max(0, Math.Floor((aLabColor[2]+80)/fVoxelSize)));
-					aHistogramMap[(int)aLabColor[1],(int)aLabColor[2]]++;
+					if (aHistogramMap[(int)aLabColor[1],(int)aLabColor[2]]<short.MaxValue-1) aHistogramMap[(int)aLabColor[1],(int)aLabColor[2]]++;
 				}
 			}
 			oBitmap.UnlockBits(aInputImageData);

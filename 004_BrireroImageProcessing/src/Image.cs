@@ -115,13 +115,14 @@ namespace Brirero.ImageProcessing
 		}
 
 		/// <summary>
-		/// If PixelFormat is 8bppIndexed or 1bppIndexed, copy the palette to the destination.
+		/// If PixelFormat is 8bppIndexed, 4bppIndexed or 1bppIndexed, copy the palette to the destination.
 		/// </summary>
 		/// <param name="srcBitmap"></param>
 		/// <param name="dstBitmap"></param>
 		static public void CopyColorMap(Bitmap srcBitmap, Bitmap dstBitmap)
 		{
 			if (srcBitmap.PixelFormat == PixelFormat.Format8bppIndexed ||
+				srcBitmap.PixelFormat == PixelFormat.Format4bppIndexed ||
 				srcBitmap.PixelFormat == PixelFormat.Format1bppIndexed)
 			{
 				// The Palette getter returns a copy, so assigning it to the destination gives it
@@ -299,7 +300,7 @@ namespace Brirero.ImageProcessing
 					height = L.GetLength(0);
 					rect = new Rectangle(0, 0, width, height);
 					// A new 8bppIndexed bitmap has a default palette that is not a grey ramp, so
-					// these values are palette indices rather than guaranteed grey levels.
+					// a linear grey ramp is set below, the one ToArray reads these values with.
 					srcImg = new Bitmap(width, height, PixelFormat.Format8bppIndexed);
 					destData = srcImg.LockBits(rect, 
 						ImageLockMode.WriteOnly, 
@@ -318,6 +319,7 @@ namespace Brirero.ImageProcessing
 						} //for x
 					} //for y
 					srcImg.UnlockBits(destData);
+					Image8.SetColorMap(srcImg, Image8.ColorMapType.GrayLinear);
 
 					break;
 				}

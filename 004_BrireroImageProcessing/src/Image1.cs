@@ -565,12 +565,12 @@ namespace Brirero.ImageProcessing
 			Bitmap maskNG = new Bitmap(oRect.Width + 2, oRect.Height + 2, 
 				PixelFormat.Format1bppIndexed);
 
-			// Both scratch masks are locked over oRect, so the coordinates in maskNG are offset by
-			// (1, 1) when it is read or written.
+			// maskNew is locked over oRect and maskNG over its whole padded size, so the
+			// coordinates in maskNG are offset by (1, 1) when it is read or written.
 			BitmapData maskNewData = maskNew.LockBits(oRect, ImageLockMode.ReadOnly, 
 				PixelFormat.Format1bppIndexed);
 
-			BitmapData maskNGData = maskNG.LockBits(oRect, ImageLockMode.ReadOnly, 
+			BitmapData maskNGData = maskNG.LockBits(new Rectangle(0, 0, maskNG.Width, maskNG.Height), ImageLockMode.ReadOnly, 
 				PixelFormat.Format1bppIndexed);
 
 			byte *pMask, pMaskRow, pMaskNew, pMaskNewRow, pMaskNGData;
@@ -634,6 +634,8 @@ namespace Brirero.ImageProcessing
 			}
 			maskNew.UnlockBits(maskNewData);
 			maskNG.UnlockBits(maskNGData);
+			maskNew.Dispose();
+			maskNG.Dispose();
 
 			// Each element of the result is one contour, held as a Point[] in tracing order.
 			Point[][] objPts = new Point[objectBorderPts.Count][];

@@ -67,7 +67,7 @@ namespace Brirero.ImageProcessing
 			Rectangle rectangle = new Rectangle(0, 0, oBitmap.Width, oBitmap.Height);
 			// Locking and unlocking for a single pixel is costly. Callers that touch many pixels
 			// should lock once and use the pointer overloads.
-			BitmapData bitmapData = oBitmap.LockBits(rectangle, ImageLockMode.ReadOnly, PixelFormat.Format8bppIndexed);
+			BitmapData bitmapData = oBitmap.LockBits(rectangle, ImageLockMode.ReadWrite, PixelFormat.Format8bppIndexed);
 
 			SetPixel(bitmapData, x, y, pixel);
 

@@ -99,12 +99,17 @@ namespace Brirero.ImageProcessing
                     ImageLockMode.ReadWrite,
                     destination.PixelFormat);
 
-                Apply(sourceData, destinationData);
-
-                source.UnlockBits(sourceData);
-                // Both bitmaps must be unlocked even if the filter writes nothing, or later
-                // LockBits calls on them fail.
-                destination.UnlockBits(destinationData);
+                try
+                {
+                    Apply(sourceData, destinationData);
+                }
+                finally
+                {
+                    source.UnlockBits(sourceData);
+                    // Both bitmaps must be unlocked even if the filter fails, or later
+                    // LockBits calls on them fail.
+                    destination.UnlockBits(destinationData);
+                }
             }
 
 
@@ -229,6 +234,9 @@ namespace Brirero.ImageProcessing
                             }
                         }
                         break;
+                    default:
+                        throw new ArgumentException("This filter does not support "
+                            + sourceData.PixelFormat.ToString());
                 }
             }
         }

@@ -87,6 +87,7 @@ namespace Brirero.ImageProcessing
 			m.Scale(scale, scale);
 			// Transform changes the region in place.
 			region.Transform(m);
+			m.Dispose();
 		}
 
 		static public Region FromImage(Bitmap mask)

@@ -302,6 +302,8 @@ namespace Brirero.ImageProcessing
 					destination.UnlockBits(destData);
 					additions.UnlockBits(addData);
 					source.UnlockBits(srcData);
+					temp.Dispose();
+					additions.Dispose();
 
 					if (currentAdded > 0)
 					{

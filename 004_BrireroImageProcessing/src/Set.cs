@@ -44,8 +44,11 @@ namespace Brirero.ImageProcessing {
 				// The whole bitmap is locked. The rectangle only limits the loop, not the lock.
 				Rectangle rectangle = new Rectangle(0, 0, source.Width, source.Height);
 				BitmapData sourceData = source.LockBits(rectangle, ImageLockMode.ReadWrite, source.PixelFormat);
-				ApplyInPlace(sourceData);
-				source.UnlockBits(sourceData);
+				try {
+					ApplyInPlace(sourceData);
+				} finally {
+					source.UnlockBits(sourceData);
+				}
 			}
 
 			public unsafe void ApplyInPlace(BitmapData sourceData) {
@@ -149,11 +152,15 @@ namespace Brirero.ImageProcessing {
 			/// </summary>
 			public void ApplyInPlace(Bitmap source1, Bitmap source2) {
 				Rectangle rectangle = new Rectangle(0, 0, source1.Width, source1.Height);
-				BitmapData source1Data = source1.LockBits(rectangle, ImageLockMode.ReadWrite, source1.PixelFormat);
+				// source2 is locked first, so that when its lock fails source1 is not left locked.
 				BitmapData source2Data = source2.LockBits(rectangle, ImageLockMode.ReadOnly, source2.PixelFormat);
-				ApplyInPlace(source1Data, source2Data);
-				source1.UnlockBits(source1Data);
-				source2.UnlockBits(source2Data);
+				BitmapData source1Data = source1.LockBits(rectangle, ImageLockMode.ReadWrite, source1.PixelFormat);
+				try {
+					ApplyInPlace(source1Data, source2Data);
+				} finally {
+					source1.UnlockBits(source1Data);
+					source2.UnlockBits(source2Data);
+				}
 			}
 
 			/// <summary>
@@ -270,9 +277,12 @@ namespace Brirero.ImageProcessing {
 				// that large.
 				BitmapData source1Data = source1.LockBits(rectangle, ImageLockMode.ReadWrite, source1.PixelFormat);
 				BitmapData source2Data = source2.LockBits(rectangle, ImageLockMode.ReadOnly, source2.PixelFormat);
-				ApplyInPlace(source1Data, source2Data);
-				source1.UnlockBits(source1Data);
-				source2.UnlockBits(source2Data);
+				try {
+					ApplyInPlace(source1Data, source2Data);
+				} finally {
+					source1.UnlockBits(source1Data);
+					source2.UnlockBits(source2Data);
+				}
 			}
 
 			public unsafe void ApplyInPlace(BitmapData source1Data, BitmapData source2Data) {
@@ -336,6 +346,8 @@ namespace Brirero.ImageProcessing {
 							}
 						}
 						break;
+					default:
+						throw new ArgumentException("This filter does not support " + source1Data.PixelFormat.ToString());
 				}
 			}
 		}

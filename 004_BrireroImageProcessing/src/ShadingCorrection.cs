@@ -341,6 +341,9 @@ namespace Brirero.ImageProcessing
 						{
 							extracter.Color=col;
 							Bitmap plane=Image.Resize(extracter.Apply(image),sizeModel);
+							// Each plane is fitted from the start simplex, not from the previous
+							// plane's collapsed one.
+							Array.Copy(solverPar,solverPar1,56);
 
 							// ModelFitError reads pixels through this field, so it must stay
 							// locked while the solver runs and be unlocked after.
@@ -439,6 +442,9 @@ namespace Brirero.ImageProcessing
 						{
 							extracter.Color=col;
 							Bitmap plane=Image.Resize(extracter.Apply(image),sizeModel);
+							// Each plane is fitted from the start simplex, not from the previous
+							// plane's collapsed one.
+							Array.Copy(solverPar,solverPar1,132);
 
 							modelInputData=plane.LockBits(rect,ImageLockMode.ReadOnly,PixelFormat.Format8bppIndexed);
 							//Start the model fitting

@@ -448,9 +448,9 @@ namespace Brirero.ImageProcessing
                 rectangle = Regions.GetBounds(image, region);
             }
             Rectangle fullImageRectangle = new Rectangle(0, 0, image.Width, image.Height);
-            // An empty rectangle means the whole image; the rectangle is used as given, without
-            // the bounds handling applied in Mean.
-            Rectangle rect = (rectangle.IsEmpty ? fullImageRectangle : rectangle);
+            // An empty rectangle means the whole image; as in Mean, the rectangle is clipped to
+            // the image.
+            Rectangle rect = Util.LoopRectangle(rectangle, image);
 
             BitmapData sourceData = image.LockBits(fullImageRectangle, ImageLockMode.ReadOnly, image.PixelFormat);
             byte* imagepter = (byte*)sourceData.Scan0.ToPointer();

@@ -94,10 +94,15 @@ namespace Brirero.ImageProcessing
                 BitmapData sd = source.LockBits(r1, ImageLockMode.ReadOnly, source.PixelFormat);
                 BitmapData dd = destination.LockBits(r2, ImageLockMode.ReadWrite, destination.PixelFormat);
 
-                Apply(sd, dd);
-
-                source.UnlockBits(sd);
-                destination.UnlockBits(dd);
+                try
+                {
+                    Apply(sd, dd);
+                }
+                finally
+                {
+                    source.UnlockBits(sd);
+                    destination.UnlockBits(dd);
+                }
 
             }
 
@@ -166,6 +171,23 @@ namespace Brirero.ImageProcessing
                         }
                         break;
 
+                    default:
+
+                        // Other formats of whole bytes per pixel (16, 32, 48 and 64 bit) are
+                        // copied as in the 24 bit case; 4 bit indexed images are refused.
+                        int bytes = System.Drawing.Image.GetPixelFormatSize(sourceData.PixelFormat) / 8;
+                        if (bytes == 0)
+                            throw new ArgumentException("This filter does not support " + sourceData.PixelFormat.ToString());
+                        sp += rectangle.Top * srcStride + rectangle.Left * bytes;
+
+                        len = rectangle.Width * bytes;
+                        for (x = rectangle.Top; x < rectangle.Bottom; x += 1)
+                        {
+                            Util.CopyMemory(dp, sp, len);
+                            sp += srcStride;
+                            dp += destStride;
+                        }
+                        break;
                 }
             }
         }
@@ -250,10 +272,15 @@ namespace Brirero.ImageProcessing
                 BitmapData sd = source.LockBits(r1, ImageLockMode.ReadOnly, source.PixelFormat);
                 BitmapData dd = destination.LockBits(r2, ImageLockMode.ReadWrite, destination.PixelFormat);
 
-                Apply(sd, dd);
-
-                source.UnlockBits(sd);
-                destination.UnlockBits(dd);
+                try
+                {
+                    Apply(sd, dd);
+                }
+                finally
+                {
+                    source.UnlockBits(sd);
+                    destination.UnlockBits(dd);
+                }
 
             }
 

@@ -84,6 +84,13 @@ public class PixelTests
         Bitmap maskCrop = Img.Crop(mask, new Rectangle(3, 3, 13, 5));
         Assert.Equal(new Size(8, 5), maskCrop.Size);
         Assert.Equal(30, Image1.CountPixels(maskCrop));
+
+        // 32-bit crops copy their pixels; a format that Resize refuses leaves the source unlocked.
+        Bitmap argb = Bitmaps.New(6, 6, PixelFormat.Format32bppArgb);
+        argb.SetPixel(4, 5, Color.FromArgb(255, 9, 8, 7));
+        Assert.Equal(Color.FromArgb(255, 9, 8, 7).ToArgb(), Img.Crop(argb, new Rectangle(2, 2, 4, 4)).GetPixel(2, 3).ToArgb());
+        Assert.Throws<ArgumentException>(() => Img.Resize(argb, new Size(3, 3)));
+        argb.UnlockBits(argb.LockBits(new Rectangle(0, 0, 6, 6), ImageLockMode.ReadOnly, argb.PixelFormat));
     }
 
     [Fact] // I1: bicubic resize keeps flat images flat and aligns pixel centres
@@ -109,6 +116,9 @@ public class PixelTests
         Assert.Equal(3, planes.Length);
         Assert.Equal(ColorUtil.InverseGammaCorrection(200 / 255.0), planes[0][1, 1], 6);
         Assert.Equal(new[] { 200, 100, 50 }, Bitmaps.Rgb(Img.FromArray(planes), 2, 2));
+        // One plane comes back with the grey ramp that ToArray reads it with.
+        Bitmap gray = Img.FromArray(new[] { new double[,] { { 0.5 } } });
+        Assert.Equal(Color.FromArgb(128, 128, 128).ToArgb(), gray.Palette.Entries[128].ToArgb());
     }
 
     [Fact] // I1: palettes
@@ -293,6 +303,8 @@ public class SetTests
         Assert.Equal(80, Image1.CountPixels(new Set.Xor().Apply(a, b)));
         Assert.Equal(40, Image1.CountPixels(new Set.Exclude().Apply(a, b)));
         Assert.Equal(40, Image1.CountPixels(new Set.Complement().Apply(a)));
+        Bitmap argb = Bitmaps.New(4, 4, PixelFormat.Format32bppArgb);
+        Assert.Throws<ArgumentException>(() => new Set.Union().ApplyInPlace(argb, Bitmaps.New(4, 4, PixelFormat.Format32bppArgb)));
     }
 
     [Fact] // I5: 24-bit complement in linear light
@@ -358,6 +370,7 @@ public class FilterTests
         Bitmap median = NonLinear.Median(rgb, new Size(3, 3));
         Assert.Equal(new[] { 255, 255, 255 }, Bitmaps.Rgb(median, 4, 2));
         Assert.Equal(new[] { 0, 0, 0 }, Bitmaps.Rgb(median, 1, 1));
+        Assert.Throws<ArgumentException>(() => NonLinear.Median(Bitmaps.New(4, 4, PixelFormat.Format32bppArgb), new Size(3, 3)));
     }
 
     [Fact] // I6: LUT and polynomial colour correction
@@ -392,6 +405,13 @@ public class StatisticsTests
         int[][] histogram = Statistics.Histogram(rgb);
         Assert.Equal(15, histogram[0][10]);
         Assert.Equal(20, Histogram.FindCumulativeSumIndex(histogram[1], 2));
+        // A rectangle reaching past the image counts only the pixels inside.
+        Statistics partly = new Statistics(rgb);
+        partly.Rectangle = new Rectangle(2, 2, 4, 4);
+        int counted = 0;
+        foreach (int count in partly.Histogram()[0])
+            counted += count;
+        Assert.Equal(4, counted);
 
         Bitmap gray = Bitmaps.Gray(3, 3, 5);
         Assert.Equal(new byte[] { 5 }, Statistics.Extrema(gray)[0]);
@@ -506,6 +526,22 @@ public class ClusteringTests
         foreach (short v in map)
             total += v;
         Assert.Equal(2, total);
+        // A bin with more pixels than a short holds stays at its largest count.
+        short most = 0;
+        foreach (short v in Clustering.CIEabDensityMap(Bitmaps.Rgb(200, 200, 0, 255, 0), 10, 0))
+            most = Math.Max(most, v);
+        Assert.Equal(short.MaxValue - 1, most);
+    }
+
+    [Fact] // the lowest density level is labelled too, so a map with one level has one cluster
+    public void DensityLevelsDownToTheLowestAreLabelled()
+    {
+        short[,,] density = new short[3, 3, 3];
+        density[1, 1, 1] = 5;
+        int highest;
+        short[,,] clusters = Clustering.DensityToColorClusterMapOld(density, true, out highest);
+        Assert.Equal(1, highest);
+        Assert.Equal(1, clusters[1, 1, 1]);
     }
 }
 
@@ -538,6 +574,19 @@ public class ShadingTests
             Bitmap flat = correction.Apply(Bitmaps.Gray(16, 16, 100));
             Assert.InRange(Image8.GetPixel(flat, 15, 15), 95, 105);
         }
+    }
+
+    [Fact] // I10: each colour plane gets its own Gaussian fit
+    public void ColourGaussianModelFitsEachPlane()
+    {
+        Bitmap rgb = Bitmaps.New(32, 32, PixelFormat.Format24bppRgb);
+        for (int y = 0; y < 32; y++)
+            for (int x = 0; x < 32; x++)
+                rgb.SetPixel(x, y, Color.FromArgb(150, (int)(60 + 180 * Math.Exp(-((x - 16) * (x - 16) + (y - 16) * (y - 16)) / 60.0)), 150));
+        ShadingCorrection.MorphologyAndModel correction = new ShadingCorrection.MorphologyAndModel();
+        correction.Model = ShadingCorrection.Model.GaussianLightCenter;
+        correction.Apply(rgb);
+        Assert.InRange(Bitmaps.Rgb(correction.LightField, 16, 16)[1] - Bitmaps.Rgb(correction.LightField, 1, 1)[1], 80, 255);
     }
 }
 
