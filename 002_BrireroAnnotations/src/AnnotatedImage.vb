@@ -717,7 +717,9 @@ Public Class AnnotatedImage
                     Me.AnnotationsVisible = False
                 Else
                     ' When the image fits there is nothing to pan, so the middle button shows the
-                    ' magnifier instead.
+                    ' magnifier instead. The visibility is kept too, for MouseUp to restore when
+                    ' the magnifier was refused.
+                    Me.currentAnnotationsVisibility = Me.AnnotationsVisible
                     Me.MagnifierVisible = True
                 End If
 
@@ -1646,11 +1648,14 @@ Public Class AnnotatedImage
         Else
             Dim uploadRequest As HttpWebRequest = SystemUtil.GetHTTPUploadRequest(oUri, Me.URISessionID)
             Dim writer As IO.Stream = uploadRequest.GetRequestStream()
-            Dim mstream As New MemoryStream
-            ' Uploads use the RawFormat of the displayed bitmap, whichever bitmap is passed.
-            _bitmap.Save(mstream, Me.Bitmap.RawFormat)
-            writer.Write(mstream.ToArray, 0, CInt(mstream.Length))
-            writer.Close()
+            Try
+                Dim mstream As New MemoryStream
+                ' Uploads use the RawFormat of the displayed bitmap, whichever bitmap is passed.
+                _bitmap.Save(mstream, Me.Bitmap.RawFormat)
+                writer.Write(mstream.ToArray, 0, CInt(mstream.Length))
+            Finally
+                writer.Close()
+            End Try
             uploadRequest.GetResponse().Close()
         End If
     End Sub
@@ -1659,8 +1664,8 @@ Public Class AnnotatedImage
         'Save
         SaveBitmap(_bitmap, oUri)
 
-        'Update bitmapurl
-        If _bitmapURI.IsFile Then
+        'Update bitmapurl; a bitmap that was set directly has none
+        If _bitmapURI IsNot Nothing AndAlso _bitmapURI.IsFile Then
             _bitmapURI = oUri
         End If
     End Sub
@@ -1716,7 +1721,8 @@ Public Class AnnotatedImage
 
     Public Sub LoadMask(ByVal oURI As Uri, ByVal key As String)
         Dim loadedBitmap As Bitmap = Me.CreateBitmapFromUri(oURI)
-        Me._masks.Add(New Mask(loadedBitmap), key)
+        ' As in LoadBitmap, a URI that cannot be read adds nothing.
+        If Not loadedBitmap Is Nothing Then Me._masks.Add(New Mask(loadedBitmap), key)
     End Sub
 
     Public Sub SaveMask(ByVal oURI As Uri, ByVal key As String)

@@ -391,7 +391,9 @@ Public Class Annotation
             ' stay hittable. Example: constant mode with LineWidth 1 and DisplayZoom 0.5 gives
             ' a minimum of 3 / 0.5 = 6, so the pen is 6 image units, which is 3 on screen.
             oPen = New Pen(Color.Black, Max(selectWidth, minSelectionWidth))
-            Return (Me.Path.IsOutlineVisible(pt, oPen))
+            Dim hit As Boolean = Me.Path.IsOutlineVisible(pt, oPen)
+            oPen.Dispose()
+            Return hit
 
         ElseIf Points.Count = 1 Then    'if the Annotation is a point
             ' A single point is hit-tested with the point square instead of a pen.
@@ -706,6 +708,7 @@ Public Class Annotation
     Private Sub UpdateCachedRegion()
         ' only do the computations when the cached region is outdated
         If needRegionUpdate Then
+            If _region IsNot Nothing Then _region.Dispose()
             _region = CreateRegion()
             needRegionUpdate = False
         End If
@@ -716,6 +719,7 @@ Public Class Annotation
     Private Sub UpdateCachedPath()
         ' only do the computations when the cached path is outdated
         If needPathUpdate Then
+            If _path IsNot Nothing Then _path.Dispose()
             _path = CreateGraphicsPath()
             needPathUpdate = False
         End If

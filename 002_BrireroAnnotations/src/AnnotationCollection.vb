@@ -54,6 +54,7 @@ Public Class AnnotationCollection
     Public Sub Add(ByVal value As Annotation, ByVal key As String)
         '*** if this annotation already exists, remove it from the collection
         If KeyExists(key) Then
+            Detach(Item(key))
             BaseRemove((key))
         End If
 
@@ -89,16 +90,22 @@ Public Class AnnotationCollection
     ''' The Removed event here carries no item or index.
     ''' </summary>
     Public Sub Remove(ByVal key As String)
+        Detach(Item(key))
         BaseRemove(key)
         RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted))
     End Sub
 
     Public Sub Remove(ByVal index As Integer)
+        Detach(Item(index))
         BaseRemoveAt(index)
         RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemDeleted, index))
     End Sub
 
     Public Sub Clear()
+        Dim i As Integer
+        For i = 0 To Me.Count - 1
+            Detach(Item(i))
+        Next
         BaseClear()
         RaiseEvent Changed(Me, New CollectionChangedEventArgs(CollectionChangedEventArgs.EventType.ItemsDeleted))
     End Sub
@@ -159,6 +166,15 @@ Public Class AnnotationCollection
 
     Private Sub RaiseAnnotationPointCollectionChanged(ByVal sender As Object, ByVal e As CollectionChangedEventArgs)
         RaiseEvent AnnotationPointCollectionChanged(sender, e)
+    End Sub
+
+    ''' <summary>
+    ''' An annotation that leaves the collection no longer routes its events through it.
+    ''' </summary>
+    Private Sub Detach(ByVal value As Annotation)
+        If value Is Nothing Then Exit Sub
+        RemoveHandler value.Changed, AddressOf RaiseAnnotationChanged
+        RemoveHandler value.PointsChanged, AddressOf RaiseAnnotationPointCollectionChanged
     End Sub
 
     Private _updating As Boolean = False

@@ -268,14 +268,14 @@ Public Class AnnotationContainerCollection
         If oUri.IsFile Then
             If IO.File.Exists(oUri.LocalPath) Then
                 Try
-                    Dim objStreamReader As New IO.StreamReader(oUri.LocalPath)
-                    Dim objXmlTextReader As New XmlTextReader(objStreamReader)
-                    ' Resolvers are cleared so the external svg11 DTD that Save writes into
-                    ' the DOCTYPE is not fetched during load.
-                    objXmlTextReader.XmlResolver = Nothing
-                    oSVGXMLDocument.XmlResolver = Nothing
-                    oSVGXMLDocument.Load(objXmlTextReader)
-                    objStreamReader.Close()
+                    Using objStreamReader As New IO.StreamReader(oUri.LocalPath)
+                        Dim objXmlTextReader As New XmlTextReader(objStreamReader)
+                        ' Resolvers are cleared so the external svg11 DTD that Save writes into
+                        ' the DOCTYPE is not fetched during load.
+                        objXmlTextReader.XmlResolver = Nothing
+                        oSVGXMLDocument.XmlResolver = Nothing
+                        oSVGXMLDocument.Load(objXmlTextReader)
+                    End Using
                 Catch ex As Exception
                     Return False
                 End Try
@@ -284,10 +284,10 @@ Public Class AnnotationContainerCollection
             End If
         Else
             Try
-                Dim oStream As Stream = SystemUtil.GetHTTPDownloadStream(oUri, sessionID)
-                oSVGXMLDocument.XmlResolver = Nothing
-                oSVGXMLDocument.Load(oStream)
-                oStream.Close()
+                Using oStream As Stream = SystemUtil.GetHTTPDownloadStream(oUri, sessionID)
+                    oSVGXMLDocument.XmlResolver = Nothing
+                    oSVGXMLDocument.Load(oStream)
+                End Using
             Catch ex As Exception
                 Return False
             End Try

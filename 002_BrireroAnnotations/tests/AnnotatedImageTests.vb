@@ -50,6 +50,15 @@ Public Class LoadAndSaveTests
         image.SaveMask(New Uri(maskPath), "m")
         image.LoadMask(New Uri(maskPath), "loaded")
         Assert.Equal(120, image.Masks.Item("loaded").Bitmap.Width)
+        image.LoadMask(New Uri(Path.Combine(folder, "missing.png")), "missing")
+        Assert.Equal(2, image.Masks.Count)
+
+        ' A bitmap set directly has no URI of its own to follow the save.
+        Dim direct As New AnnotatedImage
+        direct.MaximimumSize = New Size(800, 600)
+        direct.Bitmap = New Bitmap(10, 10)
+        direct.Save(New Uri(Path.Combine(folder, "direct.png")), New Uri(Path.Combine(folder, "direct.svg")))
+        Assert.True(File.Exists(Path.Combine(folder, "direct.png")))
     End Sub
 
     <Fact> ' A1: http loads and saves carry the session id
@@ -146,6 +155,12 @@ Public Class ViewTests
         Assert.Equal(Color.Gray.ToArgb(), view.GetPixel(150, 150).ToArgb())
         image.Release(MouseButtons.Middle, 100, 100)
         Assert.False(image.MagnifierVisible)
+
+        ' At 1:1 the magnifier is refused with a message, and the annotations stay visible.
+        Dim small As TestImage = NewImage()
+        Answer(Of SkippableMessage)(Sub(f) Click(f, "OK"), Sub() small.Press(MouseButtons.Middle, 50, 50))
+        small.Release(MouseButtons.Middle, 50, 50)
+        Assert.True(small.AnnotationsVisible)
     End Sub
 
 End Class
