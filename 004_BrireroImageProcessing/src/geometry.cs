@@ -142,12 +142,17 @@ namespace Brirero.ImageProcessing
                         break;
 
                     case PixelFormat.Format24bppRgb:
+                    default:
 
                         // Three bytes per pixel, so the row offset is Left * 3. For example, Left
-                        // = 10 skips 30 bytes.
-                        sp += rectangle.Top * srcStride + rectangle.Left * 3;
+                        // = 10 skips 30 bytes. Other formats of whole bytes per pixel (16, 32, 48
+                        // and 64 bit) are copied the same way; 4 bit indexed images are refused.
+                        int bytes = System.Drawing.Image.GetPixelFormatSize(sourceData.PixelFormat) / 8;
+                        if (bytes == 0)
+                            throw new ArgumentException("This filter does not support " + sourceData.PixelFormat.ToString());
+                        sp += rectangle.Top * srcStride + rectangle.Left * bytes;
 
-                        len = rectangle.Width * 3;
+                        len = rectangle.Width * bytes;
                         for (x = rectangle.Top; x < rectangle.Bottom; x += 1)
                         {
                             Util.CopyMemory(dp, sp, len);
@@ -163,24 +168,6 @@ namespace Brirero.ImageProcessing
                         sp += rectangle.Top * srcStride + rectangle.Left / 8;
 
                         len = rectangle.Width / 8;
-                        for (x = rectangle.Top; x < rectangle.Bottom; x += 1)
-                        {
-                            Util.CopyMemory(dp, sp, len);
-                            sp += srcStride;
-                            dp += destStride;
-                        }
-                        break;
-
-                    default:
-
-                        // Other formats of whole bytes per pixel (16, 32, 48 and 64 bit) are
-                        // copied as in the 24 bit case; 4 bit indexed images are refused.
-                        int bytes = System.Drawing.Image.GetPixelFormatSize(sourceData.PixelFormat) / 8;
-                        if (bytes == 0)
-                            throw new ArgumentException("This filter does not support " + sourceData.PixelFormat.ToString());
-                        sp += rectangle.Top * srcStride + rectangle.Left * bytes;
-
-                        len = rectangle.Width * bytes;
                         for (x = rectangle.Top; x < rectangle.Bottom; x += 1)
                         {
                             Util.CopyMemory(dp, sp, len);
