@@ -55,6 +55,7 @@ Public Class AnnotationCollection
         '*** if this annotation already exists, remove it from the collection
         If KeyExists(key) Then
             Detach(Item(key))
+            Item(key)._annotationContainer = Nothing
             BaseRemove((key))
         End If
 

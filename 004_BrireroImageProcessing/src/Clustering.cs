@@ -175,8 +175,8 @@ namespace Brirero.ImageProcessing {
 												}
 											}
  										}
-										if (aStolen) break;
 									}
+									if (aStolen) break;
 								}
 							}
 						}
