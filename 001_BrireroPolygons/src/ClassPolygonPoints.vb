@@ -374,7 +374,7 @@ Public Class PolygonPoints
                     pt2 = CType(arrCopy(i + 1), PointF)
                     ' Length of segment
                     d = Sqrt((pt1.X - pt2.X) ^ 2 + (pt1.Y - pt2.Y) ^ 2)
-                    ' Keep all segments longer than xxx, remove shorter
+                    ' Keep all segments longer than sMinDist, remove shorter
                     If d > sMinDist Then
                         ' Add point
                         MyBase.Add(pt2)
@@ -412,7 +412,7 @@ Public Class PolygonPoints
                     e = New PointF(pt2.X - pt1.X, pt2.Y - pt1.Y)
                     ' Length of segment
                     d = Sqrt(e.X ^ 2 + e.Y ^ 2)
-                    ' Split segments longer than xxx
+                    ' Split segments longer than sMaxDist
                     If d > sMaxDist Then
                         ' Number of points needed to split segment
                         m = Floor(d / sMaxDist)
@@ -449,7 +449,7 @@ Public Class PolygonPoints
         Dim myArgs As Brirero.Polygons.CollectionChangedEventArgs
         If Me.Count > 0 Then
             Dim i As Integer
-            Dim ptFrom, ptTo As PointF
+            Dim ptFrom As PointF
             ' All points are shifted before a single ItemsSet event is raised. An empty list
             ' raises no event.
             For i = 0 To MyBase.Count - 1
@@ -566,7 +566,7 @@ Public Class PolygonPoints
         ' Transform works on a copy because TransformPoints changes the array in place. The list
         ' is then replaced in one step. The matrix is not disposed here, so it stays owned by the
         ' caller.
-        Dim pts As PointF() = DirectCast(Me.ToArray(PointF.Empty.GetType), PointF())
+        Dim pts As PointF() = DirectCast(Me.ToArray(GetType(PointF)), PointF())
         Dim myArgs As Brirero.Polygons.CollectionChangedEventArgs
         If pts.Length > 0 Then
             m.TransformPoints(pts)

@@ -20,7 +20,6 @@ Public Class Polygon : Implements IDisposable
 
     ' Only 1 bit images are accepted; any other format throws.
     If (mask.PixelFormat = Imaging.PixelFormat.Format1bppIndexed) Then
-      Dim colPal As Imaging.ColorPalette = mask.Palette
       Dim pointArrArr As Point()() = Image1.GetObjectBorderPoints(mask)
       Dim objRet(pointArrArr.Length - 1) As Polygon
       For I As Integer = 0 To pointArrArr.GetUpperBound(0)
@@ -123,7 +122,7 @@ Public Class Polygon : Implements IDisposable
 
       Dim points() As PointF
 
-      points = CType(_points.ToArray(PointF.Empty.GetType), PointF())
+      points = CType(_points.ToArray(GetType(PointF)), PointF())
 
       pth.AddLines(points)
 
@@ -253,9 +252,7 @@ Public Class Polygon : Implements IDisposable
   Public Overridable Function GetCompactness(ByVal perimeter As Double, ByVal area As Double) As Double
 
     ' According to Zhu et al., also suitable for digital compactness
-    Dim compactness As Double = (Math.Sqrt(area) * 3.53) / perimeter
-
-    Return compactness
+    Return (Math.Sqrt(area) * 3.53) / perimeter
   End Function
 
   ''' <summary>

@@ -4,7 +4,7 @@ Imports Brirero.ImageProcessing
 
 Public Class PolygonPointsTests
 
-    <Fact> ' P1
+    <Fact>
     Public Sub EditsRaiseChangedWithTypeAndIndex()
         Dim pts As New PolygonPoints
         Dim events As New List(Of CollectionChangedEventArgs)
@@ -27,7 +27,7 @@ Public Class PolygonPointsTests
         Assert.Equal(CollectionChangedEventArgs.EventType.ItemsDeleted, events(6).Type)
     End Sub
 
-    <Fact> ' P1
+    <Fact>
     Public Sub ShapesAreClosedAndTransformsMoveEveryPoint()
         Dim pts As New PolygonPoints
         pts.SetToRectangle(New PointF(0, 0), New PointF(4, 3))
@@ -37,7 +37,7 @@ Public Class PolygonPointsTests
         pts.SetToCircle(New PointF(1, 1), 2, 4)
         Assert.Equal(5, pts.Count)
         Assert.True(pts.IsClosed())
-        Assert.Equal(3.0F, CType(pts(0), PointF).X, 4)
+        Assert.Equal(3.0F, pts(0).X, 4)
         pts.Move(1, 2)
         Assert.Equal(New PointF(4, 3), pts(0))
         pts.Scale(2)
@@ -52,7 +52,7 @@ Public Class PolygonPointsTests
         Assert.Equal(New PointF(1, 1), pts(4))
     End Sub
 
-    <Fact> ' slip: the subdivision added the last point twice
+    <Fact> ' the subdivision adds the last point once
     Public Sub QuantizeSplitsLongSegmentsAndDropsShortOnes()
         Dim pts As New PolygonPoints
         pts.AddRange(New PointF() {New PointF(0, 0), New PointF(10, 0), New PointF(10, 10)})
@@ -72,7 +72,7 @@ End Class
 
 Public Class PolygonTests
 
-    <Fact> ' P2
+    <Fact>
     Public Sub MeasuresOfARectangle()
         Dim p As New Polygon
         p.Points.SetToRectangle(New PointF(2, 1), New PointF(12, 7))
@@ -91,7 +91,7 @@ Public Class PolygonTests
         Assert.Equal(New PointF(-1, 0), p.GetCentroid())
     End Sub
 
-    <Fact> ' P3
+    <Fact>
     Public Sub PolygonsFromTheObjectsOfAMask()
         Dim mask As New Bitmap(30, 20, PixelFormat.Format1bppIndexed)
         Dim objects As New Region(New Rectangle(2, 2, 5, 5))
