@@ -136,10 +136,10 @@ namespace Brirero.ImageProcessing
                 switch (source1Data.PixelFormat)
                 {
                     case PixelFormat.Format24bppRgb:
-                        int[] image1 = new int[3];
-                        int[] image2 = new int[3];
-                        double[] DC1 = new double[3];
-                        double[] DC2 = new double[3];
+                        int[] pixel1 = new int[3];
+                        int[] pixel2 = new int[3];
+                        double[] linear1 = new double[3];
+                        double[] linear2 = new double[3];
                         // A single scale value is copied to all three channels. Three values give
                         // one factor per channel.
                         double[] s = Util.ToTriplet(scaleFactor);
@@ -165,25 +165,25 @@ namespace Brirero.ImageProcessing
                             {
                                 for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q1, image1);
-                                    Image24.GetPixel(q2, image2);
+                                    Image24.GetPixel(q1, pixel1);
+                                    Image24.GetPixel(q2, pixel2);
 
                                     // Both pixels are linearised first, so the sum is taken in
                                     // linear light, not on gamma-encoded bytes.
-                                    ColorUtil.GammaRGBToRGB(image1, DC1, lut);
-                                    ColorUtil.GammaRGBToRGB(image2, DC2, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel1, linear1, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel2, linear2, lut);
 
                                     // With the default 0.5 this is the linear mean. For example,
                                     // linear 0.2 and 0.6 give 0.4 before gamma encoding.
-                                    DC1[0] = (DC1[0] + DC2[0]) * s[0];
-                                    DC1[1] = (DC1[1] + DC2[1]) * s[1];
-                                    DC1[2] = (DC1[2] + DC2[2]) * s[2];
+                                    linear1[0] = (linear1[0] + linear2[0]) * s[0];
+                                    linear1[1] = (linear1[1] + linear2[1]) * s[1];
+                                    linear1[2] = (linear1[2] + linear2[2]) * s[2];
 
                                     // The linear result is gamma-encoded back into the int buffer
                                     // before it is written.
-                                    ColorUtil.RGBToGammaRGB(DC1, image1);
+                                    ColorUtil.RGBToGammaRGB(linear1, pixel1);
 
-                                    Image24.SetPixel(q1, image1);
+                                    Image24.SetPixel(q1, pixel1);
                                     q1+=3;
                                     q2+=3;
                                 }
@@ -192,16 +192,16 @@ namespace Brirero.ImageProcessing
                             {
                                 for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q1, image1);
-                                    Image24.GetPixel(q2, image2);
+                                    Image24.GetPixel(q1, pixel1);
+                                    Image24.GetPixel(q2, pixel2);
 
                                     // The sum is taken in double before scaling, so it cannot wrap
                                     // a byte. For example, (200 + 100) * 0.5 = 150.
-                                    image1[0] = (int)Math.Round((double)(image1[0] + image2[0]) * s[0]);
-                                    image1[1] = (int)Math.Round((double)(image1[1] + image2[1]) * s[1]);
-                                    image1[2] = (int)Math.Round((double)(image1[2] + image2[2]) * s[2]);
+                                    pixel1[0] = (int)Math.Round((double)(pixel1[0] + pixel2[0]) * s[0]);
+                                    pixel1[1] = (int)Math.Round((double)(pixel1[1] + pixel2[1]) * s[1]);
+                                    pixel1[2] = (int)Math.Round((double)(pixel1[2] + pixel2[2]) * s[2]);
 
-                                    Image24.SetPixel(q1, image1);
+                                    Image24.SetPixel(q1, pixel1);
                                     q1 += 3;
                                     q2 += 3;
                                 }
@@ -388,8 +388,8 @@ namespace Brirero.ImageProcessing
                 switch (source1Data.PixelFormat)
                 {
                     case PixelFormat.Format24bppRgb:
-                        int[] image1 = new int[3], image2 = new int[3];
-                        double[] DC1 = new double[3], DC2 = new double[3];
+                        int[] pixel1 = new int[3], pixel2 = new int[3];
+                        double[] linear1 = new double[3], linear2 = new double[3];
                         double[] s = Util.ToTriplet(scaleFactor);
                         // Offset is expanded to three channels in the same way as the scale
                         // factor.
@@ -411,21 +411,21 @@ namespace Brirero.ImageProcessing
                             {
                                 for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q1, image1);
-                                    Image24.GetPixel(q2, image2);
+                                    Image24.GetPixel(q1, pixel1);
+                                    Image24.GetPixel(q2, pixel2);
 
-                                    ColorUtil.GammaRGBToRGB(image1, DC1, lut);
-                                    ColorUtil.GammaRGBToRGB(image2, DC2, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel1, linear1, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel2, linear2, lut);
 
                                     // On the gamma path the offset is in linear 0..1 units, so it
                                     // is added without the 255 factor.
-                                    DC1[0] = o[0] + s[0] * (DC1[0] - DC2[0]);
-                                    DC1[1] = o[1] + s[1] * (DC1[1] - DC2[1]);
-                                    DC1[2] = o[2] + s[2] * (DC1[2] - DC2[2]);
+                                    linear1[0] = o[0] + s[0] * (linear1[0] - linear2[0]);
+                                    linear1[1] = o[1] + s[1] * (linear1[1] - linear2[1]);
+                                    linear1[2] = o[2] + s[2] * (linear1[2] - linear2[2]);
 
-                                    ColorUtil.RGBToGammaRGB(DC1, image1);
+                                    ColorUtil.RGBToGammaRGB(linear1, pixel1);
 
-                                    Image24.SetPixel(q1, image1);
+                                    Image24.SetPixel(q1, pixel1);
                                     q1+=3;
                                     q2+=3;
                                 }
@@ -434,17 +434,17 @@ namespace Brirero.ImageProcessing
                             {
                                 for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q1, image1);
-                                    Image24.GetPixel(q2, image2);
+                                    Image24.GetPixel(q1, pixel1);
+                                    Image24.GetPixel(q2, pixel2);
 
                                     // Off the gamma path the offset is multiplied by 255 to put it
                                     // in byte units. For example, 0.5 * 255 + 0.5 * (100 - 40) =
                                     // 157.5, which rounds to 158.
-                                    image1[0] = (int)Math.Round(o[0] * 255.0 + s[0] * (double)(image1[0] - image2[0]));
-                                    image1[1] = (int)Math.Round(o[1] * 255.0 + s[1] * (double)(image1[1] - image2[1]));
-                                    image1[2] = (int)Math.Round(o[2] * 255.0 + s[2] * (double)(image1[2] - image2[2]));
+                                    pixel1[0] = (int)Math.Round(o[0] * 255.0 + s[0] * (double)(pixel1[0] - pixel2[0]));
+                                    pixel1[1] = (int)Math.Round(o[1] * 255.0 + s[1] * (double)(pixel1[1] - pixel2[1]));
+                                    pixel1[2] = (int)Math.Round(o[2] * 255.0 + s[2] * (double)(pixel1[2] - pixel2[2]));
 
-                                    Image24.SetPixel(q1, image1);
+                                    Image24.SetPixel(q1, pixel1);
                                     q1+=3;
                                     q2+=3;
                                 }
@@ -619,8 +619,8 @@ namespace Brirero.ImageProcessing
                 {
                     case PixelFormat.Format24bppRgb:
                         int i, j;
-                        int[] image1 = new int[3], image2 = new int[3];
-                        double[] DC1 = new double[3], DC2 = new double[3];
+                        int[] pixel1 = new int[3], pixel2 = new int[3];
+                        double[] linear1 = new double[3], linear2 = new double[3];
                         double[] s = Util.ToTriplet(scaleFactor);
                         double[] lut = null;
 
@@ -638,24 +638,24 @@ namespace Brirero.ImageProcessing
                             {
                                 for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q1, image1);
-                                    Image24.GetPixel(q2, image2);
+                                    Image24.GetPixel(q1, pixel1);
+                                    Image24.GetPixel(q2, pixel2);
 
-                                    ColorUtil.GammaRGBToRGB(image1, DC1, lut);
-                                    ColorUtil.GammaRGBToRGB(image2, DC2, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel1, linear1, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel2, linear2, lut);
 
                                     for (j=0; j < 3; j++)
                                     {
                                         // A zero linear divisor gives full intensity, 1.0, rather
                                         // than a division by zero.
-                                        if (DC2[j] > 0.0)
-                                            DC1[j] = s[j] * DC1[j] / DC2[j];
+                                        if (linear2[j] > 0.0)
+                                            linear1[j] = s[j] * linear1[j] / linear2[j];
                                         else
-                                            DC1[j] = 1.0;
+                                            linear1[j] = 1.0;
                                     }
-                                    ColorUtil.RGBToGammaRGB(DC1, image1);
+                                    ColorUtil.RGBToGammaRGB(linear1, pixel1);
 
-                                    Image24.SetPixel(q1, image1);
+                                    Image24.SetPixel(q1, pixel1);
                                     q1+=3;
                                     q2+=3;
                                 }
@@ -664,20 +664,20 @@ namespace Brirero.ImageProcessing
                             {
                                 for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q1, image1);
-                                    Image24.GetPixel(q2, image2);
+                                    Image24.GetPixel(q1, pixel1);
+                                    Image24.GetPixel(q2, pixel2);
 
                                     for (j=0; j<3; j++)
                                     {
                                         // A zero divisor byte writes 1 into that channel instead
                                         // of dividing.
-                                        if (image2[j] > 0)
-                                            image1[j] = Image.ToByte((double)image1[j] * 255.0 * s[j] / image2[j]);
+                                        if (pixel2[j] > 0)
+                                            pixel1[j] = Image.ToByte((double)pixel1[j] * 255.0 * s[j] / pixel2[j]);
                                         else
-                                            image1[j] = 1;
+                                            pixel1[j] = 1;
                                     }
 
-                                    Image24.SetPixel(q1, image1);
+                                    Image24.SetPixel(q1, pixel1);
                                     q1+=3;
                                     q2+=3;
                                 }
@@ -818,10 +818,10 @@ namespace Brirero.ImageProcessing
                 switch (source1Data.PixelFormat)
                 {
                     case PixelFormat.Format24bppRgb:
-                        int[] image1 = new int[3];
-                        int[] image2 = new int[3];
-                        double[] DC1 = new double[3];
-                        double[] DC2 = new double[3];
+                        int[] pixel1 = new int[3];
+                        int[] pixel2 = new int[3];
+                        double[] linear1 = new double[3];
+                        double[] linear2 = new double[3];
                         double[] s = Util.ToTriplet(scaleFactor);
                         double[] lut = null;
 
@@ -840,22 +840,22 @@ namespace Brirero.ImageProcessing
                             {
                                 for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q1, image1);
-                                    Image24.GetPixel(q2, image2);
+                                    Image24.GetPixel(q1, pixel1);
+                                    Image24.GetPixel(q2, pixel2);
 
-                                    ColorUtil.GammaRGBToRGB(image1, DC1, lut);
-                                    ColorUtil.GammaRGBToRGB(image2, DC2, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel1, linear1, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel2, linear2, lut);
 
                                     // The product is taken in linear 0..1 light, so it never
                                     // exceeds 1 when the scale is 1. For example, 0.5 * 0.5 =
                                     // 0.25.
-                                    DC1[0] = s[0] * DC1[0] * DC2[0];
-                                    DC1[1] = s[1] * DC1[1] * DC2[1];
-                                    DC1[2] = s[2] * DC1[2] * DC2[2];
+                                    linear1[0] = s[0] * linear1[0] * linear2[0];
+                                    linear1[1] = s[1] * linear1[1] * linear2[1];
+                                    linear1[2] = s[2] * linear1[2] * linear2[2];
 
-                                    ColorUtil.RGBToGammaRGB(DC1, image1);
+                                    ColorUtil.RGBToGammaRGB(linear1, pixel1);
 
-                                    Image24.SetPixel(q1, image1);
+                                    Image24.SetPixel(q1, pixel1);
                                     q1+=3;
                                     q2+=3;
                                 }
@@ -864,14 +864,14 @@ namespace Brirero.ImageProcessing
                             {
                                 for (x = actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q1, image1);
-                                    Image24.GetPixel(q2, image2);
+                                    Image24.GetPixel(q1, pixel1);
+                                    Image24.GetPixel(q2, pixel2);
 
-                                    image1[0] = Image.ToByte(s[0] * image1[0] * image2[0] / 255.0);
-                                    image1[1] = Image.ToByte(s[1] * image1[1] * image2[1] / 255.0);
-                                    image1[2] = Image.ToByte(s[2] * image1[2] * image2[2] / 255.0);
+                                    pixel1[0] = Image.ToByte(s[0] * pixel1[0] * pixel2[0] / 255.0);
+                                    pixel1[1] = Image.ToByte(s[1] * pixel1[1] * pixel2[1] / 255.0);
+                                    pixel1[2] = Image.ToByte(s[2] * pixel1[2] * pixel2[2] / 255.0);
 
-                                    Image24.SetPixel(q1, image1);
+                                    Image24.SetPixel(q1, pixel1);
                                     q1+=3;
                                     q2+=3;
                                 }
@@ -1101,8 +1101,8 @@ namespace Brirero.ImageProcessing
                 switch (sourceData.PixelFormat)
                 {
                     case PixelFormat.Format24bppRgb:
-                        int[] image = new int[3];
-                        double[] DC = new double[3];
+                        int[] pixel = new int[3];
+                        double[] linear = new double[3];
                         // A single value is copied to all three channels. Per-channel arrays from
                         // the auto methods are used as they are.
                         double[] s = Util.ToTriplet(this.scaleFactor);
@@ -1123,18 +1123,18 @@ namespace Brirero.ImageProcessing
                             {
                                 for (int x=actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q, image);
+                                    Image24.GetPixel(q, pixel);
                                     // The pixel is linearised so the scaling happens in linear
                                     // light, as the auto methods work out offset and scale here.
-                                    ColorUtil.GammaRGBToRGB(image, DC, lut);
+                                    ColorUtil.GammaRGBToRGB(pixel, linear, lut);
 
-                                    DC[0] = s[0] * (DC[0] + o[0]);
-                                    DC[1] = s[1] * (DC[1] + o[1]);
-                                    DC[2] = s[2] * (DC[2] + o[2]);
+                                    linear[0] = s[0] * (linear[0] + o[0]);
+                                    linear[1] = s[1] * (linear[1] + o[1]);
+                                    linear[2] = s[2] * (linear[2] + o[2]);
 
-                                    ColorUtil.RGBToGammaRGB(DC, image);
+                                    ColorUtil.RGBToGammaRGB(linear, pixel);
 
-                                    Image24.SetPixel(q, image);
+                                    Image24.SetPixel(q, pixel);
                                     q+=3;
                                 }
 							}
@@ -1142,15 +1142,15 @@ namespace Brirero.ImageProcessing
                             {
                                 for (int x=actualRectangle.Left; x < actualRectangle.Right; x++)
                                 {
-                                    Image24.GetPixel(q, image);
+                                    Image24.GetPixel(q, pixel);
 
                                     // Off the gamma path the offset is multiplied by 255 to put it
                                     // in byte units before scaling.
-                                    image[0] = (int)Math.Round(s[0] * (image[0] + o[0] * 255.0));
-                                    image[1] = (int)Math.Round(s[1] * (image[1] + o[1] * 255.0));
-                                    image[2] = (int)Math.Round(s[2] * (image[2] + o[2] * 255.0));
+                                    pixel[0] = (int)Math.Round(s[0] * (pixel[0] + o[0] * 255.0));
+                                    pixel[1] = (int)Math.Round(s[1] * (pixel[1] + o[1] * 255.0));
+                                    pixel[2] = (int)Math.Round(s[2] * (pixel[2] + o[2] * 255.0));
 
-                                    Image24.SetPixel(q, image);
+                                    Image24.SetPixel(q, pixel);
                                     q+=3;
                                 }
                             }

@@ -68,7 +68,7 @@ namespace Brirero.ImageProcessing {
 
 			// Get inverse gamma correction matrix and CIELab f-function matrix:
 			double[] anInvertedGammaCorrection = ColorUtil.GetInverseGammaLUT();
-			double[] a_Flutable = ColorUtil.GetCIEfLUT();
+			double[] aCIEfLUT = ColorUtil.GetCIEfLUT();
 
 			// Pixels outside the bounding mask are never visited, so the temp buffers start as
 			// copies and keep their labels and strengths when they are copied back.
@@ -98,7 +98,7 @@ namespace Brirero.ImageProcessing {
 							double[] aCenterColor = new double[3];
 							Image24.GetPixel(aRGBcenter, aColor);
 							if (useCIELab) {
-								ColorUtil.GammasRGBToCIELab(aColor, aCenterColor, anInvertedGammaCorrection, a_Flutable);
+								ColorUtil.GammasRGBToCIELab(aColor, aCenterColor, anInvertedGammaCorrection, aCIEfLUT);
 							}
 
 							int aStrengthBefore = *aCenterStrengthTemp;
@@ -128,7 +128,7 @@ namespace Brirero.ImageProcessing {
 											int[] aP = new int[3];
 											Image24.GetPixel(aRGBcenter+aXOff*3+aYOff*aRGBImage.Stride, aP);
 											if (useCIELab) {
-												ColorUtil.GammasRGBToCIELab(aP, aNeighborColor, anInvertedGammaCorrection, a_Flutable);
+												ColorUtil.GammasRGBToCIELab(aP, aNeighborColor, anInvertedGammaCorrection, aCIEfLUT);
 												int aNeighborNewStrength = (int) Math.Round((1-
 													ColorUtil.CIELabTodE(aCenterColor, aNeighborColor)/100)**(aCenterStrength+aOffset)
 													);
@@ -250,7 +250,7 @@ namespace Brirero.ImageProcessing {
 			int[] aPixelsInCluster = new int[256];
 			// Get inverse gamma correction matrix and CIELab f-function matrix:
 			double[] anInvertedGammaCorrection = ColorUtil.GetInverseGammaLUT();
-			double[] a_Flutable = ColorUtil.GetCIEfLUT();
+			double[] aCIEfLUT = ColorUtil.GetCIEfLUT();
 
 			// When sUpdateFraction is positive, the cluster means are first pulled toward the
 			// image colours. As many pixels as the bounds hold are sampled at random, and each
@@ -270,7 +270,7 @@ namespace Brirero.ImageProcessing {
 						byte* aInput = (byte*) (anInputImageData+(aYIndex*aInputImageData.Stride)+(aXIndex*3));
 						Image24.GetPixel(aInput,aColorsInCluster);
 						aInput+=3;
-						ColorUtil.GammasRGBToCIELab(aColorsInCluster, aColor, anInvertedGammaCorrection, a_Flutable);
+						ColorUtil.GammasRGBToCIELab(aColorsInCluster, aColor, anInvertedGammaCorrection, aCIEfLUT);
 						double aMinimumDE = Double.MaxValue;
 						aNearestMean=0;
 						for (int j=0; j<aClusters; j++) {
@@ -310,7 +310,7 @@ namespace Brirero.ImageProcessing {
 						Image24.GetPixel(aInput,aColorsInCluster);
 						aInput+=3;
 						double[] aColor = new double[3];
-						ColorUtil.GammasRGBToCIELab(aColorsInCluster, aColor, anInvertedGammaCorrection, a_Flutable);
+						ColorUtil.GammasRGBToCIELab(aColorsInCluster, aColor, anInvertedGammaCorrection, aCIEfLUT);
 						double aMinimumDE = Double.MaxValue;
 						aNearestMean=0;
 						for (int j=0; j<aClusters; j++) {
@@ -639,7 +639,7 @@ namespace Brirero.ImageProcessing {
 						for (k=0; k<=iUpperBoundZ; k++)
 							if ((iClusterMap[i,j,k]>0)&&
 								(iDensityMap[i,j,k]>aDensity)){
-								aVoxels=aVoxels+LabelNeightbours(iClusterMap, iDensityMap, i, j, k, iClusterMap[i,j,k], aDensity, b26Neighbours);
+								aVoxels=aVoxels+LabelNeighbours(iClusterMap, iDensityMap, i, j, k, iClusterMap[i,j,k], aDensity, b26Neighbours);
 							}
 				//Create new colorclusters
 				for (i=0; i<=iUpperBoundX; i++)
@@ -647,7 +647,7 @@ namespace Brirero.ImageProcessing {
 						for (k=0; k<=iUpperBoundZ; k++)
 							if ((iClusterMap[i,j,k]==0)&&(iDensityMap[i,j,k]>aDensity)){
 								if (aHighestLabel<short.MaxValue) aHighestLabel++;
-                                aVoxels += LabelNeightbours(iClusterMap, iDensityMap, i, j, k, aHighestLabel, aDensity, b26Neighbours);
+                                aVoxels += LabelNeighbours(iClusterMap, iDensityMap, i, j, k, aHighestLabel, aDensity, b26Neighbours);
 							}
 			}
 			iHighestLabel = aHighestLabel;
@@ -665,7 +665,7 @@ namespace Brirero.ImageProcessing {
 		/// <param name="iLabel"></param>
 		/// <param name="iThreshold"></param>
 		/// <returns></returns>
-		private static int LabelNeightbours(short[,,] iClusterMap, short[,,] iDensityMap, int iCurrent, int jCurrent, int kCurrent, short iLabel, short iThreshold, bool b26Neighbours) {
+		private static int LabelNeighbours(short[,,] iClusterMap, short[,,] iDensityMap, int iCurrent, int jCurrent, int kCurrent, short iLabel, short iThreshold, bool b26Neighbours) {
 			int iLabeled = 0;
 			if (iClusterMap[iCurrent,jCurrent,kCurrent] != iLabel) {
 					iClusterMap[iCurrent,jCurrent,kCurrent] = iLabel;
@@ -683,18 +683,18 @@ namespace Brirero.ImageProcessing {
 					for (int jCounter=iLowerBoundY; jCounter<=iUpperBoundY; jCounter++)
 						for (int kCounter=iLowerBoundZ; kCounter<=iUpperBoundZ; kCounter++)
 							if ((iClusterMap[iCounter, jCounter, kCounter]==0)&&(iDensityMap[iCounter,jCounter,kCounter]>iThreshold))
-								iLabeled += LabelNeightbours(iClusterMap, iDensityMap, iCounter, jCounter, kCounter, iLabel, iThreshold, b26Neighbours);
+								iLabeled += LabelNeighbours(iClusterMap, iDensityMap, iCounter, jCounter, kCounter, iLabel, iThreshold, b26Neighbours);
 					}
 			else  {
 				for (int iCounter=iLowerBoundX; iCounter<=iUpperBoundX; iCounter++)
 					if ((iClusterMap[iCounter, jCurrent, kCurrent]==0)&&(iDensityMap[iCounter,jCurrent,kCurrent]>iThreshold))
-						iLabeled += LabelNeightbours(iClusterMap, iDensityMap, iCounter, jCurrent, kCurrent, iLabel, iThreshold, b26Neighbours);
+						iLabeled += LabelNeighbours(iClusterMap, iDensityMap, iCounter, jCurrent, kCurrent, iLabel, iThreshold, b26Neighbours);
 				for (int jCounter=iLowerBoundY; jCounter<=iUpperBoundY; jCounter++)
 					if ((iClusterMap[iCurrent, jCounter, kCurrent]==0)&&(iDensityMap[iCurrent,jCounter,kCurrent]>iThreshold))
-						iLabeled += LabelNeightbours(iClusterMap, iDensityMap, iCurrent, jCounter, kCurrent , iLabel, iThreshold, b26Neighbours);
+						iLabeled += LabelNeighbours(iClusterMap, iDensityMap, iCurrent, jCounter, kCurrent , iLabel, iThreshold, b26Neighbours);
 				for (int kCounter=iLowerBoundZ; kCounter<=iUpperBoundZ; kCounter++)
 					if ((iClusterMap[iCurrent, jCurrent, kCounter]==0)&&(iDensityMap[iCurrent,jCurrent,kCounter]>iThreshold))
-						iLabeled += LabelNeightbours(iClusterMap, iDensityMap, iCurrent, jCurrent, kCounter, iLabel, iThreshold, b26Neighbours);
+						iLabeled += LabelNeighbours(iClusterMap, iDensityMap, iCurrent, jCurrent, kCounter, iLabel, iThreshold, b26Neighbours);
 			}
 
 			return iLabeled;

@@ -437,13 +437,8 @@ namespace Brirero.ImageProcessing
                 // find boundaries
                 Rectangle rect = Util.LoopRectangle(rectangle, sourceData);
 
-                // Copy the source image
-                System.IntPtr pterfrom = sourceData.Scan0;
-                scanline = (byte*)pterfrom.ToPointer();
-
-                // Copy the target image
-                System.IntPtr pterto = destinationData.Scan0;
-                newscanline = (byte*)pterto.ToPointer();
+                scanline = (byte*)sourceData.Scan0.ToPointer();
+                newscanline = (byte*)destinationData.Scan0.ToPointer();
 
                 // Only 24bpp RGB and 8bpp indexed are filtered; for other formats the destination
                 // is left untouched.

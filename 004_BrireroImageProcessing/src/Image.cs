@@ -41,9 +41,7 @@ namespace Brirero.ImageProcessing
 		static public Bitmap BlankCopy(
 			BitmapData src)
 		{
-			Bitmap dst = new Bitmap(src.Width, src.Height, src.PixelFormat);
-
-			return dst;
+			return new Bitmap(src.Width, src.Height, src.PixelFormat);
 		}
 
 		/// <summary>

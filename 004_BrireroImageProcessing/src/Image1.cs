@@ -216,10 +216,10 @@ namespace Brirero.ImageProcessing
 		{
 
 			byte* pMask = (byte *)maskData.Scan0.ToPointer();
-			byte* pRoww;
+			byte* pRow;
 			int i, x, remainder;
-			// The main scan leaves out the outermost row and column on every side so that pRoww -
-			// stride, pRoww + stride, x - 1 and x + 1 stay inside the buffer; the image edges are
+			// The main scan leaves out the outermost row and column on every side so that pRow -
+			// stride, pRow + stride, x - 1 and x + 1 stay inside the buffer; the image edges are
 			// handled separately below.
 			int yMin = Math.Max(1, oRect.Top);
 			int yMax = Math.Min(oRect.Bottom ,maskData.Height - 1);
@@ -238,14 +238,14 @@ namespace Brirero.ImageProcessing
 				// Each row starts from xMin, so the byte offset and the bit remainder both have to
 				// be derived from xMin and not from 0.
 				rowOffset = i * stride + xMin / 8;
-				pRoww = pMask + rowOffset;
+				pRow = pMask + rowOffset;
 				remainder = xMin % 8;
 				for (x = xMin; x < xMax; x++)
 				{
-					if (!GetPixel(pRoww, remainder))
+					if (!GetPixel(pRow, remainder))
 					{
-						if (GetPixel(pRoww - stride, remainder)
-							|| GetPixel(pRoww + stride, remainder)
+						if (GetPixel(pRow - stride, remainder)
+							|| GetPixel(pRow + stride, remainder)
 							|| GetPixel(pMask, stride, x + 1, i)
 							|| GetPixel(pMask, stride, x - 1, i))
 						{
@@ -257,7 +257,7 @@ namespace Brirero.ImageProcessing
 					if (remainder == 7)
 					{
 						remainder = 0;
-						pRoww++;
+						pRow++;
 					}
 					else
 						remainder++;
@@ -412,7 +412,7 @@ namespace Brirero.ImageProcessing
 		{
 
 			byte* pMask = (byte *)maskData.Scan0.ToPointer();
-			byte* pRoww;
+			byte* pRow;
 			int i, x, remainder;
 			int yMin = Math.Max(1, oRect.Top);
 			int yMax = Math.Min(oRect.Bottom ,maskData.Height - 1);
@@ -429,14 +429,14 @@ namespace Brirero.ImageProcessing
 			for (i = yMin; i < yMax; i++)
 			{
 				rowOffset = i * stride + xMin / 8;
-				pRoww = pMask + rowOffset;
+				pRow = pMask + rowOffset;
 				remainder = xMin % 8;
 				for (x = xMin; x < xMax; x++)
 				{
-					if (GetPixel(pRoww, remainder))
+					if (GetPixel(pRow, remainder))
 					{
-						if (!GetPixel(pRoww - stride, remainder)
-							|| !GetPixel(pRoww + stride, remainder)
+						if (!GetPixel(pRow - stride, remainder)
+							|| !GetPixel(pRow + stride, remainder)
 							|| !GetPixel(pMask, stride, x + 1, i)
 							|| !GetPixel(pMask, stride, x - 1, i))
 						{
@@ -448,7 +448,7 @@ namespace Brirero.ImageProcessing
 					if (remainder == 7)
 					{
 						remainder = 0;
-						pRoww++;
+						pRow++;
 					}
 					else
 						remainder++;

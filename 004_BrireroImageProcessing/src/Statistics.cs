@@ -160,8 +160,7 @@ namespace Brirero.ImageProcessing
             // The window is centred with integer division. Example: a 100 by 80 image and a window
             // of 20 give a rectangle at (40, 30) of size 20 by 20. A window larger than the image
             // gives a negative origin.
-            Rectangle rctWindow = new Rectangle((objBitmap.Width - iWindowSize) / 2, (objBitmap.Height - iWindowSize) / 2, iWindowSize, iWindowSize);
-            return rctWindow;
+            return new Rectangle((objBitmap.Width - iWindowSize) / 2, (objBitmap.Height - iWindowSize) / 2, iWindowSize, iWindowSize);
         }
         #endregion
 

@@ -54,7 +54,7 @@ namespace Brirero.ImageProcessing
             // an empty result, so no pixel is visited.
             return Rectangle.Intersect(
                 new Rectangle(0, 0, data.Width, data.Height), 
-                new Rectangle(localRectangle.Location, localRectangle.Size));
+                localRectangle);
         }
 
         /// <summary>
@@ -70,7 +70,7 @@ namespace Brirero.ImageProcessing
                 return new Rectangle(0, 0, image.Width, image.Height);
             return Rectangle.Intersect(
                 new Rectangle(0, 0, image.Width, image.Height), 
-                new Rectangle(localRectangle.Location, localRectangle.Size));
+                localRectangle);
         }
     }
 }

@@ -64,7 +64,7 @@ static class Bitmaps
 
 public class PixelTests
 {
-    [Fact] // I1
+    [Fact]
     public void FillCountCopyCropAndResize()
     {
         Bitmap gray = Bitmaps.Gray(10, 8, 7);
@@ -93,7 +93,7 @@ public class PixelTests
         argb.UnlockBits(argb.LockBits(new Rectangle(0, 0, 6, 6), ImageLockMode.ReadOnly, argb.PixelFormat));
     }
 
-    [Fact] // I1: bicubic resize keeps flat images flat and aligns pixel centres
+    [Fact] // bicubic resize keeps flat images flat and aligns pixel centres
     public void BicubicResizeKeepsEdgesAndCentres()
     {
         Bitmap flat = Img.Resize(Bitmaps.Gray(10, 8, 100), new Size(20, 16));
@@ -108,7 +108,7 @@ public class PixelTests
         Assert.InRange(Image8.GetPixel(Img.Resize(ramp, new Size(10, 2)), 5, 0), 128, 130);
     }
 
-    [Fact] // I1
+    [Fact]
     public void LinearPlanesRoundTrip()
     {
         Bitmap rgb = Bitmaps.Rgb(4, 4, 200, 100, 50);
@@ -121,7 +121,7 @@ public class PixelTests
         Assert.Equal(Color.FromArgb(128, 128, 128).ToArgb(), gray.Palette.Entries[128].ToArgb());
     }
 
-    [Fact] // I1: palettes
+    [Fact] // palettes
     public void GammaCorrectedPaletteEncodesLinearSteps()
     {
         Bitmap gray = Bitmaps.Gray(2, 2, 0);
@@ -132,7 +132,7 @@ public class PixelTests
 
 public class ChannelTests
 {
-    [Fact] // I2
+    [Fact]
     public void ExtractAndMergeRoundTrip()
     {
         Bitmap rgb = Bitmaps.Rgb(5, 5, 200, 100, 50);
@@ -152,7 +152,7 @@ public class ChannelTests
         Assert.InRange(p[2], 47, 53);
     }
 
-    [Fact] // I2
+    [Fact]
     public void LightnessOfWhiteIsFull()
     {
         Bitmap white = Bitmaps.Rgb(3, 3, 255, 255, 255);
@@ -162,7 +162,7 @@ public class ChannelTests
 
 public class MorphologyTests
 {
-    [Fact] // I3
+    [Fact]
     public void BinaryErodeShrinksASquare()
     {
         Bitmap mask = Bitmaps.Mask(12, 12, new Rectangle(2, 2, 6, 6));
@@ -170,7 +170,7 @@ public class MorphologyTests
         Assert.Equal(16, Image1.CountPixels(eroded));
     }
 
-    [Fact] // slip: the centre pixel belongs to the neighbourhood in 8 and 24 bits
+    [Fact] // the centre pixel belongs to the neighbourhood in 8 and 24 bits
     public void GrayAndColourErodeAndDilateIncludeTheCentre()
     {
         Bitmap gray = Bitmaps.Gray(7, 7, 200);
@@ -189,7 +189,7 @@ public class MorphologyTests
         Assert.Equal(new[] { 10, 20, 30 }, Bitmaps.Rgb(erodedRgb, 3, 3));
     }
 
-    [Fact] // I3: the compound filters write their 24-bit results
+    [Fact] // the compound filters write their 24-bit results
     public void ColourOpenCloseSmoothAndTophatsRemoveASpot()
     {
         Morphology.StructuringElementType flat = Morphology.StructuringElementType.Flat;
@@ -210,7 +210,7 @@ public class MorphologyTests
         Assert.True(Bitmaps.Rgb(darkHat, 3, 3)[0] > 188);
     }
 
-    [Fact] // slip: the Bitmap overloads did nothing
+    [Fact] // the Bitmap overloads do their work
     public void ReconstructAndDeconstructInPlace()
     {
         Bitmap region = Bitmaps.Mask(20, 10, new Rectangle(2, 2, 10, 5));
@@ -228,7 +228,7 @@ public class MorphologyTests
 
 public class ArithmeticTests
 {
-    [Fact] // I4
+    [Fact]
     public void AddAndSubtractInLinearLight()
     {
         Bitmap a = Bitmaps.Rgb(3, 3, 128, 128, 128);
@@ -242,7 +242,7 @@ public class ArithmeticTests
         Assert.Equal(new[] { 0, 0, 0 }, Bitmaps.Rgb(diff, 1, 1));
     }
 
-    [Fact] // slips: Multiply and Divide without gamma
+    [Fact] // Multiply and Divide without gamma
     public void MultiplyAndDivideBytes()
     {
         Arithmetic.Multiply multiply = new Arithmetic.Multiply();
@@ -257,7 +257,7 @@ public class ArithmeticTests
         Assert.Equal(128, Image8.GetPixel(divide.Apply(Bitmaps.Gray(2, 2, 100), Bitmaps.Gray(2, 2, 200)), 0, 0));
     }
 
-    [Fact] // slips: Scale defaults and automatic offset
+    [Fact] // Scale defaults and automatic offset
     public void ScaleDefaultsAndAutoStretch()
     {
         Bitmap gray = Bitmaps.Gray(4, 1, 10);
@@ -293,7 +293,7 @@ public class ArithmeticTests
 
 public class SetTests
 {
-    [Fact] // I5
+    [Fact]
     public void MaskSetOperations()
     {
         Bitmap a = Bitmaps.Mask(10, 10, new Rectangle(0, 0, 6, 10));
@@ -307,7 +307,7 @@ public class SetTests
         Assert.Throws<ArgumentException>(() => new Set.Union().ApplyInPlace(argb, Bitmaps.New(4, 4, PixelFormat.Format32bppArgb)));
     }
 
-    [Fact] // I5: 24-bit complement in linear light
+    [Fact] // 24-bit complement in linear light
     public void ColourComplement()
     {
         Assert.Equal(new[] { 0, 255, 255 }, Bitmaps.Rgb(new Set.Complement().Apply(Bitmaps.Rgb(2, 2, 255, 0, 0)), 0, 0));
@@ -324,7 +324,7 @@ public class FilterTests
         return k;
     }
 
-    [Fact] // I6 and slip: the clamp reaches the last column and row
+    [Fact] // the clamp reaches the last column and row
     public void ConvolutionKeepsTheLastColumn()
     {
         Bitmap gray = Bitmaps.Gray(5, 5, 10);
@@ -348,7 +348,7 @@ public class FilterTests
         Assert.Equal(new[] { 1, 2, 3 }, Bitmaps.Rgb(destination, 4, 4));
     }
 
-    [Fact] // slip: 8-bit results are clamped, not wrapped
+    [Fact] // 8-bit results are clamped, not wrapped
     public void NegativeGrayConvolutionClampsToZero()
     {
         Convolution.Kernel k = Identity();
@@ -356,7 +356,7 @@ public class FilterTests
         Assert.Equal(0, Image8.GetPixel(new Convolution.Filter(k).Apply(Bitmaps.Gray(3, 3, 10)), 1, 1));
     }
 
-    [Fact] // I6
+    [Fact]
     public void BlurAveragesAndMedianKeepsEdges()
     {
         Bitmap gray = Bitmaps.Gray(5, 5, 0);
@@ -373,7 +373,7 @@ public class FilterTests
         Assert.Throws<ArgumentException>(() => NonLinear.Median(Bitmaps.New(4, 4, PixelFormat.Format32bppArgb), new Size(3, 3)));
     }
 
-    [Fact] // I6: LUT and polynomial colour correction
+    [Fact] // LUT and polynomial colour correction
     public void PolynomialTransformWithIdentityKeepsColours()
     {
         double[,] lut = new double[3, 256];
@@ -390,7 +390,7 @@ public class FilterTests
 
 public class StatisticsTests
 {
-    [Fact] // I7
+    [Fact]
     public void MeanExtremaAndHistogram()
     {
         Bitmap rgb = Bitmaps.Rgb(4, 4, 10, 20, 30);
@@ -421,7 +421,7 @@ public class StatisticsTests
         Assert.Equal(new[] { 0, 3, 3, 3, 0 }, bins);
     }
 
-    [Fact] // slip: profiles of 8-bit images have one channel
+    [Fact] // profiles of 8-bit images have one channel
     public void ProfileAlongPointsOnGrayImage()
     {
         Bitmap gray = Bitmaps.Gray(6, 6, 5);
@@ -433,7 +433,7 @@ public class StatisticsTests
 
 public class SegmentationTests
 {
-    [Fact] // I8
+    [Fact]
     public void ThresholdSelectsTheRange()
     {
         Bitmap gray = Bitmaps.Gray(4, 4, 50);
@@ -445,7 +445,7 @@ public class SegmentationTests
         Assert.Equal(1, Image1.CountPixels(mask));
     }
 
-    [Fact] // I8 and slip: growing reaches the border rows and columns
+    [Fact] // growing reaches the border rows and columns
     public void GrowRegionFillsTheWholeUniformImage()
     {
         Bitmap rgb = Bitmaps.Rgb(10, 10, 120, 60, 30);
@@ -458,7 +458,7 @@ public class SegmentationTests
         Assert.Equal(100, Image1.CountPixels(mask));
     }
 
-    [Fact] // I8 and slip: Shrink threw on its first pass
+    [Fact] // Shrink runs its first pass
     public void ShrinkRemovesTheSeedColourFromTheMask()
     {
         Bitmap rgb = Bitmaps.Rgb(12, 12, 0, 0, 255);
@@ -483,7 +483,7 @@ public class SegmentationTests
 
 public class ClusteringTests
 {
-    [Fact] // I9 and slip: pixels outside the bounding mask keep their labels
+    [Fact] // pixels outside the bounding mask keep their labels
     public void GrowCutSpreadsLabelsInsideTheBoundingMask()
     {
         Bitmap rgb = Bitmaps.Rgb(10, 4, 200, 0, 0);
@@ -503,7 +503,7 @@ public class ClusteringTests
         Assert.Equal(3, Image8.GetPixel(labels, 4, 3));
     }
 
-    [Fact] // I9: labels only inside a region away from the origin
+    [Fact] // labels only inside a region away from the origin
     public void LabelWritesOnlyInsideTheRegion()
     {
         Bitmap rgb = Bitmaps.Rgb(20, 15, 200, 0, 0);
@@ -516,7 +516,7 @@ public class ClusteringTests
         Assert.Equal(0, Image8.GetPixel(labels, 1, 1));
     }
 
-    [Fact] // slip: saturated colours fall outside the a*b* table
+    [Fact] // saturated colours stay inside the a*b* table
     public void DensityMapTakesSaturatedColours()
     {
         Bitmap rgb = Bitmaps.Rgb(2, 1, 0, 255, 0);
@@ -547,7 +547,7 @@ public class ClusteringTests
 
 public class ShadingTests
 {
-    [Fact] // I10
+    [Fact]
     public void MorphologyModelFlattensTheBackground()
     {
         Bitmap rgb = Bitmaps.New(64, 64, PixelFormat.Format24bppRgb);
@@ -562,7 +562,7 @@ public class ShadingTests
         Assert.InRange(Math.Abs(left - right), 0, 12);
     }
 
-    [Fact] // I10 on 8-bit images: no model, and Gaussian light fields at the image size
+    [Fact] // 8-bit images: no model, and Gaussian light fields at the image size
     public void GrayCorrectionKeepsTheMeanLevel()
     {
         ShadingCorrection.MorphologyAndModel correction = new ShadingCorrection.MorphologyAndModel();
@@ -576,7 +576,7 @@ public class ShadingTests
         }
     }
 
-    [Fact] // I10: each colour plane gets its own Gaussian fit
+    [Fact] // each colour plane gets its own Gaussian fit
     public void ColourGaussianModelFitsEachPlane()
     {
         Bitmap rgb = Bitmaps.New(32, 32, PixelFormat.Format24bppRgb);
@@ -592,7 +592,7 @@ public class ShadingTests
 
 public class RegionTests
 {
-    [Fact] // I11
+    [Fact]
     public void MaskRegionRoundTripAndContours()
     {
         Bitmap mask = Bitmaps.Mask(20, 20, new Rectangle(3, 4, 5, 6));
@@ -609,7 +609,7 @@ public class RegionTests
         Assert.Equal(16, Image1.CountPixels(Image8.Extract(labels, 7)));
     }
 
-    [Fact] // slip: border points at every edge the rectangle reaches
+    [Fact] // border points at every edge the rectangle reaches
     public void ExteriorBorderPointsOnTheBottomEdge()
     {
         Bitmap mask = Bitmaps.Mask(10, 10, new Rectangle(3, 8, 2, 1));
