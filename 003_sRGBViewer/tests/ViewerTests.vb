@@ -18,7 +18,7 @@ Public Class ViewerTests
         Return NewViewer(imagePath)
     End Function
 
-    <Fact> ' V1
+    <Fact>
     Public Sub WithoutArgumentsCancelInTheFileDialogEndsTheProgram()
         Dim dialogs As Integer = Answer(Of Form)(Sub(f)
                                                      Assert.Equal("Load an image", f.Text)
@@ -30,7 +30,7 @@ Public Class ViewerTests
         Next
     End Sub
 
-    <Fact> ' V2, on a BMP (0 dpi here)
+    <Fact> ' on a BMP (0 dpi here)
     Public Sub OneImagePathOpensTheWindowWithEmptyAnnotations()
         Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.bmp"), 200, 100)
         Dim seen As AnnotatedImage = Nothing
@@ -47,7 +47,7 @@ Public Class ViewerTests
         Assert.Equal(0, seen.AnnotationContainers.Count)
     End Sub
 
-    <Fact> ' V3 and V9 over http: the session id goes with every request
+    <Fact> ' over http: the session id goes with every request
     Public Sub HttpUrisAndSessionIdLoadAndSave()
         Dim folder As String = Guid.NewGuid().ToString("N")
         Directory.CreateDirectory(Path.Combine(WebRoot, folder))
@@ -68,7 +68,7 @@ Public Class ViewerTests
         Assert.Contains("PUT /" & folder & "/photo.svg 204 session=" & session, log)
     End Sub
 
-    <Fact> ' V4
+    <Fact>
     Public Sub ToolbarZoomsInOutAndToOne()
         Dim viewer As sRGBViewer = NewViewer(WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100))
         viewer.btnZoomPlus.PerformClick()
@@ -81,7 +81,7 @@ Public Class ViewerTests
         Assert.Equal(1.0F, viewer.AnnotatedImage1.DisplayZoom, 4)
     End Sub
 
-    <Fact> ' V5
+    <Fact>
     Public Sub DrawButtonsStartCreationWithTheirPresets()
         Dim viewer As sRGBViewer = NewViewer(WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100))
         Dim image As AnnotatedImage = viewer.AnnotatedImage1
@@ -111,7 +111,7 @@ Public Class ViewerTests
         Assert.Equal("Annotation 1", image.AnnotationBeingCreated.Key)
     End Sub
 
-    <Fact> ' V6
+    <Fact>
     Public Sub ColourAndSizesGoToNewAndSelectedAnnotations()
         Dim viewer As sRGBViewer = NewViewerWithAnnotation()
         Dim image As AnnotatedImage = viewer.AnnotatedImage1
@@ -135,7 +135,7 @@ Public Class ViewerTests
         Assert.Equal(12, created.FontSize)
     End Sub
 
-    <Fact> ' V7
+    <Fact>
     Public Sub RegionTransparencySetsTheContainersAlpha()
         Dim viewer As sRGBViewer = NewViewerWithAnnotation()
         Dim container As AnnotationContainer = viewer.AnnotatedImage1.AnnotationContainers.Item("Default")
@@ -148,7 +148,7 @@ Public Class ViewerTests
         Assert.Equal(0, container.Color.A)
     End Sub
 
-    <Fact> ' V8
+    <Fact>
     Public Sub TrashDeletesTheSelectionAfterConfirmation()
         Dim viewer As sRGBViewer = NewViewerWithAnnotation()
         Dim image As AnnotatedImage = viewer.AnnotatedImage1
@@ -158,7 +158,7 @@ Public Class ViewerTests
         Assert.Equal(0, image.AnnotationContainers.Item("Default").Annotations.Count)
     End Sub
 
-    <Fact> ' V9 to a file
+    <Fact> ' saving to a file
     Public Sub SaveWritesTheAnnotationsBesideTheImage()
         Dim imagePath As String = WriteImage(Path.Combine(NewFolder(), "photo.png"), 200, 100)
         Dim viewer As sRGBViewer = NewViewer(imagePath)
