@@ -2,7 +2,6 @@ Imports Brirero.ImageProcessing
 Imports System.IO
 Imports System.Net
 Imports Brirero.Polygons
-Imports Brirero.Util
 
 
 ''' <summary>
@@ -418,8 +417,8 @@ Public Class AnnotatedImage
                 _displayOffset.X = 0
                 _displayOffset.Y = 0
             Else
-                _displayOffset.X = CType(Math.Round(CType(_displayOffset.X * zoomFactor, Double)), Integer)
-                _displayOffset.Y = CType(Math.Round(CType(_displayOffset.Y * zoomFactor, Double)), Integer)
+                _displayOffset.X = CType(Math.Round(_displayOffset.X * zoomFactor), Integer)
+                _displayOffset.Y = CType(Math.Round(_displayOffset.Y * zoomFactor), Integer)
             End If
             ' Listeners get the Changed event before SizeControl resizes the control.
             RaiseEvent Changed(Me, New AnnotatedImageChangedEventArgs(AnnotatedImageChangedEventArgs.PropertyType.DisplayZoom))
@@ -446,7 +445,7 @@ Public Class AnnotatedImage
             If _bitmap Is Nothing Then Return New Size(0, 0)
             Dim sZoom As Single = Me.DisplayZoom
             ' Math.Round rounds halves to even, so 1001 px at 0.5 gives 500.
-            Return New Size(CType(Math.Round(CType(_bitmap.Width * sZoom, Double)), Integer), CType(Math.Round(CType(_bitmap.Height * sZoom, Double)), Integer))
+            Return New Size(CType(Math.Round(_bitmap.Width * sZoom), Integer), CType(Math.Round(_bitmap.Height * sZoom), Integer))
         End Get
     End Property
 
@@ -862,8 +861,8 @@ Public Class AnnotatedImage
                     ' Dragging moves the view opposite to the mouse, in image pixels. Moving 100
                     ' px left at zoom 0.5 shifts the offset by 200. lastMousePos is then
                     ' re-anchored.
-                    Me.DisplayOffset = New Point(CType(Math.Round(CType(displayOffsetTopLeft.X + (lastMousePos.X - e.X) / _displayZoom, Double)), Integer), _
-                                                 CType(Math.Round(CType(displayOffsetTopLeft.Y + (lastMousePos.Y - e.Y) / _displayZoom, Double)), Integer))
+                    Me.DisplayOffset = New Point(CType(Math.Round(displayOffsetTopLeft.X + (lastMousePos.X - e.X) / _displayZoom), Integer), _
+                                                 CType(Math.Round(displayOffsetTopLeft.Y + (lastMousePos.Y - e.Y) / _displayZoom), Integer))
                     lastMousePos.X = e.X
                     lastMousePos.Y = e.Y
                 Else
@@ -1210,7 +1209,7 @@ Public Class AnnotatedImage
                 ' The scale is image width over mask width, so a 1000 px image with a 250 px mask
                 ' gives 4. The new container takes the mask's key, and the mask is then removed by
                 ' that key. Updating makes the pair a single redraw.
-                Dim maskScale As Single = CSng(CDbl(Me.Bitmap.Width) / CDbl(m.Bitmap.Width))
+                Dim maskScale As Single = CSng(Me.Bitmap.Width / m.Bitmap.Width)
                 Dim key As String = Me.Masks.Key(m)
                 Me.AnnotationContainers.Add(m.Bitmap, maskScale, key)
                 Me.Masks.Remove(key)
@@ -1377,7 +1376,7 @@ Public Class AnnotatedImage
 
         If Not _bitmap Is Nothing Then
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
-            Dim ClipRectF As New RectangleF(CType(clipRect.X, Single), CType(clipRect.Y, Single), CType(clipRect.Width, Single), CType(clipRect.Height, Single))
+            Dim ClipRectF As New RectangleF(clipRect.X, clipRect.Y, clipRect.Width, clipRect.Height)
             ' Maps the client clip rectangle to image pixels. With zoom 2, offset (100, 50) and
             ' clip (20, 10, 200, 100), the source is (110, 55, 100, 50).
             Dim SourceRectF As New RectangleF(ptOffset.X + clipRect.X / sZoom, ptOffset.Y + clipRect.Y / sZoom, clipRect.Width / sZoom, clipRect.Height / sZoom)
@@ -1397,7 +1396,7 @@ Public Class AnnotatedImage
                     ' A mask may be stored at a different resolution than the image. The source
                     ' rectangle is scaled by the width ratio on both axes, so a 500 px mask over a
                     ' 1000 px image uses 0.5.
-                    Dim maskScale As Double = CDbl(currentMask.Bitmap.Width) / CDbl(_bitmap.Width)
+                    Dim maskScale As Double = currentMask.Bitmap.Width / _bitmap.Width
                     Dim imageRect As New Rectangle(CInt(SourceRectF.X * maskScale), CInt(SourceRectF.Y * maskScale), CInt(SourceRectF.Width * maskScale), CInt(SourceRectF.Height * maskScale))
                     ' Drawn through a 32-bit ARGB view of the mask, since libgdiplus ignores the
                     ' palette's alpha when it draws an indexed bitmap.
@@ -2071,8 +2070,8 @@ Public Class AnnotatedImage
         If Not Me._bitmap Is Nothing Then
             Me.SuspendLayout()
 
-            Dim iWidth As Integer = CType(Math.Round(CType(Me._bitmap.Width * Me.DisplayZoom, Double)), Integer)
-            Dim iHeight As Integer = CType(Math.Round(CType(Me._bitmap.Height * Me.DisplayZoom, Double)), Integer)
+            Dim iWidth As Integer = CType(Math.Round(Me._bitmap.Width * Me.DisplayZoom), Integer)
+            Dim iHeight As Integer = CType(Math.Round(Me._bitmap.Height * Me.DisplayZoom), Integer)
             If iWidth > Me.MaximimumSize.Width Then
                 newSize.Width = Me.MaximimumSize.Width
             Else
@@ -2094,7 +2093,7 @@ Public Class AnnotatedImage
     End Sub
 
     Private Sub RefreshTopForm()
-        Dim c As System.Windows.Forms.Control = CType(Me, System.Windows.Forms.Control)
+        Dim c As System.Windows.Forms.Control = Me
         While c.Parent IsNot Nothing
             c = c.Parent
         End While
@@ -2115,8 +2114,8 @@ Public Class AnnotatedImage
         End If
         Dim sZoom As Single = Me.DisplayZoom
         With Me.Bitmap()
-            If objRect.Bottom >= .Height * sZoom Then objRect.Height = CType(Math.Round(CType((.Height - objRect.Y - 1) * sZoom, Double)), Integer)
-            If objRect.Right >= .Width * sZoom Then objRect.Width = CType(Math.Round(CType((.Width - objRect.X - 1) * sZoom, Double)), Integer)
+            If objRect.Bottom >= .Height * sZoom Then objRect.Height = CType(Math.Round((.Height - objRect.Y - 1) * sZoom), Integer)
+            If objRect.Right >= .Width * sZoom Then objRect.Width = CType(Math.Round((.Width - objRect.X - 1) * sZoom), Integer)
         End With
     End Sub
 

@@ -445,7 +445,7 @@ Public Class Annotation
         ' only an annotation working on an annotated image can get selected
         If Not Me.StandAlone Then
             ' Selection compares by reference, so only this exact instance counts as selected.
-            If CType(Me, Object) Is Me.AnnotationContainer.AnnotatedImage.SelectedItem Then
+            If Me Is Me.AnnotationContainer.AnnotatedImage.SelectedItem Then
                 bRes = True
             End If
         End If
@@ -697,7 +697,7 @@ Public Class Annotation
             Return 1.0
         End If
 
-        Return CSng((1.0 / zoom))
+        Return CSng(1.0 / zoom)
     End Function
 
 

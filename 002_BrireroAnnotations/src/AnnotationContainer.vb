@@ -1,6 +1,5 @@
 Option Strict On
 
-Imports Brirero.Common
 Imports Brirero.ImageProcessing
 
 ''' <summary>
@@ -209,7 +208,7 @@ Public Class AnnotationContainer
         Me.AnnotatedImage.Updating = True
         Dim ann As Annotation
         For Each ann In _annotations
-            ann.Points.Scale(CDbl(sScale))
+            ann.Points.Scale(sScale)
         Next ann
         Me.AnnotatedImage.Updating = False
     End Sub

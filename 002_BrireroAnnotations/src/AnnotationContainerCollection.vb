@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports System.NET
+Imports System.Net
 Imports System.IO
 Imports System.Text
 Imports System.Drawing.Imaging

@@ -1,5 +1,4 @@
 Imports System
-Imports ImageProcessing
 
 Public Partial Class AnnotationProperties
 	Inherits System.Windows.Forms.Form

@@ -25,14 +25,10 @@ Public Class Mask
     ''' The bitmap is sized width by height and coloured with the annotation's color.
     ''' </summary>
     Public Shared Function FromAnnotation(ByVal ann As Annotation, ByVal width As Integer, ByVal height As Integer) As Mask
-        Dim bitmap As Bitmap
-        bitmap = Brirero.ImageProcessing.Image1.FromRegion(ann.GetRegion(), width, height, ann.Color)
-        Return New Mask(bitmap)
+        Return New Mask(Brirero.ImageProcessing.Image1.FromRegion(ann.GetRegion(), width, height, ann.Color))
     End Function
     Public Shared Function FromAnnotationContainer(ByVal annContainer As AnnotationContainer, ByVal width As Integer, ByVal height As Integer) As Mask
-        Dim bitmap As Bitmap
-        bitmap = Brirero.ImageProcessing.Image1.FromRegion(annContainer.GetRegion(), width, height, annContainer.Color)
-        Return New Mask(bitmap)
+        Return New Mask(Brirero.ImageProcessing.Image1.FromRegion(annContainer.GetRegion(), width, height, annContainer.Color))
     End Function
 
     Public ReadOnly Property Bitmap() As Bitmap

@@ -18,10 +18,9 @@ Public Class Util
     ''' </summary>
     Public Shared Function ImageToClientCoordinates(ByVal objPt As PointF, ByVal sZoom As Single, _
             ByVal objOffset As Point) As Point
-        Dim objResult As New Point( _
+        Return New Point( _
             Math.Round((objPt.X - objOffset.X) * sZoom), _
             Math.Round((objPt.Y - objOffset.Y) * sZoom))
-        Return objResult
     End Function
 
     ''' <summary>
@@ -29,12 +28,11 @@ Public Class Util
     ''' </summary>
     Public Shared Function ImageToClientCoordinates(ByVal objRect As Rectangle, ByVal sZoom As Single, _
             ByVal objOffset As Point) As Rectangle
-        Dim objResult As New Rectangle( _
+        Return New Rectangle( _
             Math.Floor((objRect.X - objOffset.X) * sZoom), _
             Math.Floor((objRect.Y - objOffset.Y) * sZoom), _
             Math.Ceiling(objRect.Width * sZoom), _
             Math.Ceiling(objRect.Height * sZoom))
-        Return objResult
     End Function
 
     ''' <summary>
@@ -43,15 +41,13 @@ Public Class Util
     ''' </summary>
     Public Shared Function ClientToImageCoordinates(ByVal objPt As Point, ByVal sZoom As Single, _
             ByVal objOffset As Point) As PointF
-        Dim objResult As New PointF(objPt.X / sZoom + objOffset.X, objPt.Y / sZoom + objOffset.Y)
-        Return objResult
+        Return New PointF(objPt.X / sZoom + objOffset.X, objPt.Y / sZoom + objOffset.Y)
     End Function
 
     Public Shared Function ClientToImageCoordinates(ByVal objRect As Rectangle, ByVal sZoom As Single, _
             ByVal objOffset As Point) As RectangleF
-        Dim objResult As New RectangleF(objRect.X / sZoom + objOffset.X, objRect.Y / sZoom + objOffset.Y, _
+        Return New RectangleF(objRect.X / sZoom + objOffset.X, objRect.Y / sZoom + objOffset.Y, _
             objRect.Width / sZoom, objRect.Height / sZoom)
-        Return objResult
     End Function
 
     ''' <summary>
@@ -61,7 +57,7 @@ Public Class Util
         Dim objRect As RectangleF
         objRect.X = objPt.X - sRectSize / 2
         objRect.Y = objPt.Y - sRectSize / 2
-        objRect.width = sRectSize
+        objRect.Width = sRectSize
         objRect.Height = sRectSize
         Return objRect
     End Function
@@ -70,7 +66,7 @@ Public Class Util
         Dim objRect As RectangleF
         objRect.X = objPt.X - sRectSize / 2
         objRect.Y = objPt.Y - sRectSize / 2
-        objRect.width = sRectSize
+        objRect.Width = sRectSize
         objRect.Height = sRectSize
         Return objRect
     End Function

@@ -6,7 +6,7 @@ Public Class LoadAndSaveTests
     Private Const Svg As String = "<?xml version=""1.0"" encoding=""utf-8""?><svg><g id=""Roads"" fill=""#0000FF"" fill-opacity=""0.5""><title>Roads</title>" &
         "<g><title>Main</title><defs><Marker marker-height=""5""/></defs><polyline id=""R1"" stroke=""#FF0000"" stroke-width=""3"" points=""10,10,90,10,90,50,10,10""/></g></g></svg>"
 
-    <Fact> ' A1: the image, its sibling .svg, and saving back to files
+    <Fact> ' the image, its sibling .svg, and saving back to files
     Public Sub LoadsAnImageWithItsSiblingSvgAndSavesToFiles()
         Dim folder As String = NewFolder()
         Dim imagePath As String = WriteImage(Path.Combine(folder, "photo.png"), 120, 80)
@@ -61,7 +61,7 @@ Public Class LoadAndSaveTests
         Assert.True(File.Exists(Path.Combine(folder, "direct.png")))
     End Sub
 
-    <Fact> ' A1: http loads and saves carry the session id
+    <Fact> ' http loads and saves carry the session id
     Public Sub LoadsAndSavesOverHttpWithTheSessionId()
         Dim folder As String = Guid.NewGuid().ToString("N")
         Directory.CreateDirectory(Path.Combine(WebRoot, folder))
@@ -101,7 +101,7 @@ Public Class LoadAndSaveTests
         Assert.Contains("PUT /" & folder & "/empty.svg 201 session=session-" & folder, log)
     End Sub
 
-    <Fact> ' slip: the rendered image drew lines at the display zoom
+    <Fact> ' the rendered image draws lines at the image's own zoom, not the display zoom
     Public Sub RenderedLinesKeepTheirWidthAtAnyDisplayZoom()
         Dim image As TestImage = NewImage(400, 200)
         Dim ann As Annotation = AddAnnotation(image, "C", "A", New PointF(50, 100), New PointF(350, 100))
@@ -118,7 +118,7 @@ End Class
 
 Public Class ViewTests
 
-    <Fact> ' A2
+    <Fact>
     Public Sub ZoomByKeysAndWheelAndPanWithTheMiddleButton()
         Dim image As TestImage = NewImage(1000, 500)
         Assert.Equal(0.8F, image.DisplayZoom, 4)
@@ -140,7 +140,7 @@ Public Class ViewTests
         Assert.True(image.AnnotationsVisible)
     End Sub
 
-    <Fact> ' A2: from its first showing on, beside the pointer with the image in it
+    <Fact> ' the magnifier, from its first showing on, beside the pointer with the image in it
     Public Sub MiddleButtonShowsTheMagnifierWhenTheImageFits()
         Dim image As TestImage = NewImage(1000, 500)
         Cursor.Position = New Point(400, 300)
@@ -175,7 +175,7 @@ Public Class CreationTests
         Return ann
     End Function
 
-    <Fact> ' A3: clicks, a freehand drag, undo and Enter
+    <Fact> ' clicks, a freehand drag, undo and Enter
     Public Sub PointsByClickAndDragThenEnterClosesTheAnnotation()
         Dim image As TestImage = NewImage()
         Dim ann As Annotation = StartCreation(image, -1)
@@ -192,7 +192,7 @@ Public Class CreationTests
         Assert.Equal(New PointF() {New PointF(10, 10), New PointF(60, 10), New PointF(60, 60), New PointF(10, 10)}, DirectCast(ann.Points.ToArray(GetType(PointF)), PointF()))
     End Sub
 
-    <Fact> ' A3
+    <Fact>
     Public Sub EscapeCancelsAndRemovesTheAnnotation()
         Dim image As TestImage = NewImage()
         StartCreation(image, -1)
@@ -202,7 +202,7 @@ Public Class CreationTests
         Assert.Equal(0, image.AnnotationContainers.Item("Default").Annotations.Count)
     End Sub
 
-    <Fact> ' A3: a point limit ends creation, and an early end is refused
+    <Fact> ' a point limit ends creation, and an early end is refused
     Public Sub PointLimitsEndCreationAndShiftEnterStartsTheNext()
         Dim image As TestImage = NewImage()
         Dim ann As Annotation = StartCreation(image, 2)
@@ -227,7 +227,7 @@ End Class
 
 Public Class SelectionTests
 
-    <Fact> ' A4 and slip: a purely horizontal or vertical drag moves
+    <Fact> ' a purely horizontal or vertical drag moves
     Public Sub ClickSelectsAndDraggingMovesTheAnnotationAPointOrTheContainer()
         Dim image As TestImage = NewImage()
         Dim ann As Annotation = AddAnnotation(image, "C", "A", Square(20, 20, 40))
@@ -253,7 +253,7 @@ Public Class SelectionTests
         Assert.Null(image.SelectedItem)
     End Sub
 
-    <Fact> ' A4: Delete asks first; removing the selection clears it
+    <Fact> ' Delete asks first; removing the selection clears it
     Public Sub DeleteKeyRemovesTheSelectionAfterConfirmation()
         Dim image As TestImage = NewImage()
         Dim ann As Annotation = AddAnnotation(image, "C", "A", Square(20, 20, 40))
@@ -276,7 +276,7 @@ Public Class SelectionTests
         Assert.Equal(1, ann.SelectedPointIndex)
     End Sub
 
-    <Fact> ' slip: Delete with a mask selected
+    <Fact> ' Delete with a mask selected
     Public Sub DeleteKeyRemovesASelectedMask()
         Dim image As TestImage = NewImage()
         Dim ann As Annotation = AddAnnotation(image, "C", "A", Square(20, 20, 40))
@@ -290,7 +290,7 @@ End Class
 
 Public Class MenuTests
 
-    <Fact> ' A5
+    <Fact>
     Public Sub MenusConvertDeleteAndTakeHostItems()
         Dim image As TestImage = NewImage()
         Dim a As Annotation = AddAnnotation(image, "C", "A", Square(20, 20, 40))
@@ -321,7 +321,7 @@ Public Class MenuTests
         Assert.Equal(0, image.AnnotationContainers.Count)
     End Sub
 
-    <Fact> ' slip: "Delete all masks" was a copy of the annotation handler
+    <Fact> ' "Delete all masks" deletes the masks
     Public Sub MasksMenuDeletesAllMasks()
         Dim image As TestImage = NewImage()
         Dim a As Annotation = AddAnnotation(image, "C", "A", Square(20, 20, 40))
@@ -336,7 +336,7 @@ End Class
 
 Public Class DialogTests
 
-    <Fact> ' A6
+    <Fact>
     Public Sub PropertyDialogsEditAndCreate()
         Dim image As TestImage = NewImage()
         Dim ann As Annotation = AddAnnotation(image, "C", "A", Square(20, 20, 40))
@@ -376,7 +376,7 @@ Public Class ManagerTests
         Return Nothing
     End Function
 
-    <Fact> ' A7 and slip: the tree keeps in step with removals
+    <Fact> ' the tree keeps in step with removals
     Public Sub TreeFollowsTheImageAndItsSelection()
         Dim image As TestImage = NewImage()
         Dim a As Annotation = AddAnnotation(image, "C", "A", Square(20, 20, 10))
@@ -398,7 +398,7 @@ Public Class ManagerTests
         End Try
     End Sub
 
-    <Fact> ' A7: a node menu's action, then the mouse moves over the tree
+    <Fact> ' a node menu's action, then the mouse moves over the tree
     Public Sub NodeMenuActionLeavesTheTreeWorking()
         Dim image As TestImage = NewImage()
         image.Masks.Add(AddAnnotation(image, "C", "A", Square(20, 20, 10)), 200, 100, "m")
@@ -427,7 +427,7 @@ End Class
 
 Public Class MaskTests
 
-    <Fact> ' A8
+    <Fact>
     Public Sub AnnotationToMaskAndMaskToContainerKeepTheArea()
         Dim image As TestImage = NewImage()
         Dim ann As Annotation = AddAnnotation(image, "C", "A", Square(20, 20, 40))
@@ -441,7 +441,7 @@ Public Class MaskTests
         Assert.InRange(container.GetArea(), 1500, 1700)
     End Sub
 
-    <Fact> ' A8: a mask is drawn at its palette's alpha and leaves the rest of the image alone
+    <Fact> ' a mask is drawn at its palette's alpha and leaves the rest of the image alone
     Public Sub MaskBlendsOverTheImage()
         Dim image As TestImage = NewImage()
         image.Masks.Add(AddAnnotation(image, "C", "A", Square(20, 20, 40)), 200, 100, "m")
@@ -459,7 +459,7 @@ End Class
 
 Public Class SkippableMessageTests
 
-    <Fact> ' A9
+    <Fact>
     Public Sub ASkippedMessageAnswersOkWithoutShowing()
         Dim result As DialogResult
         Dim shown As Integer = Answer(Of SkippableMessage)(Sub(f) Click(f, "Cancel"), Sub() result = SkippableMessage.Show(Nothing, "TestKey", "Caption", "Text", True, True))
