@@ -496,12 +496,10 @@ Public Class Annotation
             If _points.Count = 1 Then
                 ' make a non-empty rectangle if there is only one point in the Annotaion
 
-                Dim p As PointF = _points(0)
-
-                pt = New PointF(p.X, _points(0).Y)
+                pt = _points(0)
             Else
 
-                pt = New PointF(outlinePath.PathPoints(0).X, outlinePath.PathPoints(0).Y)
+                pt = outlinePath.PathPoints(0)
             End If
 
             ' Sizes are multiplied by this unit to stay constant on screen. Example: zoom 2
@@ -813,8 +811,8 @@ Public Class Annotation
     ''' Example: (1.2, 3.7) and (4.5, 2.1) give X 1, Y 2, width 4, height 2.
     ''' </summary>
     Private Function GetBoundingBox(ByVal pt1 As PointF, ByVal pt2 As PointF) As Rectangle
-        Dim MaxX As Integer = -2147483647
-        Dim MaxY As Integer = -2147483647
+        Dim MaxX As Integer = -Integer.MaxValue
+        Dim MaxY As Integer = -Integer.MaxValue
         Dim MinX As Integer = Integer.MaxValue
         Dim MinY As Integer = Integer.MaxValue
 
@@ -827,16 +825,15 @@ Public Class Annotation
         If pt2.X < MinX Then MinX = CInt(Floor(pt2.X))
         If pt2.Y < MinY Then MinY = CInt(Floor(pt2.Y))
 
-        Dim bb As Rectangle = New Rectangle(MinX, MinY, MaxX - MinX, MaxY - MinY)
-        Return bb
+        Return New Rectangle(MinX, MinY, MaxX - MinX, MaxY - MinY)
     End Function
 
     Private Function GetBoundingBox(ByVal pt1 As PointF, ByVal pt2 As PointF, _
         ByVal pt3 As PointF) As Rectangle
 
         ' These start values make the first point set both the min and the max.
-        Dim MaxX As Integer = -2147483647
-        Dim MaxY As Integer = -2147483647
+        Dim MaxX As Integer = -Integer.MaxValue
+        Dim MaxY As Integer = -Integer.MaxValue
         Dim MinX As Integer = Integer.MaxValue
         Dim MinY As Integer = Integer.MaxValue
 
@@ -853,8 +850,7 @@ Public Class Annotation
         If pt3.X < MinX Then MinX = CInt(Floor(pt3.X))
         If pt3.Y < MinY Then MinY = CInt(Floor(pt3.Y))
 
-        Dim bb As Rectangle = New Rectangle(MinX, MinY, MaxX - MinX, MaxY - MinY)
-        Return bb
+        Return New Rectangle(MinX, MinY, MaxX - MinX, MaxY - MinY)
     End Function
 
     Private Function GetBoundingBox(ByVal pt1 As PointF, ByVal pt2 As PointF, _
@@ -882,8 +878,7 @@ Public Class Annotation
         If pt4.X < MinX Then MinX = CInt(Floor(pt4.X))
         If pt4.Y < MinY Then MinY = CInt(Floor(pt4.Y))
 
-        Dim bb As Rectangle = New Rectangle(MinX, MinY, MaxX - MinX, MaxY - MinY)
-        Return bb
+        Return New Rectangle(MinX, MinY, MaxX - MinX, MaxY - MinY)
     End Function
 
 

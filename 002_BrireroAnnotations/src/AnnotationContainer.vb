@@ -62,7 +62,6 @@ Public Class AnnotationContainer
             Dim p As Imaging.ColorPalette = mask.Palette
             Dim c As New AnnotationContainer(Color.FromArgb(DefaultOpacity, p.Entries(1)))
             Dim objpoints As Point()() = Image1.GetObjectBorderPoints(mask)
-            Dim crand As Integer = 0
 
             For i As Integer = 1 To c.Annotations.Count - 1
                 c.Annotations.Remove(1)
@@ -82,8 +81,6 @@ Public Class AnnotationContainer
                 ann.CloseOnCreation = True
                 ann.Points.AddRange(pntsF)
                 c.Annotations.Add(ann, i.ToString())
-
-                crand += objpoints.GetUpperBound(0) + 1
             Next
 
             Return c

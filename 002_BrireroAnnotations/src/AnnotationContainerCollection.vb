@@ -259,7 +259,7 @@ Public Class AnnotationContainerCollection
     End Function
 
     Friend Overloads Function Load(ByVal oUri As Uri, ByVal sessionID As String) As Boolean
-        Dim nGeneral As Globalization.NumberFormatInfo = NumberFormatInfo.InvariantInfo
+        Dim invariantFormat As Globalization.NumberFormatInfo = NumberFormatInfo.InvariantInfo
         Dim oSVGXMLDocument As New XmlDocument
 
         ' The collection is emptied before anything is read. A False return therefore leaves
@@ -304,7 +304,7 @@ Public Class AnnotationContainerCollection
             ' Only whether this is above zero is used. Opacity 0.5 gives 128 and a visible
             ' region, while anything below about 0.002 rounds to 0 and loads as hidden. The
             ' container colour's alpha is not restored from it.
-            iRegionVisible = Math.Round(Single.Parse(oGroup.Attributes.GetNamedItem("fill-opacity").Value, nGeneral) * 255)
+            iRegionVisible = Math.Round(Single.Parse(oGroup.Attributes.GetNamedItem("fill-opacity").Value, invariantFormat) * 255)
             Dim oContainer As New AnnotationContainer(oColor)
             Add(oContainer, strID)
             If iRegionVisible > 0 Then
@@ -350,8 +350,8 @@ Public Class AnnotationContainerCollection
                         For i = 0 To strPts.Length - 1 Step 2
                             ' Invariant culture matches Save, so "." is the decimal separator
                             ' on both sides.
-                            pts(i \ 2).X = Single.Parse(strPts(i), nGeneral)
-                            pts(i \ 2).Y = Single.Parse(strPts(i + 1), nGeneral)
+                            pts(i \ 2).X = Single.Parse(strPts(i), invariantFormat)
+                            pts(i \ 2).Y = Single.Parse(strPts(i + 1), invariantFormat)
                         Next
                         oAnnotation.Points.AddRange(pts)
                     End If
@@ -366,7 +366,7 @@ Public Class AnnotationContainerCollection
     End Sub
 
     Friend Overloads Sub Save(ByVal oUri As Uri, ByVal sessionID As String)
-        Dim nGeneral As Globalization.NumberFormatInfo = NumberFormatInfo.InvariantInfo
+        Dim invariantFormat As Globalization.NumberFormatInfo = NumberFormatInfo.InvariantInfo
         ' Count is used as a Boolean. With no containers, a local file is deleted and a remote
         ' target receives an empty body.
         If Me.Count Then
@@ -399,14 +399,14 @@ Public Class AnnotationContainerCollection
                 oSVGXMLFile.WriteAttributeString("fill", ColorToWebColor(oAnnotationContainer.Color))
                 oSVGXMLFile.WriteAttributeString("fill-rule", "evenodd")
                 If oAnnotationContainer.RegionVisible Then
-                    oSVGXMLFile.WriteAttributeString("fill-opacity", (oAnnotationContainer.Color.A / 255).ToString(nGeneral))
+                    oSVGXMLFile.WriteAttributeString("fill-opacity", (oAnnotationContainer.Color.A / 255).ToString(invariantFormat))
                 Else
                     oSVGXMLFile.WriteAttributeString("fill-opacity", "0")
                 End If
                 If Not oAnnotationContainer.Text Is Nothing Then
                     oSVGXMLFile.WriteElementString("title", oAnnotationContainer.Text)
                     If oAnnotationContainer.Annotations.Count > 0 AndAlso oAnnotationContainer.Annotations(0).Points.Count > 0 Then
-                        AddSVGText(oSVGXMLFile, oAnnotationContainer.Text, oAnnotationContainer.Annotations(0).Points(0), 12, oAnnotationContainer.Color, nGeneral)
+                        AddSVGText(oSVGXMLFile, oAnnotationContainer.Text, oAnnotationContainer.Annotations(0).Points(0), 12, oAnnotationContainer.Color, invariantFormat)
                     End If
                 End If
 
@@ -434,7 +434,7 @@ Public Class AnnotationContainerCollection
                     If Not oAnnotation.Text Is Nothing Then
                         oSVGXMLFile.WriteElementString("title", oAnnotation.Text)
                         If oAnnotation.Points.Count > 0 Then
-                            AddSVGText(oSVGXMLFile, oAnnotation.Text, oAnnotation.Points(0), 12, oAnnotation.Color, nGeneral)
+                            AddSVGText(oSVGXMLFile, oAnnotation.Text, oAnnotation.Points(0), 12, oAnnotation.Color, invariantFormat)
                         End If
                     End If
                     oSVGXMLFile.WriteStartElement("polyline")
@@ -447,7 +447,7 @@ Public Class AnnotationContainerCollection
                     Dim strPointList As String = ""
                     Dim oPt As PointF
                     For Each oPt In oAnnotation.Points
-                        strPointList += oPt.X.ToString(nGeneral) & "," & oPt.Y.ToString(nGeneral) & ","
+                        strPointList += oPt.X.ToString(invariantFormat) & "," & oPt.Y.ToString(invariantFormat) & ","
                     Next
                     If strPointList.Length > 0 Then
                         ' Strips the trailing comma, so (1.5,2) and (3,4) give "1.5,2,3,4".
