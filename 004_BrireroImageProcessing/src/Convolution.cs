@@ -447,7 +447,7 @@ namespace Brirero.ImageProcessing
                     case PixelFormat.Format24bppRgb:
                         double[] sum = new double[3];
                         int[] rgb = new int[3];
-                        double[] rgb2 = new double[3];
+                        double[] linearRgb = new double[3];
                         double[] inversegammascale = null;
                         double clipvalue;
 
@@ -501,10 +501,10 @@ namespace Brirero.ImageProcessing
                                             Image24.GetPixel(pixel, rgb);
                                             if (gammaCorrection)
                                             {
-                                                ColorUtil.GammaRGBToRGB(rgb, rgb2, inversegammascale);
-                                                sum[2] += rgb2[2] * kernel.Matrix[i, j];
-                                                sum[1] += rgb2[1] * kernel.Matrix[i, j];
-                                                sum[0] += rgb2[0] * kernel.Matrix[i, j];
+                                                ColorUtil.GammaRGBToRGB(rgb, linearRgb, inversegammascale);
+                                                sum[2] += linearRgb[2] * kernel.Matrix[i, j];
+                                                sum[1] += linearRgb[1] * kernel.Matrix[i, j];
+                                                sum[0] += linearRgb[0] * kernel.Matrix[i, j];
                                             }
                                             else
                                             {

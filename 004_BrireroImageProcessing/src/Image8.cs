@@ -34,7 +34,7 @@ namespace Brirero.ImageProcessing
 		{
 			// In 8bpp data one byte is one pixel, so the offset is y*stride + x. The stride can be
 			// larger than the width because of row padding.
-			byte* pCurrent = (byte*)(pixel0 + y * stride + x);
+			byte* pCurrent = pixel0 + y * stride + x;
 			*pCurrent = pixel;
 
 
@@ -48,7 +48,7 @@ namespace Brirero.ImageProcessing
 		/// <param name="pixel">New value of the pixel</param>
 		public unsafe static void SetPixel(BitmapData bitmapData, int x, int y, byte pixel)
 		{
-			IntPtr ptr = (IntPtr) bitmapData.Scan0;
+			IntPtr ptr = bitmapData.Scan0;
 			byte* pixel0 = (byte*)ptr.ToPointer();
 
 			SetPixel(pixel0, bitmapData.Stride, x, y, pixel);
@@ -83,7 +83,7 @@ namespace Brirero.ImageProcessing
 		/// <returns>Pixel at the x-y position</returns>
 		public unsafe static byte GetPixel(byte* pixel0, int stride, int x, int y)
 		{
-			byte* pCurrent = (byte*)(pixel0 + y * stride + x);
+			byte* pCurrent = pixel0 + y * stride + x;
 			return *pCurrent;
 		}
 
@@ -95,7 +95,7 @@ namespace Brirero.ImageProcessing
 		/// <returns>Pixel of the image</returns>
 		public unsafe static byte GetPixel(BitmapData bitmapData, int x, int y)
 		{
-			IntPtr ptr = (IntPtr) bitmapData.Scan0;
+			IntPtr ptr = bitmapData.Scan0;
 
 			byte* pixel0 = (byte*)ptr.ToPointer();
 
@@ -236,7 +236,7 @@ namespace Brirero.ImageProcessing
 
 			for(int y = 0; y < imageMap.Height; y++)
 			{
-				byte* pixel0 = (byte*) ((byte*)pixel + y*imageMap.Stride);
+				byte* pixel0 = pixel + y*imageMap.Stride;
 				for(int x = 0; x < imageMap.Width; x++)
 				{
 					// Only set mask bits change the image; cleared bits leave the existing pixel
@@ -278,8 +278,8 @@ namespace Brirero.ImageProcessing
 
 			for(int y = rgnRect.Top; y < rgnRect.Bottom; y++)
 			{
-				byte* pixel0 = (byte*) ((byte*)pixel + y*imageMap.Stride +
-					rgnRect.Left);
+				byte* pixel0 = pixel + y*imageMap.Stride +
+					rgnRect.Left;
 				for(int x = rgnRect.Left; x < rgnRect.Right; x++)
 				{
 					// The region is hit-tested at each integer pixel coordinate.

@@ -21,9 +21,9 @@ namespace Brirero.ImageProcessing
             DateTime dateTime2, dateTime1 = DateTime.Now;
             int [] sRgb = new int[3];
             int i;
-            double [] CLab1 = new double[3];
-            double [] CLab12 = new double[3];
-            double [] CLab13 = new double[3];
+            double [] linearRgb = new double[3];
+            double [] pixelLab = new double[3];
+            double [] seedLab = new double[3];
             // One CIELab row per seed point, filled once before any mask pixel is tested.
             double[,] CLabSeeds = new double[seedPts.GetLength(0),3];
             double dE;
@@ -40,10 +40,10 @@ namespace Brirero.ImageProcessing
                 // The mean is linearised before the Lab conversion, so seeds and pixels go through
                 // the same GammaRGBToRGB then sRGBToCIELab chain and their distances are
                 // comparable.
-                ColorUtil.GammaRGBToRGB(stats.Mean(),CLab1);
-                ColorUtil.sRGBToCIELab(CLab1, CLab13);
+                ColorUtil.GammaRGBToRGB(stats.Mean(),linearRgb);
+                ColorUtil.sRGBToCIELab(linearRgb, seedLab);
 
-                Algebra.SetMatrixRow(CLabSeeds, CLab13,i);
+                Algebra.SetMatrixRow(CLabSeeds, seedLab,i);
             }
 
 
@@ -114,26 +114,26 @@ namespace Brirero.ImageProcessing
                     
 
                         Image24.GetPixel(imageData, x, y, sRgb);
-                        ColorUtil.GammaRGBToRGB(sRgb, CLab1);
-                        ColorUtil.sRGBToCIELab(CLab1, CLab12);
+                        ColorUtil.GammaRGBToRGB(sRgb, linearRgb);
+                        ColorUtil.sRGBToCIELab(linearRgb, pixelLab);
 
 
                         // A pixel is cleared as soon as it matches any seed, so the order of the
                         // seeds does not change the result.
                         for(int k = 0; k < seedPts.Length; k++)
                         {
-                            Algebra.GetMatrixRow(CLabSeeds, CLab13, k);
+                            Algebra.GetMatrixRow(CLabSeeds, seedLab, k);
 
                             // dC compares chroma only, so lightness differences such as shading
                             // are ignored. dE also includes lightness.
                             if ( useChromaticInfoOnly )
                             {
-                                dE =  ColorUtil.CIELabTodC( CLab12, CLab13);
+                                dE =  ColorUtil.CIELabTodC( pixelLab, seedLab);
 
                             }
                             else
                             {
-                                dE =  ColorUtil.CIELabTodE( CLab12, CLab13);
+                                dE =  ColorUtil.CIELabTodE( pixelLab, seedLab);
 
                             }
 

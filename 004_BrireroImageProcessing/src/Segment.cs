@@ -357,7 +357,7 @@ namespace Brirero.ImageProcessing
 			}
 
 			#endregion //IUnaryOperation Members
-		} //class GrowRegions
+		} //class GrowRegion
 
 		#endregion //Region filling
 

@@ -487,12 +487,11 @@ namespace Brirero.ImageProcessing
 				Rectangle rect=new Rectangle(0,0,image.Width,image.Height);
 				BitmapData data=image.LockBits(rect,ImageLockMode.ReadWrite,PixelFormat.Format8bppIndexed);
 
-				IntPtr Scan00=data.Scan0;
-				byte *p=(byte*) Scan00.ToPointer();
+				byte *p=(byte*) data.Scan0.ToPointer();
 
 				for(int y=0;y<data.Height;y++)
 				{
-					rRow=(byte*)(p+y*data.Stride);
+					rRow=(p+y*data.Stride);
 					// Coordinates are normalised to -1..1 the same way as in ModelFitError, so
 					// parameters fitted there apply here.
 					ny=(2.0*y/data.Height-1);
@@ -517,12 +516,11 @@ namespace Brirero.ImageProcessing
 				BitmapData imageInputData=this.modelInputData;
 				double results=0;
 
-				IntPtr Scan00=imageInputData.Scan0;
-				byte *p=(byte*) Scan00.ToPointer();
+				byte *p=(byte*) imageInputData.Scan0.ToPointer();
 
 				for(int y=0;y<imageInputData.Height;y++)
 				{
-					rRow=(byte*)(p+y*imageInputData.Stride);
+					rRow=(p+y*imageInputData.Stride);
 					ny=(2.0*y/imageInputData.Height-1);
 					for(x=0;x<imageInputData.Width;x++)
 					{
