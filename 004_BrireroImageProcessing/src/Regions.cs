@@ -98,20 +98,20 @@ namespace Brirero.ImageProcessing
 		static public bool Contains(Region outerRgn, Region innerRgn, Graphics g)
 		{
 			Region intersectionRgn = outerRgn.Clone();
-			Region innerRgn2 = innerRgn.Clone();
-			intersectionRgn.Intersect(innerRgn2);
+			Region innerCopy = innerRgn.Clone();
+			intersectionRgn.Intersect(innerCopy);
 			// What remains of inner after removing its overlap with outer lies outside outer. If
 			// nothing remains, outer fully contains inner.
-			innerRgn2.Exclude(intersectionRgn);
-			if (innerRgn2.IsEmpty(g))
+			innerCopy.Exclude(intersectionRgn);
+			if (innerCopy.IsEmpty(g))
 			{
-				innerRgn2.Dispose();
+				innerCopy.Dispose();
 				intersectionRgn.Dispose();
 				return true;
 			}
 			else
 			{
-				innerRgn2.Dispose();
+				innerCopy.Dispose();
 				intersectionRgn.Dispose();
 				return false;
 			}
