@@ -56,7 +56,7 @@ Public Class AnnotationCollection
         If KeyExists(key) Then
             Detach(Item(key))
             Item(key)._annotationContainer = Nothing
-            BaseRemove((key))
+            BaseRemove(key)
         End If
 
         '*** add to collection

@@ -38,11 +38,11 @@ Public Class MaskCollection
     End Function
 
     ''' <summary>
-    ''' Returns the first index whose item equals objAnn under Mask's Equals, or -1.
+    ''' Returns the first index whose item equals objMask under Mask's Equals, or -1.
     ''' </summary>
-    Public Function ItemExists(ByVal objAnn As Mask) As Integer
+    Public Function ItemExists(ByVal objMask As Mask) As Integer
         For i As Integer = 0 To Me.Count - 1
-            If Object.Equals(Me(i), objAnn) Then Return i
+            If Object.Equals(Me(i), objMask) Then Return i
         Next
         Return -1
     End Function
