@@ -485,7 +485,7 @@ namespace Brirero.ImageProcessing
 
                                 // The pixel stays set only when it is set in source1 and clear in
                                 // source2, that is t1 AND NOT t2.
-                                if (t1 == false || (t1 == true && t2 == true))
+                                if (!t1 || t2)
                                     newValue = false;
                                 else
                                     newValue = true;

@@ -174,7 +174,7 @@ namespace Brirero.ImageProcessing
 					byte *addPtr; 
 					// Done is still true from a finished earlier call, so in Seeds mode growth
 					// restarts from an empty mask rather than from the previous result.
-					if (growMode == GrowModeType.Seeds && done == true)
+					if (growMode == GrowModeType.Seeds && done)
 					{
 						temp = new Bitmap(destination.Width, destination.Height, PixelFormat.Format1bppIndexed);
 					}
