@@ -70,11 +70,11 @@ namespace Brirero.ImageProcessing
 			IntPtr ptrFirstPixel = bitmapData.Scan0;
 			// Example: with stride 4, pixel (10, 2) is in byte 2 * 4 + 10 / 8 = 9, bit 10 % 8 = 2,
 			// tested with mask 128 >> 2 = 0x20.
-			return GetPixel((byte*)((byte*)ptrFirstPixel.ToPointer() + y * (int)bitmapData.Stride + x / 8), x % 8);
+			return GetPixel((byte*)ptrFirstPixel.ToPointer() + y * bitmapData.Stride + x / 8, x % 8);
 		}
 		public static unsafe bool GetPixel(byte *byBitplane, int iStride, int x, int y)
 		{
-			return GetPixel((byte *)(byBitplane + y * iStride + x / 8), x % 8); 
+			return GetPixel(byBitplane + y * iStride + x / 8, x % 8); 
 		}
 		public static unsafe bool GetPixel(byte* byBitPlane, int remainder)
 		{
@@ -89,11 +89,11 @@ namespace Brirero.ImageProcessing
 		public static unsafe void SetPixel(BitmapData bitmapData, int x, int y, bool bOn)
 		{
 			IntPtr ptrFirstPixel = bitmapData.Scan0;
-			SetPixel((byte*)((byte*)ptrFirstPixel.ToPointer() + y * (int)bitmapData.Stride + x / 8), x % 8, bOn);
+			SetPixel((byte*)ptrFirstPixel.ToPointer() + y * bitmapData.Stride + x / 8, x % 8, bOn);
 		}
 		public static unsafe void SetPixel(byte* byBitPlane, int iStride, int x, int y, bool bOn)
 		{
-			SetPixel((byte*)(byBitPlane + y * iStride + x / 8), x % 8, bOn);
+			SetPixel(byBitPlane + y * iStride + x / 8, x % 8, bOn);
 		}
 		public static unsafe void SetPixel(byte* byBitPlane, int iRemainderX, bool bOn)
 		{
@@ -800,7 +800,7 @@ namespace Brirero.ImageProcessing
 
 			for (row = 0; row < maskData.Height; row++)
 			{
-				pRow = (byte *)((byte *)ptrFirstPixel + row*maskData.Stride);
+				pRow = (byte *)ptrFirstPixel + row*maskData.Stride;
 				// Whole stride bytes are written, including the padding bits past Width in each
 				// row.
 				for (col = 0; col < maskData.Stride; col++)
@@ -918,7 +918,7 @@ namespace Brirero.ImageProcessing
 			ptrFirstPixel = objBitmapData.Scan0.ToInt64();
 			for (y = 0; y < objBitmapData.Height; y++)
 			{
-				pRow = (byte *)((byte *)ptrFirstPixel + y * objBitmapData.Stride);
+				pRow = (byte *)ptrFirstPixel + y * objBitmapData.Stride;
 				remainder = 0;
 				for (x = 0; x < objBitmapData.Width; x++)
 				{
@@ -976,7 +976,7 @@ namespace Brirero.ImageProcessing
 
 			for (y = 0; y < bitmapData.Height; y++)
 			{
-				pRow = (byte *)((byte *)startAddress + y * bitmapData.Stride);
+				pRow = (byte *)startAddress + y * bitmapData.Stride;
 				remainder = 0;
 				for (x = 0; x < bitmapData.Width; x++)
 				{
@@ -1021,7 +1021,7 @@ namespace Brirero.ImageProcessing
 			for (y = 0; y < maskData.Height; y++)
 			{
 				remainder = 0;
-				pRow = (byte *)((byte *)ptrFirstPixel + y * maskData.Stride);
+				pRow = (byte *)ptrFirstPixel + y * maskData.Stride;
 				for (x = 0; x < maskData.Width; x++)
 				{
 					if (GetPixel(pRow, remainder))
